@@ -1,0 +1,813 @@
+Imports Microsoft.Office.Interop
+Imports Microsoft.Office.Interop.Outlook
+Imports Microsoft.VisualBasic
+Imports System.Runtime.InteropServices
+Imports System.Windows.Forms
+Public Class clsEventHelper
+    Inherits clsAOGeneral
+
+
+    Public Shared Sub gf_ViewEventDetail(ByVal event_id As Integer)
+
+        Try
+
+            Dim itemid As Object = lf_GetOutlookItemID(event_id, Outlook.OlItemType.olAppointmentItem, False, "")
+            If Not itemid Is Nothing Then
+                ' Late-bound call. True opens the item modally.
+                itemid.Display(True)
+            Else
+                MessageBox.Show("This event has not yet been added to outlook." & vbNewLine & " Please  make sure the event is added to outlook before attempting to view the event", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly, False)
+            End If
+        Catch ex1 As COMException
+            ' This COM error code is handled as a missing item, with the same message; other COM
+            ' errors are raised as add-in errors.
+            If ex1.ErrorCode = &H8004010F Then
+                MessageBox.Show("This event has not yet been added to outlook." & vbNewLine & " Please  make sure the event is added to outlook before attempting to view the event", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly, False)
+            Else
+                OnAOOutlookErrorEvnt("gf_ViewEventDetail", New AOOutlookErrArgs(ex1.ToString))
+
+
+            End If
+
+        Catch ex As System.Exception
+
+
+            OnAOOutlookErrorEvnt("gf_TransferOrViewContact", New AOOutlookErrArgs(ex.ToString))
+
+        End Try
+
+    End Sub
+    Protected Shared Sub lf_InitilizeTask(ByRef la_task As Outlook.TaskItem,
+                                     ByVal ls_subject As String,
+                                     ByVal ls_description As String,
+                                     ByVal ld_startdatetime As Date,
+                                     ByVal lb_statuscomleted As Boolean,
+                                     ByVal ld_enddatetime As DateTime?,
+                                     ByVal ls_owner As String,
+                                     ByVal ls_attendee() As String,
+                                     ByVal li_eventID As String,
+                                     ByVal ls_completed As String, ByVal lo_RecordP As Enm_RecordPeriority)
+
+
+        With la_task
+            .Subject = lf_GetMergeVale(ls_subject, .Subject, lo_RecordP)
+            .Body = lf_GetMergeVale(ls_description, .Body, lo_RecordP)
+            ' Under global Outlook priority, only subject and body are merged; status and dates
+            ' keep Outlook's values.
+            If go_RecordPr <> Enm_RecordPeriority.Outlook Then
+
+                .Complete = If(Not String.IsNullOrEmpty(ls_completed), If(ls_completed.ToUpper <> "DONE", False, True), .Complete)
+
+                ' 1/1/4501 is treated as an empty date, and such a start becomes the current time.
+                If ld_startdatetime.ToString = Date.Parse("#1/1/4501#") Then
+                    ld_startdatetime = Date.Now
+                End If
+
+                .StartDate = ld_startdatetime
+                If lb_statuscomleted Then
+                    .Status = OlTaskStatus.olTaskComplete
+                Else
+                    .Status = OlTaskStatus.olTaskInProgress
+                End If
+
+                If .Status = OlTaskStatus.olTaskComplete AndAlso ld_enddatetime.HasValue Then
+                    ' Only an end later than the start is applied; otherwise the due date keeps
+                    ' its value.
+                    If ld_enddatetime > ld_startdatetime Then
+                        If ld_enddatetime.ToString = Date.Parse("#1/1/4501#") Then
+                            ld_enddatetime = Date.Now
+                        End If
+                        .DueDate = ld_enddatetime
+                    End If
+                End If
+            End If
+
+            ' Attendees are replaced only under ArchiOffice priority. An array holding a single
+            ' Nothing counts as empty and leaves the recipients untouched.
+            If lo_RecordP = Enm_RecordPeriority.ArchiOffice AndAlso Not ls_attendee.Count = 0 AndAlso Not (ls_attendee.Count = 1 AndAlso ls_attendee(0) Is Nothing) Then
+
+                ' Outlook collections are 1-based and renumber after a delete. Walking down from
+                ' the end removes every recipient without skipping any.
+                For i As Integer = .Recipients.Count To 1 Step -1
+                    .Recipients(i).Delete()
+                Next
+
+                For i As Integer = 0 To ls_attendee.Count - 1
+                    .Recipients.Add(ls_attendee.GetValue(i))
+
+                Next
+            End If
+
+        End With
+    End Sub
+    Protected Shared Sub lf_InitilizeAppointment(ByRef la_appointment As Outlook.AppointmentItem,
+                                                     ByVal lb_alldayevent As String,
+                                                     ByVal li_duration As String,
+                                                     ByVal ld_startdatetime As DateTime,
+                                                     ByVal ld_enddatetime As DateTime?,
+                                                     ByVal ls_subject As String,
+                                                     ByVal ls_description As String,
+                                                     ByVal ls_eventattendee As String, ByVal li_eventID As String, ByVal ls_alldayevent As String, ByVal lo_RecordP As Enm_RecordPeriority)
+
+        With la_appointment
+            .Subject = lf_GetMergeVale(ls_subject, .Subject, lo_RecordP)
+            .Body = lf_GetMergeVale(ls_description, .Body, lo_RecordP)
+
+            If go_RecordPr <> Enm_RecordPeriority.Outlook Then
+                ' For any non-empty flag, the Val check below overrides this, so a non-numeric
+                ' flag ends up not all-day.
+                .AllDayEvent = If(Not String.IsNullOrEmpty(lb_alldayevent), If(lb_alldayevent <> "0", 1, 0), 0)
+                If ld_startdatetime.ToString = Date.Parse("#1/1/4501#") Then
+                    ld_startdatetime = Date.Now
+                End If
+                .Start = ld_startdatetime
+
+                If ld_enddatetime.HasValue Then
+                    If ld_enddatetime > ld_startdatetime Then
+                        If ld_enddatetime.ToString = Date.Parse("#1/1/4501#") Then
+                            ld_enddatetime = Date.Now
+                        End If
+                        .End = ld_enddatetime
+                    End If
+                End If
+                If Not String.IsNullOrEmpty(lb_alldayevent) Then
+                    .AllDayEvent = If(Val(lb_alldayevent) > 0, 1, 0)
+                End If
+                If Not String.IsNullOrEmpty(li_duration) Then
+                    ' The stored duration is in hours; Outlook takes minutes, so "1.5" becomes 90.
+                    ' This is set after End, so the duration decides the end time.
+                    .Duration = Val(li_duration) * 60
+                End If
+
+
+                .ReminderSet = False
+                .OptionalAttendees = lf_GetMergeVale(ls_eventattendee, .OptionalAttendees, lo_RecordP)
+            End If
+        End With
+    End Sub
+
+    ''' <summary>
+    ''' Builds an Outlook appointment in the ArchiOffice folder from the event row and its first
+    ''' recurrence row. Returns Nothing when there is no recurrence row or when any step throws.
+    ''' </summary>
+    Public Shared Function CreateRecurringAppointment(ByVal AoRecord As DataRow,
+                                                     Optional ByVal saveNewOjbect As Boolean = True,
+                                                     Optional ByRef outRecPatter As Outlook.RecurrencePattern = Nothing) As Outlook.AppointmentItem
+
+        Try
+
+
+            Dim tbl As DataTable = clsArchiOfficeHelper.gf_GetEventRrecurrence(AoRecord.Item("event_Recurrence_id"))
+            Dim fldr As Outlook.MAPIFolder = clsAOGeneral.gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
+            Dim Apt As Outlook.AppointmentItem = fldr.Items.Add(Outlook.OlItemType.olAppointmentItem)
+
+            Dim recPatter As Outlook.RecurrencePattern = Apt.GetRecurrencePattern
+
+            Dim strallday As String
+            If tbl.Rows.Count > 0 Then
+                Dim dtstart, dtstop As DateTime
+
+
+                DateTime.TryParse(tbl.Rows(0)("start_datetime"), dtstart)
+                DateTime.TryParse(tbl.Rows(0)("stop_datetime"), dtstop)
+                ' A stop before the start takes its date from the last stored occurrence and keeps
+                ' its own time of day. The corrected dates are written back to the recurrence
+                ' master. Example: start 3/1 09:00, stop 1/1 10:00, last occurrence 6/30 gives a
+                ' stop of 6/30 10:00.
+                If dtstop < dtstart Then
+                    Dim ddate As DateTime = clsArchiOfficeHelper.gf_GetReccuringMaxDate(AoRecord.Item("event_Recurrence_id").ToString)
+                    Dim newdate As DateTime = ddate.Date
+                    Dim newtime As TimeSpan = dtstop.TimeOfDay
+                    dtstop = newdate.AddTicks(newtime.Ticks)
+                    clsArchiOfficeHelper.gf_UpdateReccruingMasterStartStopDate(Guid.Parse(AoRecord.Item("event_Recurrence_id").ToString), dtstart, dtstop)
+
+                End If
+
+
+
+                ' A stop dated 1/1/4501 is moved to 12/31/4400, keeping its time of day.
+                If dtstop.Date = Date.Parse("1/1/4501 8:29:00 AM").Date Then
+                    Dim dateAo As DateTime = dtstop
+
+                    Dim newdate As DateTime = Date.Parse("12/31/4400 11:59:00").Date
+                    Dim newtime As TimeSpan = dateAo.TimeOfDay
+                    dtstop = newdate.AddTicks(newtime.Ticks)
+
+                End If
+
+
+                Apt.Start = dtstart
+                Apt.End = dtstop
+
+
+
+                Dim ls_project_name As String = AoRecord("project_name").ToString
+                Dim ls_project_number As String = AoRecord("project_number").ToString
+
+                ' Subject format is "[number][name]:title", for example "[P-12][Main St]:Kickoff".
+                ' lf_SaveAppointment parses this same layout back.
+                Apt.Subject = If(Not String.IsNullOrEmpty(ls_project_number), "[" & ls_project_number & "][" & ls_project_name & "]:" & AoRecord.Item("name").ToString, AoRecord.Item("name").ToString)
+                Apt.Body = AoRecord.Item("description").ToString
+                ' all_day_event falls back to flag_all_day_event. Empty or "0" means not all-day;
+                ' any other value means all-day.
+                strallday = AoRecord("all_day_event").ToString
+                If String.IsNullOrEmpty(strallday) Then
+                    strallday = AoRecord("flag_all_day_event").ToString
+                End If
+                Apt.AllDayEvent = If(String.IsNullOrEmpty(strallday), 0, If(strallday = "0", 0, 1))
+
+
+                Dim days_of_week As String = tbl.Rows(0)("days_of_week").ToString
+
+                ' Takes the second character of the platform newline, which is the line feed on
+                ' Windows. Day codes are stored one per line, the same form lf_GetDaysOfWeek
+                ' produces.
+                Dim tValue As Char = Environment.NewLine.Substring(1)
+                ' A missing list is read as Sunday only.
+                If String.IsNullOrEmpty(days_of_week) Then
+                    days_of_week = "0"
+                End If
+
+
+                Dim cparam() As String = Split(days_of_week, tValue)
+                Dim i As Long = 0
+
+                ' Codes add their OlDaysOfWeek flags into one mask: 0 to 6 are Sunday to Saturday,
+                ' 7 adds 127 (all days), 8 adds 62 (Monday to Friday), 9 adds 65 (Saturday and
+                ' Sunday). Example: "1" and "3" give 2 + 8 = 10. Empty entries are skipped.
+                For k As Short = 0 To cparam.Length - 1 Step 1
+                    If String.IsNullOrEmpty(cparam.GetValue(k)) Then
+                        Continue For
+                    End If
+                    Select Case cparam.GetValue(k)
+
+                        Case 0
+                            i = i + OlDaysOfWeek.olSunday
+                        Case 1
+                            i = i + OlDaysOfWeek.olMonday
+                        Case 2
+                            i = i + OlDaysOfWeek.olTuesday
+                        Case 3
+                            i = i + OlDaysOfWeek.olWednesday
+                        Case 4
+                            i = i + OlDaysOfWeek.olThursday
+                        Case 5
+                            i = i + OlDaysOfWeek.olFriday
+                        Case 6
+                            i = i + OlDaysOfWeek.olSaturday
+                        Case 7
+                            i = i + 127
+                        Case 8
+                            i = i + 62
+                        Case 9
+                            i = i + 65
+                    End Select
+                Next
+
+                Select Case tbl.Rows(0)("pattern")
+                    Case "Daily"
+                        recPatter.RecurrenceType = OlRecurrenceType.olRecursDaily
+                        ' Pattern type 1 repeats every N days. Any other type becomes a weekly
+                        ' Monday-to-Friday pattern, every week.
+                        If tbl.Rows(0)("pattern_type") = 1 Then
+                            ' Intervals are clamped to 1..99. Example: 0 gives 1, 150 gives 99.
+                            If tbl.Rows(0)("frequency") > 0 AndAlso tbl.Rows(0)("frequency") < 100 Then
+                                recPatter.Interval = tbl.Rows(0)("frequency")
+                            ElseIf tbl.Rows(0)("frequency") < 1 Then
+                                recPatter.Interval = 1
+                            ElseIf tbl.Rows(0)("frequency") > 99 Then
+                                recPatter.Interval = 99
+                            End If
+
+                        Else
+                            recPatter.RecurrenceType = OlRecurrenceType.olRecursWeekly
+                            recPatter.DayOfWeekMask = OlDaysOfWeek.olMonday Or OlDaysOfWeek.olTuesday Or OlDaysOfWeek.olWednesday Or OlDaysOfWeek.olThursday Or OlDaysOfWeek.olFriday
+                            recPatter.Interval = 1
+
+                        End If
+                    Case "Weekly"
+                        recPatter.RecurrenceType = OlRecurrenceType.olRecursWeekly
+                        If tbl.Rows(0)("frequency") > 0 AndAlso tbl.Rows(0)("frequency") < 100 Then
+                            recPatter.Interval = tbl.Rows(0)("frequency")
+                        ElseIf tbl.Rows(0)("frequency") < 1 Then
+                            recPatter.Interval = 1
+                        ElseIf tbl.Rows(0)("frequency") > 99 Then
+                            recPatter.Interval = 99
+                        End If
+                        recPatter.DayOfWeekMask = i
+                    Case "Monthly"
+                        If tbl.Rows(0)("pattern_type") = 1 Then
+                            recPatter.RecurrenceType = OlRecurrenceType.olRecursMonthly
+                            If tbl.Rows(0)("frequency") > 0 AndAlso tbl.Rows(0)("frequency") < 100 Then
+                                recPatter.Interval = tbl.Rows(0)("frequency")
+                            ElseIf tbl.Rows(0)("frequency") < 1 Then
+                                recPatter.Interval = 1
+                            ElseIf tbl.Rows(0)("frequency") > 99 Then
+                                recPatter.Interval = 99
+                            End If
+
+                            ' Out-of-range days of the month leave Outlook's own value in place.
+                            If tbl.Rows(0)("DayOfMonth") <= 31 AndAlso tbl.Rows(0)("DayOfMonth") >= 1 Then
+                                Short.TryParse(tbl.Rows(0)("DayOfMonth"), recPatter.DayOfMonth)
+                            End If
+
+                        Else
+                            recPatter.RecurrenceType = OlRecurrenceType.olRecursMonthNth
+                            If tbl.Rows(0)("frequency") > 0 AndAlso tbl.Rows(0)("frequency") < 100 Then
+                                recPatter.Interval = tbl.Rows(0)("frequency")
+                            ElseIf tbl.Rows(0)("frequency") < 1 Then
+                                recPatter.Interval = 1
+                            ElseIf tbl.Rows(0)("frequency") > 99 Then
+                                recPatter.Interval = 99
+                            End If
+                            ' Instance (which week of the month) is clamped to 1..5.
+                            If tbl.Rows(0)("qualifier") > 0 AndAlso tbl.Rows(0)("qualifier") < 6 Then
+                                recPatter.Instance = tbl.Rows(0)("qualifier")
+                            ElseIf tbl.Rows(0)("qualifier") < 1 Then
+                                recPatter.Instance = 1
+                            ElseIf tbl.Rows(0)("qualifier") > 5 Then
+                                recPatter.Instance = 5
+                            End If
+                            recPatter.DayOfWeekMask = i
+                        End If
+                    Case "Yearly"
+                        If tbl.Rows(0)("pattern_type") = 1 Then
+                            recPatter.RecurrenceType = OlRecurrenceType.olRecursYearly
+                            If tbl.Rows(0)("DayOfMonth") <= 31 AndAlso tbl.Rows(0)("DayOfMonth") >= 1 Then
+                                Short.TryParse(tbl.Rows(0)("DayOfMonth"), recPatter.DayOfMonth)
+                            End If
+                            If tbl.Rows(0)("MonthOfYear") <= 12 AndAlso tbl.Rows(0)("MonthOfYear") >= 1 Then
+                                Short.TryParse(tbl.Rows(0)("MonthOfYear"), recPatter.MonthOfYear)
+                            End If
+                            recPatter.MonthOfYear = recPatter.MonthOfYear + 1
+                        Else
+                            recPatter.RecurrenceType = OlRecurrenceType.olRecursYearNth
+                            If tbl.Rows(0)("MonthOfYear") <= 12 AndAlso tbl.Rows(0)("MonthOfYear") >= 1 Then
+                                Short.TryParse(tbl.Rows(0)("MonthOfYear"), recPatter.MonthOfYear)
+                                recPatter.MonthOfYear = recPatter.MonthOfYear + 1
+                            End If
+
+                            If tbl.Rows(0)("qualifier") > 0 AndAlso tbl.Rows(0)("qualifier") < 6 Then
+                                recPatter.Instance = tbl.Rows(0)("qualifier")
+                            ElseIf tbl.Rows(0)("qualifier") < 1 Then
+                                recPatter.Instance = 1
+                            ElseIf tbl.Rows(0)("qualifier") > 5 Then
+                                recPatter.Instance = 5
+                            End If
+                            recPatter.DayOfWeekMask = i
+                        End If
+                End Select
+                ' StartTime and EndTime take the time of day; the pattern dates take the calendar
+                ' days. These are set before the range below, so an occurrence count or end-by
+                ' date there replaces this end date.
+                recPatter.StartTime = dtstart
+                recPatter.EndTime = dtstop
+                recPatter.PatternStartDate = dtstart
+                recPatter.PatternEndDate = dtstop
+
+                ' Range type 1 has no end in the stored rule. When saving, it becomes a fixed
+                ' count equal to the stored occurrences (at least 1). A pattern built only for
+                ' comparison keeps no end date.
+                If tbl.Rows(0)("range_type") = 1 Then  'aoRange type = 1
+                    If saveNewOjbect Then
+                        Dim MaxCount As Integer = clsArchiOfficeHelper.gf_GetReccuringCount(AoRecord.Item("event_Recurrence_id").ToString)
+                        If MaxCount < 1 Then
+                            MaxCount = 1
+                        End If
+                        recPatter.NoEndDate = False
+                        recPatter.Occurrences = MaxCount
+                    Else
+                        recPatter.NoEndDate = True
+                    End If
+                ElseIf tbl.Rows(0)("range_type") = 2 Then
+                    recPatter.NoEndDate = False
+                    recPatter.Occurrences = tbl.Rows(0)("number_of_occurrences")
+                ElseIf tbl.Rows(0)("range_type") = 3 Then
+                    recPatter.NoEndDate = False
+                    DateTime.TryParse(tbl.Rows(0)("occurrence_end_by"), recPatter.PatternEndDate)
+                End If
+
+
+                ' The pattern is handed back only when the caller passes a non-Nothing pattern in;
+                ' passing Nothing returns nothing here.
+                If outRecPatter IsNot Nothing Then
+                    outRecPatter = recPatter
+
+                End If
+
+                ' With saveNewOjbect False, the item is returned unsaved and without attendees.
+                If saveNewOjbect Then
+                    Dim OutlookAttendeelist As String
+                    Dim attndeetbl = clsArchiOfficeHelper.gf_GetEventAttendees(AoRecord.Item("event_id"))
+                    Dim emailarry = From use In attndeetbl.AsEnumerable()
+                                    Select use.Field(Of String)("description")
+
+                    ' DefaultIfEmpty yields one Nothing when there are no attendees. Join treats
+                    ' it as empty, so the list is "".
+                    OutlookAttendeelist = String.Join(";", emailarry.DefaultIfEmpty.ToArray)
+
+                    Apt.OptionalAttendees = lf_GetMergeVale(OutlookAttendeelist, Apt.OptionalAttendees, Enm_RecordPeriority.ArchiOffice)
+                    Apt.Save()
+                End If
+                Return Apt
+            Else
+                Return Nothing
+            End If
+        Catch ex As System.Exception
+        End Try
+
+
+    End Function
+
+    ''' <summary>
+    ''' Patterns match only when all twelve compared properties are equal; the first difference
+    ''' returns False.
+    ''' </summary>
+    Public Shared Function lf_CompareReccuringPattern(ByVal Aoobject As Outlook.RecurrencePattern, ByVal outlookobject As Outlook.RecurrencePattern) As Boolean
+
+        If Aoobject.DayOfMonth <> outlookobject.DayOfMonth Then
+            Return False
+        ElseIf Aoobject.DayOfWeekMask <> outlookobject.DayOfWeekMask Then
+            Return False
+        ElseIf Aoobject.EndTime <> outlookobject.EndTime Then
+            Return False
+        ElseIf Aoobject.Instance <> outlookobject.Instance Then
+            Return False
+        ElseIf Aoobject.Interval <> outlookobject.Interval Then
+            Return False
+        ElseIf Aoobject.MonthOfYear <> outlookobject.MonthOfYear Then
+            Return False
+        ElseIf Aoobject.NoEndDate <> outlookobject.NoEndDate Then
+            Return False
+        ElseIf Aoobject.Occurrences <> outlookobject.Occurrences Then
+            Return False
+        ElseIf Aoobject.PatternEndDate <> outlookobject.PatternEndDate Then
+            Return False
+        ElseIf Aoobject.PatternStartDate <> outlookobject.PatternStartDate Then
+            Return False
+        ElseIf Aoobject.RecurrenceType <> outlookobject.RecurrenceType Then
+            Return False
+        ElseIf Aoobject.StartTime <> outlookobject.StartTime Then
+            Return False
+        End If
+
+        Return True
+
+    End Function
+
+    Private Shared Function lf_DeleteReccruingApt(ByVal rec_id As String, Optional ByVal isMasteList As Boolean = False)
+        If String.IsNullOrEmpty(rec_id) Then : Return False : End If
+
+        Dim li_Apts As New List(Of Outlook.AppointmentItem)
+        If isMasteList Then
+            li_Apts = clsOutlookHelper.gf_GetRecLastAptlistByMAsreID("MASTEROUTLOOKID", rec_id)
+        Else
+            li_Apts = clsOutlookHelper.gf_GetIndvidaulRecurringAppointmentList(rec_id)
+        End If
+        Dim appcount As Integer = li_Apts.Count
+        For Each li_apt In li_Apts
+            li_apt.Delete()
+        Next
+
+    End Function
+
+    ''' <summary>
+    ''' A pattern with an end date gets the full date range. One with no end gets a window around
+    ''' now that depends on the type. Example: yearly gives now minus 15 years to now plus 25 years.
+    ''' </summary>
+    Private Shared Sub lf_GetRecStartEndDate(ByVal _app As Outlook.AppointmentItem, ByRef startdate As Date, ByRef enddate As Date)
+
+        If Not _app.GetRecurrencePattern.NoEndDate Then
+            startdate = Date.MinValue
+            enddate = Date.MaxValue
+        ElseIf _app.GetRecurrencePattern.NoEndDate Then
+            enddate = Date.Now.AddYears(2)
+            Select Case _app.GetRecurrencePattern.RecurrenceType
+                Case Outlook.OlRecurrenceType.olRecursDaily
+                    startdate = Date.Now.AddYears(-1)
+                    enddate = Date.Now.AddYears(1)
+                Case Outlook.OlRecurrenceType.olRecursMonthly
+                    startdate = Date.Now.AddYears(-10)
+                    enddate = Date.Now.AddYears(10)
+                Case Outlook.OlRecurrenceType.olRecursMonthNth
+                    startdate = Date.Now.AddYears(-10)
+                    enddate = Date.Now.AddYears(20)
+                Case Outlook.OlRecurrenceType.olRecursWeekly
+                    startdate = Date.Now.AddYears(-5)
+                    enddate = Date.Now.AddYears(10)
+                Case Outlook.OlRecurrenceType.olRecursYearly
+                    startdate = Date.Now.AddYears(-15)
+                    enddate = Date.Now.AddYears(25)
+                Case Outlook.OlRecurrenceType.olRecursYearNth
+                    startdate = Date.Now.AddYears(-15)
+                    enddate = Date.Now.AddYears(50)
+
+            End Select
+
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Keeps items matching the master's interval, count, pattern end and times that start on or
+    ''' after its pattern start. Returns Nothing for a non-recurring master.
+    ''' </summary>
+    Private Shared Function gf_GetFilterReccuringAppointments(ByVal lo_masterTask As Outlook.AppointmentItem, ByVal ListOfApp As List(Of Outlook.AppointmentItem)) As List(Of Outlook.AppointmentItem)
+        If lo_masterTask.IsRecurring Then
+            Dim masterTaskPtt As Outlook.RecurrencePattern = lo_masterTask.GetRecurrencePattern
+            Dim startdateFilter As Date = masterTaskPtt.PatternStartDate
+
+            Dim enddateFilter As Date = Date.Now.AddMonths(1)
+            If Not masterTaskPtt.NoEndDate Then
+                enddateFilter = masterTaskPtt.PatternEndDate
+            End If
+            Dim filterList As List(Of Outlook.AppointmentItem) = ListOfApp.Where(Function(lst) lst.IsRecurring AndAlso lst.GetRecurrencePattern.Interval = masterTaskPtt.Interval AndAlso lst.GetRecurrencePattern.Occurrences = masterTaskPtt.Occurrences _
+                                                                                           AndAlso lst.Start >= startdateFilter _
+                                                                                           AndAlso lst.GetRecurrencePattern.PatternEndDate = masterTaskPtt.PatternEndDate _
+                                                                                           AndAlso lst.GetRecurrencePattern.StartTime = masterTaskPtt.StartTime _
+                                                                                           AndAlso lst.GetRecurrencePattern.EndTime = masterTaskPtt.EndTime).Select(Function(lst) lst).ToList
+            Return filterList
+
+
+        End If
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Turns an Outlook day mask into the newline-separated day codes (Sunday 0 to Saturday 6) that
+    ''' CreateRecurringAppointment reads. Example: 10 (Monday 2 + Wednesday 8) builds "3,1,",
+    ''' reversed to ",1,3", giving "1" newline "3". 62 gives the codes 1 to 5.
+    ''' </summary>
+    Private Shared Function lf_GetDaysOfWeek(ByVal value As Integer) As String
+
+        Dim daysOfWeek As String = String.Empty
+        Dim ivalue As Short = value
+        While ivalue > 0
+            If ivalue <= 2 ^ 0 Then
+
+                ivalue = ivalue - 2 ^ 0
+
+                daysOfWeek = daysOfWeek & "0,"
+            ElseIf ivalue <= 2 ^ 1 Then
+                If ivalue = 2 ^ 1 Then
+                    ivalue = ivalue - 2 ^ 1
+                    daysOfWeek = daysOfWeek & "1,"
+                Else
+                    ivalue = ivalue - 2 ^ 0
+
+                End If
+            ElseIf ivalue <= 2 ^ 2 Then
+                If ivalue = 2 ^ 2 Then
+                    ivalue = ivalue - 2 ^ 2
+                    daysOfWeek = daysOfWeek & "2,"
+                Else
+                    ivalue = ivalue - 2 ^ 1
+                    daysOfWeek = daysOfWeek & "1,"
+                End If
+            ElseIf ivalue <= 2 ^ 3 Then
+                If ivalue = 2 ^ 3 Then
+                    ivalue = ivalue - 2 ^ 3
+                    daysOfWeek = daysOfWeek & "3,"
+                Else
+                    ivalue = ivalue - 2 ^ 2
+                    daysOfWeek = daysOfWeek & "2,"
+                End If
+            ElseIf ivalue <= 2 ^ 4 Then
+                If ivalue = 2 ^ 4 Then
+                    ivalue = ivalue - 2 ^ 4
+                    daysOfWeek = daysOfWeek & "4,"
+                Else
+                    ivalue = ivalue - 2 ^ 3
+                    daysOfWeek = daysOfWeek & "3,"
+                End If
+            ElseIf ivalue <= 2 ^ 5 Then
+                If ivalue = 2 ^ 5 Then
+                    ivalue = ivalue - 2 ^ 5
+                    daysOfWeek = daysOfWeek & "5,"
+                Else
+                    ivalue = ivalue - 2 ^ 4
+                    daysOfWeek = daysOfWeek & "4,"
+                End If
+            ElseIf ivalue <= 2 ^ 6 Then
+                If ivalue = 2 ^ 6 Then
+                    ivalue = ivalue - 2 ^ 6
+                    daysOfWeek = daysOfWeek & "6,"
+                Else
+                    ivalue = ivalue - 2 ^ 5
+                    daysOfWeek = daysOfWeek & "5,"
+                End If
+            ElseIf ivalue <= 2 ^ 7 Then
+                If ivalue = 2 ^ 7 Then
+                    ivalue = ivalue - (2 ^ 7 - 1)
+                    daysOfWeek = daysOfWeek & "6,"
+                Else
+                    ivalue = ivalue - 2 ^ 6
+                    daysOfWeek = daysOfWeek & "6,"
+                End If
+
+            End If
+
+        End While
+        ' Reversing the characters puts the codes in ascending order. This works only because
+        ' every code is a single digit.
+        Dim charArray As Char() = daysOfWeek.ToCharArray()
+        System.Array.Reverse(charArray)
+        daysOfWeek = New String(charArray)
+
+        Dim tValue As Char = Environment.NewLine.Substring(1)
+        daysOfWeek = daysOfWeek.Replace(",", tValue)
+        ' Drops the leading separator left by the reversal. An empty mask returns an empty string.
+        If daysOfWeek.Length > 1 Then
+            daysOfWeek = daysOfWeek.Substring(1)
+        End If
+
+        Return daysOfWeek
+
+    End Function
+
+    ''' <summary>
+    ''' Only single-day masks map to a code. A combined mask matches no case and returns 0, the
+    ''' Sunday code.
+    ''' </summary>
+    Private Shared Function lf_GetAoDayValue(ByVal daysofweek As OlDaysOfWeek) As Short
+        Select Case daysofweek
+
+            Case OlDaysOfWeek.olSunday
+                Return 0
+            Case OlDaysOfWeek.olMonday
+                Return 1
+            Case OlDaysOfWeek.olTuesday
+                Return 2
+            Case OlDaysOfWeek.olWednesday
+                Return 3
+            Case OlDaysOfWeek.olThursday
+                Return 4
+            Case OlDaysOfWeek.olFriday
+                Return 5
+            Case OlDaysOfWeek.olSaturday
+                Return 6
+        End Select
+    End Function
+    ''' <summary>
+    ''' PatternType ends as 2 exactly when the day mask is non-zero, whatever the interval.
+    ''' </summary>
+    Private Shared Sub lf_SetReccurringPattern(ByRef PatternType As Integer, ByRef pattern As String, ByRef daysofweek As String, ByRef qualifier As Integer, ByVal _app As Outlook.RecurrencePattern)
+        If _app.DayOfWeekMask = 0 And _app.Interval = 1 Then
+            PatternType = 1
+        ElseIf _app.DayOfWeekMask <> 0 And _app.Interval = 1 Then
+            PatternType = 2
+        ElseIf _app.DayOfWeekMask <> 0 And _app.Interval <> 1 Then
+            PatternType = 2
+        Else
+            PatternType = 1
+        End If
+
+        Select Case _app.RecurrenceType
+
+            Case OlRecurrenceType.olRecursDaily
+                pattern = "Daily"
+                If PatternType = 2 Then
+                    daysofweek = 6
+                End If
+            Case OlRecurrenceType.olRecursWeekly
+                pattern = "Weekly"
+                If _app.DayOfWeekMask = 62 AndAlso _app.Interval = 0 Then
+                    daysofweek = 6
+                    pattern = "Daily"
+                ElseIf PatternType = 2 Then
+                    daysofweek = lf_GetDaysOfWeek(_app.DayOfWeekMask)
+
+                End If
+
+            Case OlRecurrenceType.olRecursMonthly, OlRecurrenceType.olRecursMonthNth
+                pattern = "Monthly"
+                If PatternType = 2 Then
+                    ' Multi-day masks come back as 0 here; see lf_GetAoDayValue.
+                    daysofweek = lf_GetAoDayValue(_app.DayOfWeekMask)
+                    qualifier = _app.Instance
+                End If
+            Case OlRecurrenceType.olRecursYearly, OlRecurrenceType.olRecursYearNth
+                pattern = "Yearly"
+                If PatternType = 2 Then
+                    daysofweek = lf_GetAoDayValue(_app.DayOfWeekMask)
+                    qualifier = _app.Instance
+                End If
+        End Select
+    End Sub
+    ''' <summary>
+    ''' On Error Resume Next means any failing step is skipped and the remaining database writes and
+    ''' the Save still run.
+    ''' </summary>
+    Private Shared Sub lf_SaveAppointment(ByRef _app As Outlook.AppointmentItem, ByVal defaultreceipt As String, ByRef loginuserid As Guid, ByVal recid As Guid, Optional ByVal isReccuring As Boolean = False, Optional ByRef outlookidls As String = "")
+        On Error Resume Next
+
+        Dim recpcount = (From r As Recipient In _app.Recipients
+                         Select r.Address).Distinct.ToList
+        Dim usersids As New List(Of String)
+        Dim toname As String
+        Dim projname, cprname As String
+        Dim conid As Guid
+        Dim eventid As Long
+        For Each r In recpcount
+            ' Doubles single quotes so each address can sit inside a SQL string literal. Distinct
+            ' above keeps repeated addresses from being listed twice.
+            usersids.Add("'" & If(r, "").Replace("'", "''") & "'")
+        Next
+
+
+        Dim dt As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " & String.Join(",", usersids.ToArray) & " )", "")
+
+        Dim i As Short = 0
+        Dim ls_asubject As String = _app.Subject
+
+        ' Splits a subject in the "[number][name]:title" layout. Example: "[P-12][Main
+        ' St]:Kickoff" gives cprname "P-12", projname "Main St" and subject "Kickoff".
+        If ls_asubject.Contains(":") AndAlso ls_asubject.Length > 0 Then
+            cprname = ls_asubject.Substring(1, ls_asubject.IndexOf("]", 1) - 1)
+            projname = ls_asubject.Substring(ls_asubject.IndexOf("]") + 2)
+            If projname.Length > 0 Then
+                projname = projname.Substring(0, projname.IndexOf("]"))
+            End If
+            ls_asubject = ls_asubject.Substring(ls_asubject.IndexOf(":") + 1)
+
+        End If
+        ' The event id is taken before attendees are written, so the attendee rows and the event
+        ' share it.
+        eventid = clsArchiOfficeHelper.gf_GetNewTableID("event", "event_id")
+        For Each dtr As DataRow In dt.Rows
+            i = i + 1
+
+            Guid.TryParse(dtr("contact_id").ToString, conid)
+            toname = dtr(1)
+            clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, eventid, GlobalUserID.ToString, conid.ToString, toname, False)
+
+        Next
+
+        ' The current user is always added as an attendee under defaultreceipt, in addition to
+        ' matched contacts.
+        clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, eventid, GlobalUserID.ToString, GlobalUserContactID.ToString, defaultreceipt, True)
+
+        ' toname stays as the single matched contact's name for exactly one match. Otherwise it is
+        ' "<None>" or "<Multiple>".
+        If i = 0 Then
+            toname = "<None>"
+        ElseIf i > 1 Then
+            toname = "<Multiple>"
+
+
+        End If
+
+        clsArchiOfficeHelper.gf_CreateNewEvent(cprname, projname, eventid, ls_asubject, _app.Body, gf_GetEventTypeID(gEventType.Appointment), _app.Start, _app.Start, _app.End, _app.Start, GlobalUserID, toname, False, _app.AllDayEvent, False, False, isReccuring, recid.ToString, _app.Duration)
+        clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid,
+                                           GlobalUserID, eventid, 1)
+
+        ' Recurring items get an id from the global id and event id. They are also tagged with the
+        ' recurrence id under MASTEROUTLOOKID, the property name lf_DeleteReccruingApt passes when
+        ' isMasteList is set.
+        If isReccuring Then
+            ls_OutlookID = gs_GlobalID & "_" & eventid.ToString
+            lf_SetObjectProperties(_app, "MASTEROUTLOOKID", recid.ToString)
+            outlookidls = ls_OutlookID
+        Else
+            ls_OutlookID = lf_GetOutlookID(_app, eventid.ToString, True)
+        End If
+        ' These properties are set before Save so they are stored with the item.
+        lf_SetObjectProperties(_app, "OUTLOOKID", ls_OutlookID)
+        lf_SetObjectProperties(_app, "Type", "OLD")
+        lf_SetObjectProperties(_app, "ArchiOS", "SAVE")
+
+        _app.Save()
+
+
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, eventid, GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+
+    End Sub
+
+    ''' <summary>
+    ''' Matches the exact lower-case GUID text. Unknown, empty or differently formatted ids fall
+    ''' back to Appointment.
+    ''' </summary>
+    Public Shared Function lf_GetEventType(ByVal li_eventTypeid As String) As gEventType
+        Dim eventtype As gEventType
+        Select Case li_eventTypeid
+
+            Case "00000003-0000-0000-0000-000000000000"
+                eventtype = gEventType.Appointment
+
+            Case "00000002-0000-0000-0000-000000000000"
+                eventtype = gEventType.Todo
+            Case "00000001-0000-0000-0000-000000000000"
+                eventtype = gEventType.Milestone
+            Case "00000004-0000-0000-0000-000000000000"
+                eventtype = gEventType.Submittal
+            Case "00000005-0000-0000-0000-000000000000"
+                eventtype = gEventType.RFI
+            Case Else
+
+                eventtype = gEventType.Appointment
+
+        End Select
+        Return eventtype
+    End Function
+
+End Class
