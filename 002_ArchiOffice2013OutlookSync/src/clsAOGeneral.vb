@@ -388,11 +388,10 @@ Public Class clsAOGeneral
 
     Public Shared Function gf_OutLookApplication() As Microsoft.Office.Interop.Outlook.Application
         Try
-            ' The COM instance is created once and cached for the life of the process. Failure
+            ' The instance is created once and cached for the life of the process. Failure
             ' exits the process.
             If ls_OutlookApp Is Nothing Then
-                Dim lGUID As New Guid("0006F03A-0000-0000-C000-000000000046")
-                ls_OutlookApp = Activator.CreateInstance(Type.GetTypeFromCLSID(lGUID))
+                ls_OutlookApp = CreateObject("Outlook.Application")
 
             End If
 
