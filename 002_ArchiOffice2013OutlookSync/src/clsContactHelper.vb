@@ -30,6 +30,113 @@ Public Class clsContactHelper : Inherits clsAOGeneral
     End Sub
 #End Region
 
+#Region "Sync and add contacts"
+    ''' <summary>
+    ''' Merges the user's synced contacts that changed since the last contact sync, are not yet in
+    ''' Outlook, or whose Outlook item changed, into their Outlook items; the newer side wins. Two-way,
+    ''' Outlook contacts the database does not know become new contacts. Items of contacts deleted in
+    ''' the database are removed. One failing contact does not stop the others.
+    ''' </summary>
+    Public Shared Sub gf_SyncContacts(ByVal TwoWaySync As Boolean)
+        gb_syncprocess = True
+        Try
+            Dim ld_lastsync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olContactItem)
+            Dim lo_OutlookContacts As List(Of Object) = (From itm In gf_GetArchiFolder(Outlook.OlItemType.olContactItem).Items Select itm).ToList()
+            Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_contact", GlobalUserID)
+
+            ' Contacts already in Outlook, and those whose Outlook item changed since the last sync.
+            Dim ls_inOutlook As String = String.Join(",", (From r As DataRow In ldt_synced.Rows Where Not String.IsNullOrEmpty(r("sync_id_outlook").ToString()) Select "'" & r("contact_id").ToString() & "'").ToArray())
+            Dim ls_changed As String = String.Join(",", (From itm In lo_OutlookContacts Where itm.UserProperties("ArchiID") IsNot Nothing AndAlso itm.LastModificationTime > ld_lastsync Select "'" & itm.UserProperties("ArchiID").Value.ToString() & "'").ToArray())
+
+            Dim ldt_contacts As DataTable = clsArchiOfficeHelper.gf_GetContacts(GlobalUserID, ld_lastsync, ls_inOutlook, ls_changed)
+            Dim li_record As Integer = 0
+            For Each ldr_contact As DataRow In ldt_contacts.Rows
+                li_record += 1
+                AOOutlookSyncInPrograss("Syncing contact " & ldr_contact("clc_contact_name_display").ToString(), ldt_contacts.Rows.Count, li_record)
+                Try
+                    Dim lo_AOContact As New Contact
+                    gf_FillObjectProperties(lo_AOContact, ldr_contact)
+                    Dim ls_oid As String = clsArchiOfficeHelper.gf_GetOutlookEntryID(lo_AOContact.contact_id, "user_sync_contact")
+                    Dim lo_item As Outlook.ContactItem = lf_GetMergeContact(lo_AOContact, ls_oid, lo_OutlookContacts, True)
+                    If lo_item IsNot Nothing Then lf_SaveSyncedContact(lo_item, lo_AOContact)
+                Catch ex As Exception
+                    OnAOOutlookErrorEvnt("gf_SyncContacts", New AOOutlookErrArgs("Contact:" & ldr_contact("contact_id").ToString() & Environment.NewLine & ex.ToString()))
+                End Try
+            Next
+
+            If TwoWaySync Then
+                Dim ls_known As String = String.Join(",", (From r As DataRow In clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_contact", GlobalUserID).Rows Select id = r("contact_id").ToString()).ToArray())
+                Dim ll_new As List(Of Outlook.ContactItem) = lf_GetNewOutlookContactList((From itm In lo_OutlookContacts Select CType(itm, Outlook.ContactItem)).ToList(), ls_known)
+                Dim ldt_addressTabs As DataTable = clsArchiOfficeHelper.gf_GetContactPrefrenceValues("ADDRESSTYPE")
+                li_record = 0
+                For Each lo_item As Outlook.ContactItem In ll_new
+                    li_record += 1
+                    AOOutlookSyncInPrograss("Importing contact " & lo_item.LastFirstSpaceOnly, ll_new.Count, li_record)
+                    Try
+                        Dim lo_AOContact As Contact = lf_InitilizeAOContact(lo_item, New Contact With {.MyState = BoState.BoNew}, ldt_addressTabs)
+                        lf_SaveSyncedContact(lo_item, lo_AOContact)
+                    Catch ex As Exception
+                        OnAOOutlookErrorEvnt("gf_SyncContacts", New AOOutlookErrArgs("Outlook contact:" & lo_item.LastFirstSpaceOnly & Environment.NewLine & ex.ToString()))
+                    End Try
+                Next
+            End If
+
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
+            gf_SetLastSyncDate(Outlook.OlItemType.olContactItem, DateTime.Now.AddMinutes(-5))
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString()))
+        Finally
+            gb_syncprocess = False
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Copies the database contact to Outlook and opens it: a contact synced before is merged into its
+    ''' item, any other gets a new one. The shown item's Close and Write events go to lf_ItemClose and
+    ''' lf_ItemSaved.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookContact(ByVal contact_id As Guid, ByVal operation As Enm_Operation)
+        Try
+            Dim ldt_contact As DataTable = clsArchiOfficeHelper.gf_getContactByID(contact_id)
+            If ldt_contact.Rows.Count = 0 Then Return
+            go_AOContact = New Contact
+            gf_FillObjectProperties(go_AOContact, ldt_contact.Rows(0))
+            Dim ls_oid As String = clsArchiOfficeHelper.gf_GetOutlookEntryID(contact_id, "user_sync_contact")
+            gi_ItemType = If(String.IsNullOrEmpty(ls_oid), enm_RecordType.NewRecord, enm_RecordType.EditedRecord)
+            go_ContactItem = lf_GetMergeContact(go_AOContact, ls_oid, New List(Of Object), True)
+            If go_ContactItem Is Nothing Then Return
+            lf_SaveSyncedContact(go_ContactItem, go_AOContact)
+
+            go_ItemType = Outlook.OlItemType.olContactItem
+            go_DonotSaveItem = False
+            AddHandler CType(go_ContactItem, Outlook.ItemEvents_10_Event).Close, AddressOf lf_ItemClose
+            AddHandler CType(go_ContactItem, Outlook.ItemEvents_10_Event).Write, AddressOf lf_ItemSaved
+            go_ContactItem.Display(True)
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt("gf_CreateOutlookContact", New AOOutlookErrArgs(ex.ToString()))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Saves the merged item with its user properties, then the database contact with its addresses
+    ''' and communications (new or changed), stamped with the item's modification time so that neither
+    ''' side is newer on the next sync, and writes the user's sync row.
+    ''' </summary>
+    Private Shared Sub lf_SaveSyncedContact(ByVal lo_item As Outlook.ContactItem, ByVal lo_AOContact As Contact)
+        ls_OutlookID = lf_GetOutlookID(lo_item, lo_AOContact.contact_id.ToString())
+        lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_OutlookID)
+        lf_SetObjectProperties(lo_item, "ArchiID", lo_AOContact.contact_id.ToString())
+        lf_SetObjectProperties(lo_item, "Type", "OLD")
+        lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
+        lo_item.Save()
+
+        If lo_AOContact.MyState <> BoState.BoNew Then lo_AOContact.MyState = BoState.Dirty
+        lo_AOContact.modify_date = lo_item.LastModificationTime
+        lo_AOContact.save()
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, lo_AOContact.contact_id, GlobalOlClientID, ls_OutlookID, "user_sync_contact")
+    End Sub
+#End Region
+
 #Region "Helper Methods"
 #Region "Gets"
 #Region "Get Outlook Items to import"
@@ -263,9 +370,10 @@ Public Class clsContactHelper : Inherits clsAOGeneral
 
             End Try
 
-            ' The street is rebuilt as line one, a new line and line two, so an empty line two
-            ' still leaves a trailing new line. This reads _addr before it is overwritten below.
-            Dim ls_Address = String.Concat(_addr.address1, System.Environment.NewLine.ToString, _addr.address2)
+            ' The street is rebuilt as line one, a carriage return and line feed, and line two, so an
+            ' empty line two still leaves a trailing new line, and the split above finds the line break
+            ' on every platform. This reads _addr before it is overwritten below.
+            Dim ls_Address = String.Concat(_addr.address1, vbCrLf, _addr.address2)
 
             .BusinessAddressStreet = lf_GetMergeVale(ls_Address, .BusinessAddressStreet, lo_RecordPriority)
             .BusinessAddressCity = lf_GetMergeVale(_addr.city, .BusinessAddressCity, lo_RecordPriority)

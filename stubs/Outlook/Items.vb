@@ -17,8 +17,16 @@ Public MustInherit Class OutlookItem
     Public Property Subject As String = ""
     Public Property Body As String = ""
     Public Property MessageClass As String = ""
-    Public Property CreationTime As Date = TruncatedNow()
-    Public Property LastModificationTime As Date = TruncatedNow()
+    Public ReadOnly Property CreationTime As Date = TruncatedNow()
+    Private _lastModificationTime As Date = TruncatedNow()
+    Public Property LastModificationTime As Date
+        Get
+            Return _lastModificationTime
+        End Get
+        Private Set(ByVal value As Date)
+            _lastModificationTime = value
+        End Set
+    End Property
     Public Property Parent As MAPIFolder
     Public ReadOnly Property UserProperties As New UserProperties()
     Public ReadOnly Property Recipients As New Recipients()

@@ -63,7 +63,31 @@ Public MustInherit Class Fixture
         Return clsAOGeneral.gf_OutLookApplication().Session
     End Function
 
+    ''' <summary>The titles of the windows the test closed.</summary>
+    Protected ReadOnly Closed As New List(Of String)
+    Private _closer As Windows.Forms.Timer
+
+    ''' <summary>
+    ''' Closes every window the code opens, as a user would, once it is shown; onShown runs first, on
+    ''' the first window, as what the user does in it.
+    ''' </summary>
+    Protected Sub CloseWindowsWhenShown(Optional ByVal onShown As Action = Nothing)
+        _closer = New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler _closer.Tick, Sub()
+                                     Dim open As List(Of Windows.Forms.Form) = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().ToList()
+                                     If open.Count = 0 Then Return
+                                     If onShown IsNot Nothing Then onShown()
+                                     onShown = Nothing
+                                     For Each window As Windows.Forms.Form In open
+                                         Closed.Add(window.Text)
+                                         window.Close()
+                                     Next
+                                 End Sub
+        _closer.Start()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _closer IsNot Nothing Then _closer.Stop()
         Directory.Delete(WorkFolder, True)
     End Sub
 End Class
