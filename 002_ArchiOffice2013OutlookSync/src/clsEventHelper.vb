@@ -37,6 +37,237 @@ Public Class clsEventHelper
         End Try
 
     End Sub
+    ''' <summary>
+    ''' Merges the user's synced events that changed since the last event sync, are not yet in Outlook,
+    ''' or whose Outlook item changed, into their Outlook appointments or tasks; the newer side wins.
+    ''' Two-way, Outlook appointments and tasks the database does not know become events. Items of
+    ''' events deleted in the database are removed. One failing event does not stop the others.
+    ''' </summary>
+    Public Shared Sub gf_SyncEvents(ByVal TwoWaySync As Boolean)
+        gb_syncprocess = True
+        Try
+            Dim ld_lastsync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olAppointmentItem)
+            Dim lo_items As List(Of Object) = (From itm In gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem).Items Select itm).Concat(From itm In gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items Select itm).ToList()
+            Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID)
+            Dim ll_syncedIDs As List(Of String) = (From r As DataRow In ldt_synced.Rows Select id = r("sync_id_outlook").ToString()).ToList()
+
+            ' Events already in Outlook, and those whose Outlook item changed since the last sync.
+            Dim ls_inOutlook As String = String.Join(",", (From r As DataRow In ldt_synced.Rows Where Not String.IsNullOrEmpty(r("sync_id_outlook").ToString()) Select id = r("event_id").ToString()).ToArray())
+            Dim ls_changed As String = String.Join(",", (From itm In lo_items From r As DataRow In ldt_synced.Rows
+                                                         Where itm.LastModificationTime > ld_lastsync AndAlso lf_GetOutlookID(itm, "", False) = r("sync_id_outlook").ToString()
+                                                         Select id = r("event_id").ToString()).ToArray())
+
+            Dim ldt_events As DataTable = clsArchiOfficeHelper.gf_GetEvents(ld_lastsync, GlobalUserID, ls_inOutlook, ls_changed)
+            Dim ll_series As New List(Of String)
+            Dim li_record As Integer = 0
+            For Each ldr_event As DataRow In ldt_events.Rows
+                li_record += 1
+                AOOutlookSyncInPrograss("Syncing event " & ldr_event("name").ToString(), ldt_events.Rows.Count, li_record)
+                Try
+                    ' The occurrences of one recurrence share a single recurring appointment.
+                    Dim ls_recid As String = ldr_event("event_recurrence_id").ToString()
+                    If Not String.IsNullOrEmpty(ls_recid) AndAlso ll_series.Contains(ls_recid) Then Continue For
+                    ll_series.Add(ls_recid)
+                    lf_SaveEventItem(ldr_event)
+                Catch ex As System.Exception
+                    OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs("Event:" & ldr_event("event_id").ToString() & Environment.NewLine & ex.ToString()))
+                End Try
+            Next
+
+            If TwoWaySync Then
+                GlobalUserContactID = clsArchiOfficeHelper.gf_GetContactIDByUserID(GlobalUserID)
+                Dim ls_receipt As String = clsArchiOfficeHelper.gf_GetUserNameByID(GlobalUserID)
+                Dim ll_new As List(Of Object) = (From itm In lo_items Where Not ll_syncedIDs.Contains(lf_GetOutlookID(itm, "", False)) Select itm).ToList()
+                li_record = 0
+                For Each lo_item As Object In ll_new
+                    li_record += 1
+                    AOOutlookSyncInPrograss("Importing event " & lo_item.Subject, ll_new.Count, li_record)
+                    Try
+                        If TypeOf lo_item Is Outlook.TaskItem Then
+                            lf_SaveTask(lo_item, ls_receipt)
+                        ElseIf lo_item.IsRecurring Then
+                            Dim lo_recid As Guid = Guid.NewGuid()
+                            lf_SaveRecurrence(lo_item, lo_recid, True)
+                            lf_SaveAppointment(lo_item, ls_receipt, GlobalUserID, lo_recid, True)
+                        Else
+                            lf_SaveAppointment(lo_item, ls_receipt, GlobalUserID, Guid.Empty)
+                        End If
+                    Catch ex As System.Exception
+                        OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs("Outlook item:" & lo_item.Subject & Environment.NewLine & ex.ToString()))
+                    End Try
+                Next
+            End If
+
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olAppointmentItem)
+            gf_SetLastSyncDate(Outlook.OlItemType.olAppointmentItem, DateTime.Now.AddMinutes(-5))
+        Catch ex As System.Exception
+            OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString()))
+        Finally
+            gb_syncprocess = False
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Copies the event to Outlook and opens it: a to-do as a task, any other type as an appointment,
+    ''' merged into its item when it was synced before. The shown item's Close and Write events go to
+    ''' lf_ItemClose and lf_ItemSaved.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookEvent(ByVal event_id As Integer, ByVal operation As Enm_Operation)
+        Try
+            Dim ldt_event As DataTable = clsArchiOfficeHelper.gf_GetEventDetailByID(event_id)
+            If ldt_event.Rows.Count = 0 Then Return
+            gi_ItemType = If(String.IsNullOrEmpty(clsArchiOfficeHelper.gf_GetOutlookEntryID(event_id, "user_sync_event")), enm_RecordType.NewRecord, enm_RecordType.EditedRecord)
+            Dim lo_item As Object = lf_SaveEventItem(ldt_event.Rows(0))
+            If lo_item Is Nothing Then Return
+
+            gi_ItemID = event_id
+            go_DonotSaveItem = False
+            If TypeOf lo_item Is Outlook.TaskItem Then
+                go_ItemType = Outlook.OlItemType.olTaskItem
+                go_Task = lo_item
+            Else
+                go_ItemType = Outlook.OlItemType.olAppointmentItem
+                go_Appointment = lo_item
+            End If
+            AddHandler CType(lo_item, Outlook.ItemEvents_10_Event).Close, AddressOf lf_ItemClose
+            AddHandler CType(lo_item, Outlook.ItemEvents_10_Event).Write, AddressOf lf_ItemSaved
+            lo_item.Display(True)
+        Catch ex As System.Exception
+            OnAOOutlookErrorEvnt("gf_CreateOutlookEvent", New AOOutlookErrArgs(ex.ToString()))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Merges one event into its Outlook item (made new when it has none), saves the item with its
+    ''' user properties and writes the user's sync row. When Outlook is the newer side, its values go
+    ''' to the database through lf_ItemSaved. Returns the item, or Nothing when there is nothing to do.
+    ''' </summary>
+    Private Shared Function lf_SaveEventItem(ByVal ldr_event As DataRow) As Object
+        If Not String.IsNullOrEmpty(ldr_event("event_recurrence_id").ToString()) Then Return lf_SaveRecurringEventItem(ldr_event)
+
+        Dim ln_type As gEventType = lf_GetEventType(ldr_event("event_type_id").ToString())
+        Dim le_itemtype As OlItemType = If(ln_type = gEventType.Todo, OlItemType.olTaskItem, OlItemType.olAppointmentItem)
+        Dim ls_oid As String = clsArchiOfficeHelper.gf_GetOutlookEntryID(ldr_event("event_id"), "user_sync_event")
+        Dim lo_item As Object = If(String.IsNullOrEmpty(ls_oid), Nothing, clsOutlookHelper.gf_GetOutlookItemByUserProperitID(le_itemtype, ls_oid))
+        If lo_item Is Nothing Then
+            lo_item = gf_GetArchiFolder(le_itemtype).Items.Add(le_itemtype)
+            go_RecordPr = Enm_RecordPeriority.ArchiOffice
+        Else
+            go_RecordPr = lf_GetApplicationRecordPriority(ldr_event, lo_item.LastModificationTime)
+            If go_RecordPr = Enm_RecordPeriority.None Then Return lo_item
+        End If
+
+        Dim ls_subject As String = If(String.IsNullOrEmpty(ldr_event("project_number").ToString()), ldr_event("name").ToString(), "[" & ldr_event("project_number").ToString() & "][" & ldr_event("project_name").ToString() & "]:" & ldr_event("name").ToString())
+        Dim ll_attendees As String() = (From r As DataRow In clsArchiOfficeHelper.gf_GetEventAttendees(ldr_event("event_id")).Rows Select address = r("description").ToString()).ToArray()
+        Dim ld_end As Date? = If(IsDBNull(ldr_event("end_datetime")), CType(Nothing, Date?), CDate(ldr_event("end_datetime")))
+        Dim ld_start As Date = If(IsDBNull(ldr_event("start_datetime")), #1/1/4501#, CDate(ldr_event("start_datetime")))
+        If le_itemtype = OlItemType.olTaskItem Then
+            lf_InitilizeTask(lo_item, ls_subject, ldr_event("description").ToString(), ld_start, ldr_event("flag_progress_done").ToString() = "1", ld_end, ldr_event("clc_assigned_contact").ToString(), ll_attendees, ldr_event("event_id").ToString(), ldr_event("clc_eventstatus").ToString(), go_RecordPr)
+        Else
+            lf_InitilizeAppointment(lo_item, ldr_event("flag_all_day_event").ToString(), ldr_event("duration").ToString(), ld_start, ld_end, ls_subject, ldr_event("description").ToString(), String.Join(";", ll_attendees), ldr_event("event_id").ToString(), ldr_event("all_day_event").ToString(), go_RecordPr)
+        End If
+        lf_SaveSyncedEventItem(lo_item, ldr_event)
+
+        If go_RecordPr = Enm_RecordPeriority.Outlook Then
+            go_ItemType = le_itemtype
+            go_Task = If(le_itemtype = OlItemType.olTaskItem, lo_item, Nothing)
+            go_Appointment = If(le_itemtype = OlItemType.olAppointmentItem, lo_item, Nothing)
+            gi_ItemID = CInt(ldr_event("event_id"))
+            go_DonotSaveItem = False
+            lf_ItemSaved(False)
+        End If
+        Return lo_item
+    End Function
+
+    ''' <summary>
+    ''' A recurrence gets one recurring appointment, built from its event_recurrence row. When the
+    ''' series is in Outlook already with another pattern, the newer side's pattern wins: the
+    ''' database's makes the series anew, Outlook's is written to the recurrence row.
+    ''' </summary>
+    Private Shared Function lf_SaveRecurringEventItem(ByVal ldr_event As DataRow) As Object
+        Dim ls_recid As String = ldr_event("event_recurrence_id").ToString()
+        Dim ll_series As List(Of Outlook.AppointmentItem) = clsOutlookHelper.gf_GetRecLastAptlistByMAsreID("MASTEROUTLOOKID", ls_recid)
+        If ll_series.Count > 0 Then
+            Dim lo_master As Outlook.AppointmentItem = ll_series(0)
+            Dim lo_aoApt As Outlook.AppointmentItem = CreateRecurringAppointment(ldr_event, False)
+            If lo_aoApt Is Nothing OrElse lf_CompareReccuringPattern(lo_aoApt.GetRecurrencePattern(), lo_master.GetRecurrencePattern()) Then Return lo_master
+            Select Case lf_GetApplicationRecordPriority(clsArchiOfficeHelper.gf_GetRrecurrencePatternLastModifyDate(New Guid(ls_recid)), lo_master.LastModificationTime)
+                Case Enm_RecordPeriority.ArchiOffice
+                    lf_DeleteReccruingApt(ls_recid, True)
+                Case Enm_RecordPeriority.Outlook
+                    lf_SaveRecurrence(lo_master, New Guid(ls_recid), False)
+                    Return lo_master
+                Case Else
+                    Return lo_master
+            End Select
+        End If
+
+        Dim lo_apt As Outlook.AppointmentItem = CreateRecurringAppointment(ldr_event, True)
+        If lo_apt Is Nothing Then Return Nothing
+        lf_SetObjectProperties(lo_apt, "MASTEROUTLOOKID", ls_recid)
+        lf_SaveSyncedEventItem(lo_apt, ldr_event)
+        Return lo_apt
+    End Function
+
+    ''' <summary>
+    ''' Saves the item with its user properties and writes the user's sync row for the event.
+    ''' </summary>
+    Private Shared Sub lf_SaveSyncedEventItem(ByVal lo_item As Object, ByVal ldr_event As DataRow)
+        ls_OutlookID = lf_GetOutlookID(lo_item, ldr_event("event_id").ToString())
+        lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_OutlookID)
+        lf_SetObjectProperties(lo_item, "ArchiID", ldr_event("event_id").ToString())
+        lf_SetObjectProperties(lo_item, "Type", "OLD")
+        lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
+        lo_item.Save()
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, ldr_event("event_id"), GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the recurrence of an Outlook appointment as a new or as the existing event_recurrence row.
+    ''' A pattern without end is range type 1, one with a number of occurrences 2, one with an end date 3.
+    ''' </summary>
+    Private Shared Sub lf_SaveRecurrence(ByVal lo_apt As Outlook.AppointmentItem, ByVal lo_recid As Guid, ByVal isnew As Boolean)
+        Dim lo_pattern As Outlook.RecurrencePattern = lo_apt.GetRecurrencePattern()
+        Dim li_patterntype, li_qualifier As Integer
+        Dim ls_pattern As String = "", ls_daysofweek As String = ""
+        lf_SetReccurringPattern(li_patterntype, ls_pattern, ls_daysofweek, li_qualifier, lo_pattern)
+        Dim li_range As Integer = If(lo_pattern.NoEndDate, 1, If(lo_pattern.Occurrences > 0, 2, 3))
+        Dim ld_start As Date = lo_pattern.PatternStartDate.Add(lo_pattern.StartTime.TimeOfDay)
+        Dim ld_stop As Date = lo_pattern.PatternEndDate.Add(lo_pattern.EndTime.TimeOfDay)
+        If isnew Then
+            clsArchiOfficeHelper.gf_CreateReccurrenceEntry(lo_apt.LastModificationTime, lo_recid, ls_pattern, li_patterntype, lo_pattern.Interval, ls_daysofweek, ld_start, ld_stop, li_range, lo_pattern.Occurrences, lo_pattern.PatternEndDate, li_qualifier, lo_pattern.DayOfMonth, lo_pattern.MonthOfYear)
+        Else
+            clsArchiOfficeHelper.gf_UpdateReccruingMaster(lo_apt.LastModificationTime, lo_recid, ls_pattern, li_patterntype, lo_pattern.Interval, ls_daysofweek, ld_start, ld_stop, li_range, lo_pattern.Occurrences, lo_pattern.PatternEndDate, li_qualifier, lo_pattern.DayOfMonth, lo_pattern.MonthOfYear)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Makes a to-do event from an Outlook task, as lf_SaveAppointment does for appointments: the
+    ''' subject's "[number][name]:title" gives the project, the user is its attendee, and the task gets
+    ''' its user properties and sync row.
+    ''' </summary>
+    Private Shared Sub lf_SaveTask(ByVal lo_task As Outlook.TaskItem, ByVal defaultreceipt As String)
+        Dim ls_subject As String = lo_task.Subject
+        Dim ls_projectnumber As String = "", ls_projectname As String = ""
+        If ls_subject.StartsWith("[") AndAlso ls_subject.Contains("]:") Then
+            ls_projectnumber = ls_subject.Substring(1, ls_subject.IndexOf("]") - 1)
+            ls_projectname = ls_subject.Substring(ls_subject.IndexOf("]") + 2, ls_subject.IndexOf("]:") - ls_subject.IndexOf("]") - 2)
+            ls_subject = ls_subject.Substring(ls_subject.IndexOf("]:") + 2)
+        End If
+        Dim eventid As Long = clsArchiOfficeHelper.gf_GetNewTableID("event", "event_id")
+        clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, eventid, GlobalUserID.ToString, GlobalUserContactID.ToString, defaultreceipt, True)
+        clsArchiOfficeHelper.gf_CreateNewEvent(ls_projectnumber, ls_projectname, eventid, ls_subject, lo_task.Body, gf_GetEventTypeID(gEventType.Todo), lo_task.StartDate, lo_task.StartDate, lo_task.DueDate, lo_task.StartDate, GlobalUserID, "<None>", lo_task.Complete, False, True)
+        clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid, GlobalUserID, eventid, 1)
+
+        ls_OutlookID = lf_GetOutlookID(lo_task, eventid.ToString(), True)
+        lf_SetObjectProperties(lo_task, "OUTLOOKID", ls_OutlookID)
+        lf_SetObjectProperties(lo_task, "ArchiID", eventid.ToString())
+        lf_SetObjectProperties(lo_task, "Type", "OLD")
+        lf_SetObjectProperties(lo_task, "ArchiOS", "SAVE")
+        lo_task.Save()
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, eventid, GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+    End Sub
+
     Protected Shared Sub lf_InitilizeTask(ByRef la_task As Outlook.TaskItem,
                                      ByVal ls_subject As String,
                                      ByVal ls_description As String,
@@ -219,10 +450,9 @@ Public Class clsEventHelper
 
                 Dim days_of_week As String = tbl.Rows(0)("days_of_week").ToString
 
-                ' Takes the second character of the platform newline, which is the line feed on
-                ' Windows. Day codes are stored one per line, the same form lf_GetDaysOfWeek
-                ' produces.
-                Dim tValue As Char = Environment.NewLine.Substring(1)
+                ' Day codes are stored one per line, separated by a line feed, the same form
+                ' lf_GetDaysOfWeek produces.
+                Dim tValue As Char = vbLf
                 ' A missing list is read as Sunday only.
                 If String.IsNullOrEmpty(days_of_week) Then
                     days_of_week = "0"
@@ -614,7 +844,7 @@ Public Class clsEventHelper
         System.Array.Reverse(charArray)
         daysOfWeek = New String(charArray)
 
-        Dim tValue As Char = Environment.NewLine.Substring(1)
+        Dim tValue As Char = vbLf
         daysOfWeek = daysOfWeek.Replace(",", tValue)
         ' Drops the leading separator left by the reversal. An empty mask returns an empty string.
         If daysOfWeek.Length > 1 Then
