@@ -98,6 +98,38 @@ L0:
         End If
 
     End Sub
+    ''' <summary>
+    ''' Opens the database e-mail as a new mail in its folder, tagged with its id as OUTLOOKID. The
+    ''' mail's Close, Write and Send events go to lf_MailClose, lf_MailSaved and lf_MailSend; a draft the
+    ''' user keeps is moved from Drafts into the e-mail's folder and gets its sync row, and one the user
+    ''' declines is deleted.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookEmail(ByVal email_id As Guid)
+        Try
+            li_currentemilid = email_id
+            CurrentMailID = email_id
+            lp_IsMailSaved = False
+            lp_IsMailDeletd = False
+            go_newmail = lf_CreateNewMail(email_id)
+            If go_newmail Is Nothing Then Return
+            gf_AddAttachment(email_id, go_newmail)
+            lf_SetObjectProperties(go_newmail, "OUTLOOKID", email_id.ToString())
+
+            AddHandler CType(go_newmail, Outlook.ItemEvents_10_Event).Close, AddressOf lf_MailClose
+            AddHandler CType(go_newmail, Outlook.ItemEvents_10_Event).Write, AddressOf lf_MailSaved
+            AddHandler CType(go_newmail, Outlook.ItemEvents_10_Event).Send, AddressOf lf_MailSend
+            go_newmail.Display(True)
+
+            If lp_IsMailDeletd Then
+                go_newmail.Delete()
+            ElseIf lp_IsMailSaved Then
+                lf_MoveSavedMail()
+                clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, email_id, GlobalOlClientID, email_id.ToString(), "user_sync_email")
+            End If
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookEmail", New AOOutlookErrArgs(ex.ToString()))
+        End Try
+    End Sub
     Private Shared Function lf_CreateNewMail(ByVal li_emailid As Guid, Optional lo_MailDetail As DataRow = Nothing, Optional isSentMail As Boolean = False) As Outlook.MailItem
         Dim lo_newMail As Outlook.MailItem
         Try

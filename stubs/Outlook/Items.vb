@@ -66,7 +66,11 @@ Public MustInherit Class OutlookItem
         Dim cancel As Boolean = False
         RaiseEvent Write(cancel)
         If cancel Then Return
-        If Not Parent.Items.List.Contains(Me) Then Parent.Items.List.Add(Me)
+        If Not Parent.Items.List.Contains(Me) Then
+            ' A new mail that is not sent is saved as a draft, as Outlook saves it.
+            If TypeOf Me Is MailItem AndAlso Not CType(Me, MailItem).Sent Then Parent = New [NameSpace]().GetDefaultFolder(OlDefaultFolders.olFolderDrafts)
+            Parent.Items.List.Add(Me)
+        End If
         LastModificationTime = TruncatedNow()
         _savedState = State()
         Store.Persist()
