@@ -107,11 +107,15 @@ Module MainModule
 
             GlobalUserID = UserID
 
-            gsArchiOfficeConnectionString = gsArchiOfficeConnectionString.Replace(".|", " ")
-            gsArchiOfficeConnectionString = "Provider=SQLOLEDB.1;" & gsArchiOfficeConnectionString
+            ' Without a connection argument (a start with no arguments shows the version) there is no
+            ' database to read the base folder from.
+            If gsArchiOfficeConnectionString IsNot Nothing Then
+                gsArchiOfficeConnectionString = gsArchiOfficeConnectionString.Replace(".|", " ")
+                gsArchiOfficeConnectionString = "Provider=SQLOLEDB.1;" & gsArchiOfficeConnectionString
 
-            'call basefolder
-            gf_SetBaseFolder()
+                'call basefolder
+                gf_SetBaseFolder()
+            End If
 
             gs_AppName = clsAOGeneral.gs_AppName
             gp_GetUpdates(True)
