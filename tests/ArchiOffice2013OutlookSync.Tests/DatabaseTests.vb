@@ -28,13 +28,14 @@ Public Class DatabaseTests
         c.modify_date = #2/3/2026 11:00:00 AM#
         c.Addresses(0).MyState = BoState.Dirty
         c.Addresses(0).city = "Shelbyville"
-        c.Addresses(0).Communication(0).MyState = BoState.Dirty
+        c.Addresses(0).Communication.ForEach(Sub(com) com.MyState = BoState.Dirty)
         c.Addresses(0).Communication(0).description = "jane.doe@acme.org"
         c.save()
 
         Assert.Equal("1|second", Sqlite(db, "select count(*)||'|'||misc_comments from contact;"))
         Assert.Equal("1|Shelbyville", Sqlite(db, "select count(*)||'|'||city from address;"))
         Assert.Equal("1", Sqlite(db, "select count(*) from communications where description='jane.doe@acme.org';"))
+        Assert.Empty(Errors)
     End Sub
 
     <Fact>
