@@ -26,49 +26,38 @@ End Class
 
 <Serializable>
 Public Class Folders
-    Implements IEnumerable
+    Inherits ItemCollection(Of MAPIFolder)
     Private ReadOnly _owner As MAPIFolder
-    Private ReadOnly _list As New List(Of MAPIFolder)
 
     Friend Sub New(ByVal owner As MAPIFolder)
         _owner = owner
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
-
     ''' <summary>By 1-based position or by name; Nothing when there is no such folder.</summary>
     Default Public ReadOnly Property Item(ByVal Index As Object) As MAPIFolder
         Get
-            If TypeOf Index Is String Then Return _list.FirstOrDefault(Function(f) f.Name = CStr(Index))
+            If TypeOf Index Is String Then Return List.FirstOrDefault(Function(f) f.Name = CStr(Index))
             Dim i As Integer = CInt(Index)
-            Return If(i >= 1 AndAlso i <= _list.Count, _list(i - 1), Nothing)
+            Return If(i >= 1 AndAlso i <= List.Count, List(i - 1), Nothing)
         End Get
     End Property
 
     ''' <summary>A subfolder without a type takes the type of the folder it is made in.</summary>
     Public Function Add(ByVal Name As String, Optional ByVal Type As Object = Nothing) As MAPIFolder
-        If _list.Any(Function(f) f.Name = Name) Then Throw New System.Runtime.InteropServices.COMException("Cannot create the folder.")
+        If List.Any(Function(f) f.Name = Name) Then Throw New System.Runtime.InteropServices.COMException("Cannot create the folder.")
         Dim folderType As OlDefaultFolders = If(Type Is Nothing, If(_owner Is Nothing, OlDefaultFolders.olFolderInbox, _owner.DefaultFolderType), CType(Type, OlDefaultFolders))
         Dim folder As New MAPIFolder(Name, folderType, _owner)
-        _list.Add(folder)
+        List.Add(folder)
         Store.Persist()
         Return folder
     End Function
 
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList().GetEnumerator()
-    End Function
 End Class
 
 <Serializable>
 Public Class Items
-    Implements IEnumerable
+    Inherits ItemCollection(Of OutlookItem)
     Private ReadOnly _folder As MAPIFolder
-    Friend ReadOnly List As New List(Of OutlookItem)
     Private _sortProperty As String
 
     Friend Sub New(ByVal folder As MAPIFolder)
@@ -76,12 +65,6 @@ Public Class Items
     End Sub
 
     Public Property IncludeRecurrences As Boolean
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
 
     Default Public ReadOnly Property Item(ByVal Index As Object) As Object
         Get
@@ -151,7 +134,7 @@ Public Class Items
         Return If(_sortProperty.StartsWith("-"), List.OrderByDescending(keyOf).ToList(), List.OrderBy(keyOf).ToList())
     End Function
 
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+    Public Overrides Function GetEnumerator() As IEnumerator
         Return Sorted().GetEnumerator()
     End Function
 End Class

@@ -11,19 +11,12 @@ End Class
 
 <Serializable>
 Public Class UserProperties
-    Implements IEnumerable
-    Private ReadOnly _list As New List(Of UserProperty)
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
+    Inherits ItemCollection(Of UserProperty)
 
     ''' <summary>The property of that name, or Nothing when the item has none.</summary>
     Default Public ReadOnly Property Item(ByVal Index As Object) As UserProperty
         Get
-            Return _list.FirstOrDefault(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+            Return List.FirstOrDefault(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
         End Get
     End Property
 
@@ -31,13 +24,10 @@ Public Class UserProperties
         Dim existing As UserProperty = Item(Name)
         If existing IsNot Nothing Then Return existing
         Dim prop As New UserProperty With {.Name = Name, .Type = Type}
-        _list.Add(prop)
+        List.Add(prop)
         Return prop
     End Function
 
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList().GetEnumerator()
-    End Function
 End Class
 
 <Serializable>
@@ -68,14 +58,7 @@ End Class
 
 <Serializable>
 Public Class Recipients
-    Implements IEnumerable
-    Friend ReadOnly List As New List(Of Recipient)
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
+    Inherits ItemCollection(Of Recipient)
 
     Default Public ReadOnly Property Item(ByVal Index As Object) As Recipient
         Get
@@ -109,9 +92,6 @@ Public Class Recipients
         Next
     End Sub
 
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return List.ToList().GetEnumerator()
-    End Function
 End Class
 
 <Serializable>
@@ -133,30 +113,20 @@ End Class
 
 <Serializable>
 Public Class Attachments
-    Implements IEnumerable
+    Inherits ItemCollection(Of Attachment)
     Private ReadOnly _owner As OutlookItem
-    Private ReadOnly _list As New List(Of Attachment)
 
     Friend Sub New(ByVal owner As OutlookItem)
         _owner = owner
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
-
     ''' <summary>Copies the file at Source into the item.</summary>
     Public Function Add(ByVal Source As Object, Optional ByVal Type As Object = Nothing, Optional ByVal Position As Object = Nothing, Optional ByVal DisplayName As Object = Nothing) As Attachment
         Dim a As New Attachment(_owner, CStr(Source))
-        _list.Add(a)
+        List.Add(a)
         Return a
     End Function
 
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList().GetEnumerator()
-    End Function
 End Class
 
 ''' <summary>Times of day are kept on 12/30/1899 and pattern dates without their time, as Outlook keeps them.</summary>
@@ -212,5 +182,23 @@ Public Class RecurrencePattern
 
     Public Overrides Function ToString() As String
         Return String.Join("|", RecurrenceType, Interval, DayOfWeekMask, DayOfMonth, MonthOfYear, Instance, NoEndDate, Occurrences, _startTime, _endTime, _patternStart, _patternEnd)
+    End Function
+End Class
+
+''' <summary>What the stand-in's collections share: their entries, in order, and their count.</summary>
+<Serializable>
+Public MustInherit Class ItemCollection(Of T)
+    Implements IEnumerable
+    Friend ReadOnly List As New List(Of T)
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return List.Count
+        End Get
+    End Property
+
+    ''' <summary>Walks a copy, so that entries may be removed or moved meanwhile.</summary>
+    Public Overridable Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return List.ToList().GetEnumerator()
     End Function
 End Class
