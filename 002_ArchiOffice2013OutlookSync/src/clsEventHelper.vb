@@ -49,7 +49,7 @@ Public Class clsEventHelper
             Dim ld_lastsync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olAppointmentItem)
             Dim lo_items As List(Of Object) = (From itm In gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem).Items Select itm).Concat(From itm In gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items Select itm).ToList()
             Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID)
-            Dim ll_syncedIDs As List(Of String) = (From r As DataRow In ldt_synced.Rows Select id = r("sync_id_outlook").ToString()).ToList()
+            Dim ll_syncedIDs As List(Of String) = (From r As DataRow In ldt_synced.Rows Where Not String.IsNullOrEmpty(r("sync_id_outlook").ToString()) Select id = r("sync_id_outlook").ToString()).ToList()
 
             ' Events already in Outlook, and those whose Outlook item changed since the last sync.
             Dim ls_inOutlook As String = String.Join(",", (From r As DataRow In ldt_synced.Rows Where Not String.IsNullOrEmpty(r("sync_id_outlook").ToString()) Select id = r("event_id").ToString()).ToArray())

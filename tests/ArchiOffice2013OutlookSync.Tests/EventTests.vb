@@ -54,8 +54,7 @@ Public Class EventTests
 
     <Fact>
     Public Sub TwoWaySyncMakesEventsOfOutlookOnlyAppointmentsTasksAndRecurrences()
-        Dim db As String = NewDatabase("INSERT INTO user_table (user_id, contact_id, clc_user_name) VALUES ('11111111-1111-1111-1111-111111111111', 'aaaaaaaa-0000-0000-0000-000000000009', 'Pat Owner');" &
-                                       "INSERT INTO project (project_id, project_number, project_name) VALUES ('eeeeeeee-0000-0000-0000-000000000001', 'P-12', 'Main St');")
+        Dim db As String = NewDatabase(Rows)
         Dim calendarFolder As MAPIFolder = clsAOGeneral.gf_GetArchiFolder(OlItemType.olAppointmentItem)
         Dim lunch As AppointmentItem = calendarFolder.Items.Add(OlItemType.olAppointmentItem)
         lunch.Subject = "[P-12][Main St]:Lunch"
@@ -82,12 +81,12 @@ Public Class EventTests
                      Sqlite(db, "select name||'|'||clc_project_number||'|'||project_id||'|'||event_type_id||'|'||ifnull(flag_repeating_event,0) from event where name='Lunch';"))
         Assert.Equal("Daily|10|2", Sqlite(db, "select r.pattern||'|'||r.number_of_occurrences||'|'||r.range_type from event e join event_recurrence r on r.event_recurrence_id=e.event_recurrence_id where e.name='Standup';"))
         Assert.Equal("00000002-0000-0000-0000-000000000000", Sqlite(db, "select event_type_id from event where name='Call client';"))
-        Assert.Equal("3", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
+        Assert.Equal("6", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
         Assert.Equal("aaaaaaaa-0000-0000-0000-000000000009", Sqlite(db, "select distinct contact_id from event_attendee;"))
 
         ' A second sync files none of them again.
         clsEventHelper.gf_SyncEvents(True)
-        Assert.Equal("3", Sqlite(db, "select count(*) from event;"))
+        Assert.Equal("6", Sqlite(db, "select count(*) from event;"))
     End Sub
 
     <Fact>
