@@ -166,7 +166,7 @@ Public Class clsEventHelper
         Else
             lf_InitilizeAppointment(lo_item, ldr_event("flag_all_day_event").ToString(), ldr_event("duration").ToString(), ld_start, ld_end, ls_subject, ldr_event("description").ToString(), String.Join(";", ll_attendees), ldr_event("event_id").ToString(), ldr_event("all_day_event").ToString(), go_RecordPr)
         End If
-        lf_SaveSyncedEventItem(lo_item, ldr_event)
+        lf_SaveSyncedEventItem(lo_item, CLng(ldr_event("event_id")))
 
         If go_RecordPr = Enm_RecordPeriority.Outlook Then
             go_ItemType = le_itemtype
@@ -205,21 +205,21 @@ Public Class clsEventHelper
         Dim lo_apt As Outlook.AppointmentItem = CreateRecurringAppointment(ldr_event, True)
         If lo_apt Is Nothing Then Return Nothing
         lf_SetObjectProperties(lo_apt, "MASTEROUTLOOKID", ls_recid)
-        lf_SaveSyncedEventItem(lo_apt, ldr_event)
+        lf_SaveSyncedEventItem(lo_apt, CLng(ldr_event("event_id")))
         Return lo_apt
     End Function
 
     ''' <summary>
     ''' Saves the item with its user properties and writes the user's sync row for the event.
     ''' </summary>
-    Private Shared Sub lf_SaveSyncedEventItem(ByVal lo_item As Object, ByVal ldr_event As DataRow)
-        ls_OutlookID = lf_GetOutlookID(lo_item, ldr_event("event_id").ToString())
+    Private Shared Sub lf_SaveSyncedEventItem(ByVal lo_item As Object, ByVal eventid As Long)
+        ls_OutlookID = lf_GetOutlookID(lo_item, eventid.ToString())
         lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_OutlookID)
-        lf_SetObjectProperties(lo_item, "ArchiID", ldr_event("event_id").ToString())
+        lf_SetObjectProperties(lo_item, "ArchiID", eventid.ToString())
         lf_SetObjectProperties(lo_item, "Type", "OLD")
         lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
         lo_item.Save()
-        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, ldr_event("event_id"), GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, eventid, GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
     End Sub
 
     ''' <summary>
@@ -258,14 +258,7 @@ Public Class clsEventHelper
         clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, eventid, GlobalUserID.ToString, GlobalUserContactID.ToString, defaultreceipt, True)
         clsArchiOfficeHelper.gf_CreateNewEvent(ls_projectnumber, ls_projectname, eventid, ls_subject, lo_task.Body, gf_GetEventTypeID(gEventType.Todo), lo_task.StartDate, lo_task.StartDate, lo_task.DueDate, lo_task.StartDate, GlobalUserID, "<None>", lo_task.Complete, False, True)
         clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid, GlobalUserID, eventid, 1)
-
-        ls_OutlookID = lf_GetOutlookID(lo_task, eventid.ToString(), True)
-        lf_SetObjectProperties(lo_task, "OUTLOOKID", ls_OutlookID)
-        lf_SetObjectProperties(lo_task, "ArchiID", eventid.ToString())
-        lf_SetObjectProperties(lo_task, "Type", "OLD")
-        lf_SetObjectProperties(lo_task, "ArchiOS", "SAVE")
-        lo_task.Save()
-        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, eventid, GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+        lf_SaveSyncedEventItem(lo_task, eventid)
     End Sub
 
     Protected Shared Sub lf_InitilizeTask(ByRef la_task As Outlook.TaskItem,
