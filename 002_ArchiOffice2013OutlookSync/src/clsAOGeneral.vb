@@ -605,7 +605,7 @@ Public Class clsAOGeneral
 
             ElseIf go_ItemType = OlItemType.olAppointmentItem Then
                 If Not go_Appointment.Saved OrElse gb_syncprocess Then
-                    Dim ll_contactId As Integer = 0
+                    Dim ll_contactId As Guid = Guid.Empty
 
                     Dim ls_reciepent As String
                     ' More than one recipient is stored as "<Multiple>". A single recipient with
@@ -614,7 +614,7 @@ Public Class clsAOGeneral
                     If go_Appointment.Recipients.Count() > 1 Then
                         ls_reciepent = "<Multiple>"
                     ElseIf go_Appointment.Recipients.Count() = 1 Then
-                        If (clsArchiOfficeHelper.gf_GetContactIDByEmail(go_Appointment.Recipients.Item(1).Address) = 0) Then
+                        If (clsArchiOfficeHelper.gf_GetContactIDByEmail(go_Appointment.Recipients.Item(1).Address) = Guid.Empty) Then
                             ls_reciepent = "<None>"
                         Else
                             ls_reciepent = clsArchiOfficeHelper.gf_GetContactNameByEmail(go_Appointment.Recipients.Item(1).Address)
@@ -675,8 +675,8 @@ Public Class clsAOGeneral
                         ' created only when the address matches a known contact.
                         If clsArchiOfficeHelper.gf_UpdateEventAttendee(gi_ItemID, lo_attendee.Address) = 0 Then
                             ll_contactId = clsArchiOfficeHelper.gf_GetContactIDByEmail(lo_attendee.Address)
-                            If ll_contactId > 0 Then
-                                clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, lo_userid.ToString(), ll_contactId, lo_attendee.Name, False)
+                            If ll_contactId <> Guid.Empty Then
+                                clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, lo_userid.ToString(), ll_contactId.ToString(), lo_attendee.Name, False)
                             End If
                         End If
                     Next
@@ -689,7 +689,7 @@ Public Class clsAOGeneral
                     If go_Task.Recipients.Count() > 1 Then
                         ls_reciepent = "<Multiple>"
                     ElseIf go_Task.Recipients.Count() = 1 Then
-                        If (clsArchiOfficeHelper.gf_GetContactIDByName(go_Task.Recipients.Item(1).Name) = 0) Then
+                        If (clsArchiOfficeHelper.gf_GetContactIDByName(go_Task.Recipients.Item(1).Name) = Guid.Empty) Then
                             ls_reciepent = "<None>"
                         Else
                             ls_reciepent = clsArchiOfficeHelper.gf_GetContactNameByEmail(go_Task.Recipients.Item(1).Address)
@@ -732,7 +732,7 @@ Public Class clsAOGeneral
                     lf_SetObjectProperties(go_Task, "ArchiOS", "SAVE")
                     lf_SetObjectProperties(go_Task, "Type", "OLD")
                     gi_ItemType = enm_RecordType.EditedRecord
-                    Dim ll_contactId As Integer = 0
+                    Dim ll_contactId As Guid = Guid.Empty
                     Dim ll_outLookclientId As Integer = CInt(GlobalOlClientID)
                     For Each lo_attendee As Recipient In go_Task.Recipients
 
@@ -740,8 +740,8 @@ Public Class clsAOGeneral
                         ' up by recipient name.
                         If clsArchiOfficeHelper.gf_UpdateEventAttendee(gi_ItemID, lo_attendee.Name) = 0 Then
                             ll_contactId = clsArchiOfficeHelper.gf_GetContactIDByEmail(lo_attendee.Address)
-                            If ll_contactId > 0 Then
-                                clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, CStr(ll_outLookclientId), CStr(ll_contactId), lo_attendee.Address, False)
+                            If ll_contactId <> Guid.Empty Then
+                                clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, CStr(ll_outLookclientId), ll_contactId.ToString(), lo_attendee.Address, False)
                             End If
                         End If
                     Next
@@ -917,14 +917,12 @@ Public Class clsAOGeneral
                     Dim lo_appointment As Object = (From itm In items Where itm.UserProperties("OUTLOOKID") IsNot Nothing AndAlso itm.UserProperties("OUTLOOKID").value = ls_entryID Select itm).DefaultIfEmpty().First()
 
 
-                    ' An explicit ID that is not found among appointments falls through to a
-                    ' search of the task folder with the same ID.
-                    If Not String.IsNullOrEmpty(itemOutlookID) AndAlso lo_appointment Is Nothing Then
+                    ' An ID that is not found among appointments falls through to a search of
+                    ' the task folder with the same ID.
+                    If lo_appointment Is Nothing Then
                         ls_itemId = gf_GetArchiFolder(OlItemType.olTaskItem)
                         Exit Select
                     End If
-                    ' Without an explicit ID, the calendar result is returned as is, Nothing
-                    ' included.
                     Return lo_appointment
                 ElseIf ln_eventtype = gEventType.Todo Then
                     ls_itemId = gf_GetArchiFolder(OlItemType.olTaskItem)

@@ -1858,8 +1858,8 @@ Public Class clsArchiOfficeHelper
         End If
     End Sub
 
-    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Integer
-        If String.IsNullOrEmpty(ls_clc_user) Then Return 0
+    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Guid
+        If String.IsNullOrEmpty(ls_clc_user) Then Return Guid.Empty
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -1870,15 +1870,15 @@ Public Class clsArchiOfficeHelper
             End With
             Dim objectvalue = cmd.ExecuteScalar()
             If objectvalue Is Nothing Then
-                Return 0
+                Return Guid.Empty
             Else
                 Return objectvalue
             End If
         End If
     End Function
 
-    Public Shared Function gf_GetContactIDByEmail(ByVal emailaddress As String) As Integer
-        If String.IsNullOrEmpty(emailaddress) Then Return 0
+    Public Shared Function gf_GetContactIDByEmail(ByVal emailaddress As String) As Guid
+        If String.IsNullOrEmpty(emailaddress) Then Return Guid.Empty
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -1887,7 +1887,7 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Parameters.Add(New OleDbParameter()).Value = emailaddress
             End With
-            Return Convert.ToInt32(cmd.ExecuteScalar())
+            Return cmd.ExecuteScalar()
 
         End If
     End Function

@@ -35,11 +35,12 @@ Public Class clsContactHelper : Inherits clsAOGeneral
     ''' Merges the user's synced contacts that changed since the last contact sync, are not yet in
     ''' Outlook, or whose Outlook item changed, into their Outlook items; the newer side wins. Two-way,
     ''' Outlook contacts the database does not know become new contacts. Items of contacts deleted in
-    ''' the database are removed. One failing contact does not stop the others.
+    ''' the database are removed first. One failing contact does not stop the others.
     ''' </summary>
     Public Shared Sub gf_SyncContacts(ByVal TwoWaySync As Boolean)
         gb_syncprocess = True
         Try
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
             Dim ld_lastsync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olContactItem)
             Dim lo_OutlookContacts As List(Of Object) = (From itm In gf_GetArchiFolder(Outlook.OlItemType.olContactItem).Items Select itm).ToList()
             Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_contact", GlobalUserID)
@@ -81,7 +82,6 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                 Next
             End If
 
-            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
             gf_SetLastSyncDate(Outlook.OlItemType.olContactItem, DateTime.Now.AddMinutes(-5))
         Catch ex As Exception
             OnAOOutlookErrorEvnt("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString()))

@@ -41,11 +41,12 @@ Public Class clsEventHelper
     ''' Merges the user's synced events that changed since the last event sync, are not yet in Outlook,
     ''' or whose Outlook item changed, into their Outlook appointments or tasks; the newer side wins.
     ''' Two-way, Outlook appointments and tasks the database does not know become events. Items of
-    ''' events deleted in the database are removed. One failing event does not stop the others.
+    ''' events deleted in the database are removed first. One failing event does not stop the others.
     ''' </summary>
     Public Shared Sub gf_SyncEvents(ByVal TwoWaySync As Boolean)
         gb_syncprocess = True
         Try
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olAppointmentItem)
             Dim ld_lastsync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olAppointmentItem)
             Dim lo_items As List(Of Object) = (From itm In gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem).Items Select itm).Concat(From itm In gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items Select itm).ToList()
             Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID)
@@ -98,7 +99,6 @@ Public Class clsEventHelper
                 Next
             End If
 
-            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olAppointmentItem)
             gf_SetLastSyncDate(Outlook.OlItemType.olAppointmentItem, DateTime.Now.AddMinutes(-5))
         Catch ex As System.Exception
             OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString()))

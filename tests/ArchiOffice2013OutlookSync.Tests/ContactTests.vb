@@ -74,7 +74,7 @@ Public Class ContactTests
         clsContactHelper.gf_SyncContacts(False)
         Dim oid As String = Sqlite(db, "select sync_id_outlook from user_sync_contact;")
 
-        Sqlite(db, "insert into sync_deleted_items (sync_id_outlook, user_id, item_type, contact_id) values ('" & oid & "', '11111111-1111-1111-1111-111111111111', 'CONTACT', '" & Jane & "');")
+        Sqlite(db, "insert into sync_deleted_items (sync_id_outlook, user_id, item_type, contact_id) values ('" & oid & "', '11111111-1111-1111-1111-111111111111', 'CONTACT', '" & Jane & "'); delete from user_sync_contact;")
         clsContactHelper.gf_SyncContacts(False)
 
         Assert.Equal("1", Sqlite(db, "select count(*) from contact;"))

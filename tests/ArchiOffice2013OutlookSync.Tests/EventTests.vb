@@ -18,7 +18,7 @@ Public Class EventTests
 
     <Fact>
     Public Sub SyncPutsAppointmentsToDosAndRecurringEventsIntoOutlookAndCarriesTheNewerSideOver()
-        Dim db As String = NewDatabase(Rows)
+        Dim db As String = NewDatabase(Rows & ContactTests.Rows)
 
         clsEventHelper.gf_SyncEvents(False)
 
@@ -34,15 +34,20 @@ Public Class EventTests
         Assert.Equal("3", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
         Assert.Equal(kickoff.UserProperties("OUTLOOKID").Value, Sqlite(db, "select sync_id_outlook from user_sync_event where event_id=1;"))
 
-        ' Outlook is the newer side now: its changes go to the database.
+        ' Outlook is the newer side now: its changes go to the database, a known contact among the
+        ' recipients becomes an attendee.
         Threading.Thread.Sleep(1100)
         kickoff.Body = "new agenda"
+        kickoff.Recipients.Add("jane@acme.org")
         kickoff.Save()
         task.Complete = True
+        task.Recipients.Add("jane@acme.org")
         task.Save()
         clsEventHelper.gf_SyncEvents(False)
+        Assert.Empty(Errors)
         Assert.Equal("new agenda", Sqlite(db, "select description from event where event_id=1;"))
         Assert.Equal("Done|1", Sqlite(db, "select clc_eventstatus||'|'||flag_progress_done from event where event_id=2;"))
+        Assert.Equal("1|2", Sqlite(db, "select group_concat(event_id, '|') from event_attendee where contact_id='" & ContactTests.Jane & "';"))
 
         ' Then the database is the newer side: its change goes to Outlook.
         Sqlite(db, "update event set name='Kickoff meeting', modify_date='" & Date.Now.AddMinutes(1).ToString("yyyy-MM-dd HH:mm:ss") & "' where event_id=1;")
@@ -96,10 +101,30 @@ Public Class EventTests
 
         clsEventHelper.gf_CreateOutlookEvent(1, Enm_Operation.Add)
         clsEventHelper.gf_ViewEventDetail(1)
+        clsEventHelper.gf_CreateOutlookEvent(2, Enm_Operation.Add)
+        clsEventHelper.gf_ViewEventDetail(2)
         clsEventHelper.gf_ViewEventDetail(3)
 
-        Assert.Equal({"[P-12][Main St]:Kickoff", "[P-12][Main St]:Kickoff", clsAOGeneral.gs_MessageBoxTitle}, Closed)
+        Assert.Equal({"[P-12][Main St]:Kickoff", "[P-12][Main St]:Kickoff", "Send plans", "Send plans", clsAOGeneral.gs_MessageBoxTitle}, Closed)
         Assert.Equal(Calendar().Single().UserProperties("OUTLOOKID").Value, Sqlite(db, "select sync_id_outlook from user_sync_event where event_id=1;"))
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub RecordsDeletedInTheDatabaseLoseTheirItemsBeforeTheTwoWayImport()
+        Dim db As String = NewDatabase(Rows & ContactTests.Rows)
+        clsContactHelper.gf_SyncContacts(False)
+        clsEventHelper.gf_SyncEvents(False)
+        Sqlite(db, "insert into sync_deleted_items (sync_id_outlook, user_id, item_type, contact_id) select sync_id_outlook, user_id, 'CONTACT', contact_id from user_sync_contact;" &
+                   "insert into sync_deleted_items (sync_id_outlook, user_id, item_type, event_id) select sync_id_outlook, user_id, 'EVENT', event_id from user_sync_event where event_id in (1, 2);" &
+                   "delete from user_sync_contact; delete from contact; delete from user_sync_event where event_id in (1, 2); delete from event where event_id in (1, 2);")
+
+        clsContactHelper.gf_SyncContacts(True)
+        clsEventHelper.gf_SyncEvents(True)
+
+        Assert.Equal({0, 0}, {clsAOGeneral.gf_GetArchiFolder(OlItemType.olContactItem).Items.Count, clsAOGeneral.gf_GetArchiFolder(OlItemType.olTaskItem).Items.Count})
+        Assert.Equal("Site visit", Calendar().Single().Subject)
+        Assert.Equal("0|1|0", Sqlite(db, "select (select count(*) from contact)||'|'||(select count(*) from event)||'|'||(select count(*) from sync_deleted_items);"))
         Assert.Empty(Errors)
     End Sub
 End Class
