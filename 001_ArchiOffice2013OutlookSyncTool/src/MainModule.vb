@@ -379,7 +379,7 @@ StartNoReturn:
         CurrentVMinor = System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileMinorPart
         CurrentVBuild = System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart
 
-        If CInt(CheckVMajor) >= CInt(CurrentVMajor) And CInt(CheckVMinor) >= CInt(CurrentVMinor) And CInt(CheckVBuild) > CInt(CurrentVBuild) Then
+        If New Version(CInt(CheckVMajor), CInt(CheckVMinor), CInt(CheckVBuild)) > New Version(CInt(CurrentVMajor), CInt(CurrentVMinor), CInt(CurrentVBuild)) Then
             If CheckBMajor = "1" Then
                 GoTo 4
             End If
@@ -396,7 +396,8 @@ StartNoReturn:
                         MessageBox.Show("Download from Network completed successfully!", "Message", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
 
-                Else
+                ElseIf LatestUpdateFileURL.StartsWith("https://updates.example/", StringComparison.OrdinalIgnoreCase) Then
+                    'the downloaded installer is run, so it is taken only over HTTPS from the update server itself
                     ls_File = gf_GetWebDoc(LatestUpdateFileURL, ShowProgress:=True)
                 End If
             Else  'this is a coming from Form Load where application automatically checks for updates
@@ -464,6 +465,8 @@ StartNoReturn:
     End Sub
 
     Public Function gf_GetWebDoc(ByVal URL As String, Optional ByVal UseProxy As Boolean = False, Optional ByVal ProxyAddress As String = "", Optional ByVal ProxyPort As Integer = 0, Optional ByVal UserName As String = "", Optional ByVal PassWord As String = "", Optional ByVal Domain As String = "", Optional ByVal ShowProgress As Boolean = False) As String
+        Dim fs As System.IO.FileStream = Nothing
+        Dim sBar As msgForm = Nothing
         Try
             Dim ReadBytes(999) As Byte, CountBytes As Integer
             Dim MyWebRequest As System.Net.WebRequest
@@ -487,7 +490,6 @@ StartNoReturn:
             If ShowProgress = True Then
                 ' reset the RunUpdate status to 0 just in case update was not run from the previous time
                 gf_SaveRegSetting(REGFOLDER, "GENERAL", "RunUpdate", "0")
-                Dim fs As System.IO.FileStream
                 If gs_AutoUpdateFolder <> "" Then  ' When update location is set at the cetral update folder
                     If System.IO.Directory.Exists(gs_AutoUpdateFolder) Then
                         fs = New System.IO.FileStream(gs_AutoUpdateFolder & "\AOEOOLUpdate.exe", System.IO.FileMode.Create)
@@ -501,7 +503,7 @@ StartNoReturn:
                 Dim MyStream As System.IO.Stream
                 MyStream = MyWebResponse.GetResponseStream
 
-                Dim sBar As New msgForm
+                sBar = New msgForm
                 sBar.cmdCancel.Visible = True
                 sBar.Text2.Text = "Downloading Update:"
                 sBar.Text = gs_AppName & " Outlook Sync Tool Progress"
@@ -553,12 +555,14 @@ Done:
                 sBar = Nothing
                 RetVal = "Done"
             Else 'just display the page
-                Dim ReadStream As New System.IO.StreamReader(MyWebResponse.GetResponseStream, System.Text.Encoding.UTF7)
+                Dim ReadStream As New System.IO.StreamReader(MyWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
                 RetVal = ReadStream.ReadToEnd()
                 ReadStream.Close()
             End If
             Return RetVal
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
+            If sBar IsNot Nothing Then sBar.Close()
             Return String.Empty
         End Try
     End Function

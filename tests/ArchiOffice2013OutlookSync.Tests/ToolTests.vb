@@ -55,4 +55,37 @@ Public Class ToolTests
         Assert.Equal("Doe", Sqlite(db, "select group_concat(last_name) from contact;"))
         Assert.Equal(2, StoreAfterRun()("ArchiOffice Contacts").Items.Count)
     End Sub
+
+    ''' <summary>
+    ''' The update notice of a start (gp_GetUpdates(True), as Main calls it), with an update list answered
+    ''' by a server on this machine through the web proxy setting: 1.1.0 is newer than 1.0.0.
+    ''' </summary>
+    <Fact>
+    Public Sub AStartTellsOfANewerVersionWhoseBuildIsNotHigher()
+        Dim list As String = String.Join(vbCrLf, {"Major", "1", "Minor", "1", "Build", "0", "UpdateURL", "https://updates.example/AOEOOLUpdate.exe", "Blocked", "0", "Install", "Y", "ObsoleteMajor", "0", "ObsoleteMinor", "0", "ChangesURL", "https://updates.example/changes.html", "New1", "Faster contact sync", "New2", "", "New3", ""}) & vbCrLf
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        Dim answer As Threading.Tasks.Task = server.AcceptTcpClientAsync().ContinueWith(
+            Sub(accepted)
+                Using client As Net.Sockets.TcpClient = accepted.Result, stream As Net.Sockets.NetworkStream = client.GetStream()
+                    Dim reader As New StreamReader(stream)
+                    Do While reader.ReadLine() <> ""
+                    Loop
+                    Dim reply As Byte() = Text.Encoding.UTF8.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Length: " & Text.Encoding.UTF8.GetByteCount(list) & vbCrLf & vbCrLf & list)
+                    stream.Write(reply, 0, reply.Length)
+                End Using
+            End Sub)
+        Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & CType(server.LocalEndpoint, Net.IPEndPoint).Port)
+        Dim notice As String = Nothing
+        CloseWindowsWhenShown(Sub() notice = Windows.Forms.Application.OpenForms(0).Controls.OfType(Of Windows.Forms.RichTextBox)().Single().Text)
+        Try
+            GetType(ArchiOffice2013OutlookSyncTool.frmUpdate).Assembly.GetType("ArchiOffice2013OutlookSyncTool.MainModule").GetMethod("gp_GetUpdates").Invoke(Nothing, {True})
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+            server.Stop()
+        End Try
+
+        Assert.Contains("Upgrade Version available = 1.1.0", notice)
+    End Sub
 End Class
