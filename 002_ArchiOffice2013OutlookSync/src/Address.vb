@@ -281,8 +281,8 @@ Public Class Address
     ''' so they pass to the caller. Contact.save catches them.
     ''' </summary>
     Public Function save() As Int16
-        ' The 1-based position of the entry being saved. It is used in the error text and passed
-        ' as the progress value.
+        ' The 1-based position of the entry being saved. It is used in the error text; the progress
+        ' value is the number of entries done.
         Dim i_add_no As Integer = 1
         If Me.MyState = BoState.BoNew Then
             clsArchiOfficeHelper.gf_CreateContactAddress(address_id, contact_id, salutation, first_name, middle_initial, last_name, company_name, address1, address2, city, zip, state, country, _
@@ -309,7 +309,7 @@ Public Class Address
                 s_execption = s_execption & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
-            AOOutlookSyncInPrograss(first_name & "AddressTab" & Me.tab_name & " Communication :", Me.Communication.Count, i_add_no)
+            AOOutlookSyncInPrograss(first_name & "AddressTab" & Me.tab_name & " Communication :", Me.Communication.Count, i_add_no - 1)
         Next
 
         ' All entry failures are raised as one event after the loop, under the source name

@@ -475,12 +475,12 @@ Public Class Contact
                         _contaactformat = _contaactformat.Replace("<", "{").Replace(">", "}")
                     End If
                 End If
-                ' If an exception occurs, the property returns Nothing, which is the default for a
-                ' String property with no Return.
+                ' If an exception occurs, it is reported and the property returns Nothing, which is the
+                ' default for a String property with no Return.
                 Return _contaactformat
 
             Catch ex As Exception
-
+                OnAOOutlookErrorEvnt("contactformat", New AOOutlookErrArgs(ex.ToString()))
             End Try
         End Get
     End Property
@@ -503,8 +503,8 @@ Public Class Contact
                                                                 contact_id.ToString(), misc_comments, modify_date, "")
         End If
         ' Progress is reported before the loop, so a contact with no addresses still appears in
-        ' the progress output.
-        AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, 1)
+        ' the progress output; the value is the number of addresses done.
+        AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, 0)
         Dim s_execption As String = Nothing
         For Each single_add As Address In Me.Addresses
             Try
@@ -515,7 +515,7 @@ Public Class Contact
                 s_execption = s_execption & Environment.NewLine.ToString() & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
-            AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, i_add_no)
+            AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, i_add_no - 1)
         Next
 
         ' One error event covers all failed addresses. It is raised only after every address has

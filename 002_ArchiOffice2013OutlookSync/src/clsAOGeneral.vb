@@ -492,7 +492,7 @@ Public Class clsAOGeneral
                     Return lo_ArchioFoler
                 Else
                     For Each foldr As MAPIFolder In lo_ArchioFoler.Folders
-                        If foldr.Name = ArchiTaskFolderNameInOutlook Then
+                        If foldr.Name = ArchiEmailFolderNameInOutlook Then
                             Return foldr
                         End If
                     Next
@@ -628,10 +628,8 @@ Public Class clsAOGeneral
                     Try
                         ls_subject = go_Appointment.Subject
                         ' Expects a bracketed project name, a second bracketed part, then a colon
-                        ' before the subject. If the second "]" is missing, the Substring call
-                        ' throws and the error is swallowed. The whole subject is then kept, along
-                        ' with any project name found so far.
-                        If go_Appointment.Subject.Contains(":") AndAlso ls_subject.Length > 0 Then
+                        ' before the subject; any other subject is kept whole.
+                        If ls_subject Like "[[]*][[]*]:*" Then
                             ls_Prjna = ls_subject.Substring(1, ls_subject.IndexOf("]", 1) - 1)
 
                             ls_multipleadd = ls_subject.Substring(ls_subject.IndexOf("]") + 2)
@@ -703,7 +701,7 @@ Public Class clsAOGeneral
 
                     Try
                         ls_subject = go_Task.Subject
-                        If ls_subject.Contains(":") AndAlso ls_subject.Length > 0 Then
+                        If ls_subject Like "[[]*][[]*]:*" Then
                             ls_projectName = ls_subject.Substring(1, ls_subject.IndexOf("]", 1) - 1)
 
                             ls_projectAddon = ls_subject.Substring(ls_subject.IndexOf("]") + 2)
@@ -717,6 +715,7 @@ Public Class clsAOGeneral
                     Catch ex As System.Exception
 
                     End Try
+                    If ls_subject Is Nothing Then ls_subject = ""
 
 
                     clsArchiOfficeHelper.gf_UpdateEvent(gi_ItemID, ls_subject, _
@@ -844,13 +843,13 @@ Public Class clsAOGeneral
 
     Public Shared Function gf_NumbertoGUID(ByVal lNumber As Integer) As Guid
         Dim f_retguid As Guid
-        Dim lc_cnst As String = "-0000-0000-0000-000000000000}"
+        Dim lc_cnst As String = "-0000-0000-0000-000000000000"
         Dim gf_guid As New Guid
         Dim lc_hexanbr As String = lNumber.ToString("X")
         ' Left-pads the hex text to 8 digits. Example: 255 gives "FF", then "000000FF".
         lc_hexanbr = ("00000000").Remove(0, lc_hexanbr.Length) & lc_hexanbr
 
-        ' If the text does not parse, TryParse leaves Guid.Empty.
+        ' Example: 255 gives 000000FF-0000-0000-0000-000000000000.
         Guid.TryParse(lc_hexanbr & lc_cnst, gf_guid)
         f_retguid = gf_guid
         Return f_retguid

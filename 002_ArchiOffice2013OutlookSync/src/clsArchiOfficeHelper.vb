@@ -22,7 +22,7 @@ Public Class clsArchiOfficeHelper
     Public Shared gs_addressCommunicationDetailSQL As String = "SELECT c.*, pc.description as communicationtype,c.communication_id as id,c.sort_order ,c.system_type_id  FROM communications AS c left JOIN pref_communication_types  pc ON c.communication_type_id = pc.communication_type_id where c.address_id=? order by c.sort_order"
     Public Shared gs_eventAttendeeSQL As String = "SELECT * FROM event_attendee where event_id=?"
     Public Shared ls_NewcontactIDSQL As String = "select max(contact_id) from contact"
-    Public Shared ls_communicationTypeIDSQL As String = "ELECT communication_type_id FROM pref_communication_types where description= ?"
+    Public Shared ls_communicationTypeIDSQL As String = "SELECT communication_type_id FROM pref_communication_types where description= ?"
 
     Public Shared gs_insertnewContactSQL As String = "insert into contact(contact_id,contact_type,contact_name,name_suffix,salutation,first_name,middle_initial,last_name,clc_contact_name_display,company_name,job_title,misc_comments,ol_client_id,clc_primary_communication,clc_flag_active,clc_flag_sync,clc_flag_billing,clc_Sync_Method,create_date,modify_date) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,'media:///checkbox_checked.gif','OutLook',?,?) "
     Public Shared gs_updateContactSQL As String = "update contact set contact_type=?,job_title=?,misc_comments=? ,clc_primary_communication =?,modify_date=? where(contact_id=?)"
@@ -55,8 +55,8 @@ Public Class clsArchiOfficeHelper
                         If isincludelist Then
                             .CommandText = "select * from contact where clc_flag_sync=1 and contact_id  in ( " & includelist & " )"
                         Else
-                            .CommandText = "select * from contact where clc_flag_sync=1 and (modify_date>=? or modify_date is null )  or contact_id not in ( " &
-                                           excludelist & " )"
+                            .CommandText = "select * from contact where clc_flag_sync=1 and ((modify_date>=? or modify_date is null )  or contact_id not in ( " &
+                                           excludelist & " ))"
                             .Parameters.Add(New OleDbParameter()).Value = lastmodifydate
                         End If
                     Else
@@ -423,7 +423,7 @@ Public Class clsArchiOfficeHelper
             End With
             Dim mod_date As Date = Date.MinValue
             Dim objectvalue As Object = cmd.ExecuteScalar()
-            Return If(String.IsNullOrEmpty(objectvalue.ToString), mod_date, If(Date.TryParse(objectvalue, mod_date), mod_date, mod_date))
+            Return If(objectvalue Is Nothing OrElse String.IsNullOrEmpty(objectvalue.ToString), mod_date, If(Date.TryParse(objectvalue, mod_date), mod_date, mod_date))
         End If
     End Function
 
@@ -677,7 +677,7 @@ Public Class clsArchiOfficeHelper
                             "select sync_id_outlook from document_contact dc inner join email e on dc.document_id=e.document_id   inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.contact_id where c.contact_id=?"
                     Case BaseFolder.ToUpper = "Company eMails".ToUpper
                         .CommandText =
-                            "select sync_id_outlook from document_contact dc inner join email e on dc.document_id=e.document_id   inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.company_name=?"
+                            "select sync_id_outlook from document_contact dc inner join email e on dc.document_id=e.document_id   inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.contact_id where c.company_name=?"
                 End Select
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
@@ -1134,14 +1134,15 @@ Public Class clsArchiOfficeHelper
                 Select Case True
                     Case ls_address1.Contains(vbCr)
                         ls_ad1 = ls_address1.Substring(0, ls_address1.IndexOf(vbCr))
-                        ls_ad2 = ls_address1.Substring(ls_address1.IndexOf(vbCr))
+                        ls_ad2 = ls_address1.Substring(ls_address1.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                         Exit Select
                     Case Else
                         ls_ad1 = ls_address1
-                        ls_ad2 = String.Empty
+                        ls_ad2 = ls_address2
                 End Select
             Catch ex As Exception
                 ls_ad1 = ls_address1
+                ls_ad2 = ls_address2
             End Try
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -1155,8 +1156,8 @@ Public Class clsArchiOfficeHelper
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_middle_initial, 5)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_last_name, 48)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_company_name, 48)
-                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_address1, 54)
-                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_address2, 54)
+                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_ad1, 54)
+                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_ad2, 54)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_city, 28)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_zip, 15)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_state, 48)
@@ -1178,7 +1179,7 @@ Public Class clsArchiOfficeHelper
                 .Parameters.Add(New OleDbParameter()).Value = li_contactID
             End With
             Dim retval As Object = cmd.ExecuteScalar()
-            If Not String.IsNullOrEmpty(retval.ToString()) Then
+            If retval IsNot Nothing AndAlso Not String.IsNullOrEmpty(retval.ToString()) Then
                 Return CInt(retval)
             End If
             Return -1
@@ -1197,7 +1198,7 @@ Public Class clsArchiOfficeHelper
                 .Parameters.Add(New OleDbParameter()).Value = ls_communicationtype
             End With
             Dim retval As Object = cmd.ExecuteScalar()
-            If Not String.IsNullOrEmpty(retval.ToString()) Then
+            If retval IsNot Nothing AndAlso Not String.IsNullOrEmpty(retval.ToString()) Then
                 Return CInt(retval)
 
             End If
@@ -1232,13 +1233,15 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
                 .Parameters.Add(New OleDbParameter()).Value = li_communication_id
+                ' Only a telephone number has an extension after its last "x".
+                Dim hasExtension As Boolean = imageid <> gCommunicationType.EMail AndAlso imageid <> gCommunicationType.WebSite AndAlso ls_description.IndexOf("x") > -1
                 .Parameters.Add(New OleDbParameter()).Value =
                     lf_GetFieldValue(
-                        If(ls_description.IndexOf("x") > -1,
+                        If(hasExtension,
                            ls_description.Substring(0, ls_description.LastIndexOf("x")), ls_description), 49)
                 .Parameters.Add(New OleDbParameter()).Value =
                     lf_GetFieldValue(
-                        If(ls_description.IndexOf("x") > -1, ls_description.Substring(ls_description.LastIndexOf("x")),
+                        If(hasExtension, ls_description.Substring(ls_description.LastIndexOf("x")),
                            ""), 9)
                 .Parameters.Add(New OleDbParameter()).Value = li_contactid
                 .Parameters.Add(New OleDbParameter()).Value = GlobalOlClientID
@@ -1329,6 +1332,7 @@ Public Class clsArchiOfficeHelper
                 .CommandText = ls_communicationTypeIDSQL
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
+                .Parameters.Add(New OleDbParameter()).Value = ls_typename
             End With
             Return CType(cmd.ExecuteScalar, Long) + 1
         End If
@@ -1464,9 +1468,9 @@ Public Class clsArchiOfficeHelper
                 Else
                     Dim durationvalue As Single = 0.0
                     If isreccurringevent Then
-                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,flag_repeating_event, event_recurrence_id,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,?,?,?,?,?,?,?,?)"
+                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,flag_repeating_event, event_recurrence_id,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,?,?,?,?,?,?,?)"
                     Else
-                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,?,?,?,?,?,?,?)"
+                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,?,?,?,?,?,?)"
                     End If
                     If lb_alldayevent Then
                         durationvalue = 24
@@ -1534,7 +1538,7 @@ Public Class clsArchiOfficeHelper
                 Else
                     .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(clc_project_number & ":" & clc_project_name, 148)
                 End If
-                .Parameters.Add(New OleDbParameter()).Value = projectID.ToString
+                .Parameters.Add(New OleDbParameter()).Value = If(projectID = Guid.Empty, DBNull.Value, CObj(projectID.ToString))
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(eventtypename, 28)
             End With
             cmd.ExecuteNonQuery()
@@ -1736,7 +1740,7 @@ Public Class clsArchiOfficeHelper
                        .CommandText.Replace("[DURATION]", "duration=0,")
                     Else
                         .CommandText =
-                      .CommandText.Replace("[DURATION]", "duration=" & (li_duration / 60).ToString & ",")
+                      .CommandText.Replace("[DURATION]", "duration=" & (li_duration / 60).ToString(Globalization.CultureInfo.InvariantCulture) & ",")
                     End If
 
                 End If
@@ -1830,7 +1834,7 @@ Public Class clsArchiOfficeHelper
                 cmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
-
+            OnAOOutlookErrorEvnt("gf_CreaterNewEventAttendee", New AOOutlookErrArgs(ex.ToString()))
         End Try
     End Sub
 
@@ -1893,7 +1897,7 @@ Public Class clsArchiOfficeHelper
     End Function
 
     Public Shared Function gf_GetContactNameByEmail(ByVal emailaddress As String) As String
-        If String.IsNullOrEmpty(emailaddress) Then Return 0
+        If String.IsNullOrEmpty(emailaddress) Then Return String.Empty
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd

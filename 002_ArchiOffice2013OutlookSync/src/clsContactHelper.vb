@@ -356,10 +356,9 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                     If lsAddress IsNot Nothing Then
                         If lsAddress.Contains(vbCr) Then
                             ls_Address1 = lsAddress.Substring(0, lsAddress.IndexOf(vbCr))
-                            ' Substring from the carriage return keeps it, and any following line
-                            ' feed, at the start of line two: "1 Main St" CR LF "Suite 2" splits
-                            ' into "1 Main St" and CR LF "Suite 2".
-                            ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr))
+                            ' The line break is left out of both lines: "1 Main St" CR LF "Suite 2"
+                            ' splits into "1 Main St" and "Suite 2".
+                            ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                         Else
                             ls_Address1 = .BusinessAddressStreet
                             ls_Address2 = String.Empty
@@ -402,12 +401,14 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                     _addr.Communication.Add(oCom)
                 Next
             End If
-            ' Only the first three e-mails fill Email1 to Email3, and only the first two home
-            ' phones fill the home numbers. Later entries are counted but never written to the
+            ' Only the first three e-mails fill Email1 to Email3, only the first two home phones
+            ' fill the home numbers, and the first three main phones fill the company main,
+            ' callback and other numbers. Later entries are counted but never written to the
             ' contact.
             Dim emailcount As Byte = 1
             Dim workphone As Int16 = 1
             Dim homephone As Integer = 1
+            Dim mainphone As Integer = 1
 
             For Each tCommu As Communication In _addr.Communication
 
@@ -452,8 +453,17 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                         tCommu.description = .PagerNumber
 
                     Case gCommunicationType.Main_Phone
-                        .CompanyMainTelephoneNumber = lf_GetMergeVale(tCommu.description, .CompanyMainTelephoneNumber, lo_RecordPriority)
-                        tCommu.description = .CompanyMainTelephoneNumber
+                        If mainphone = 1 Then
+                            .CompanyMainTelephoneNumber = lf_GetMergeVale(tCommu.description, .CompanyMainTelephoneNumber, lo_RecordPriority)
+                            tCommu.description = .CompanyMainTelephoneNumber
+                        ElseIf mainphone = 2 Then
+                            .CallbackTelephoneNumber = lf_GetMergeVale(tCommu.description, .CallbackTelephoneNumber, lo_RecordPriority)
+                            tCommu.description = .CallbackTelephoneNumber
+                        ElseIf mainphone = 3 Then
+                            .OtherTelephoneNumber = lf_GetMergeVale(tCommu.description, .OtherTelephoneNumber, lo_RecordPriority)
+                            tCommu.description = .OtherTelephoneNumber
+                        End If
+                        mainphone = mainphone + 1
 
                     Case gCommunicationType.WebSite
                         .BusinessHomePage = lf_GetMergeVale(tCommu.description, .BusinessHomePage, lo_RecordPriority)
@@ -468,8 +478,7 @@ Public Class clsContactHelper : Inherits clsAOGeneral
         ' if it is update Then from outlook, then look for other communcicaiton items then sync those items
         If isupdate Then
             ' When updating, every Outlook communication value whose text is not already on this
-            ' address is added, which picks up the callback and other numbers the Select Case
-            ' never maps. Empty values are skipped, and any failure here is ignored.
+            ' address is added. Empty values are skipped, and any failure here is ignored.
             Try
                 Dim ltcommu As List(Of Communication) = gf_GetBusinessCommunication(_addr.contact_id, _addr.address_id, _contact)
                 Dim nontpCom() As String = (From cm As Communication In _addr.Communication Select cm.description).ToArray
@@ -504,7 +513,7 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                 lsAddress = .BusinessAddressStreet
                 If lsAddress.Contains(vbCr) Then
                     ls_Address1 = lsAddress.Substring(0, lsAddress.IndexOf(vbCr))
-                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr))
+                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     ls_Address1 = .BusinessAddressStreet
                     ls_Address2 = String.Empty
@@ -537,8 +546,8 @@ Public Class clsContactHelper : Inherits clsAOGeneral
     End Function
 
     ''' <summary>
-    ''' Always returns thirteen entries, empty values included. The callback, company main and other
-    ''' numbers are all typed as Main_Phone.
+    ''' Always returns thirteen entries, empty values included. The company main, callback and other
+    ''' numbers are all typed as Main_Phone, in the order in which the merge fills them back.
     ''' </summary>
     Public Shared Function gf_GetBusinessCommunication(ByVal contact_id As Guid, ByVal address_id As Guid, ByVal outlookcontact As Outlook.ContactItem) As List(Of Communication)
 
@@ -551,8 +560,8 @@ Public Class clsContactHelper : Inherits clsAOGeneral
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.FAX, .BusinessFaxNumber))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.Pager, .PagerNumber))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.BusinessPhone, .BusinessTelephoneNumber))
-            ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.Main_Phone, .CallbackTelephoneNumber))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.Main_Phone, .CompanyMainTelephoneNumber))
+            ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.Main_Phone, .CallbackTelephoneNumber))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.WebSite, .BusinessHomePage))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.HomePhone, .HomeTelephoneNumber))
             ltcommu.Add(New Communication(contact_id, address_id, gCommunicationType.HomePhone, .Home2TelephoneNumber))
@@ -584,7 +593,7 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                 lsAddress = .HomeAddressStreet
                 If lsAddress.Contains(vbCr) Then
                     ls_Address1 = lsAddress.Substring(0, lsAddress.IndexOf(vbCr))
-                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr))
+                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     ls_Address1 = .HomeAddressStreet
                     ls_Address2 = String.Empty
@@ -634,7 +643,7 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                 lsAddress = .OtherAddressStreet
                 If lsAddress.Contains(vbCr) Then
                     ls_Address1 = lsAddress.Substring(0, lsAddress.IndexOf(vbCr))
-                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr))
+                    ls_Address2 = lsAddress.Substring(lsAddress.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     ls_Address1 = .OtherAddressStreet
                     ls_Address2 = String.Empty

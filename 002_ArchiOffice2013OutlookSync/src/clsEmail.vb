@@ -201,6 +201,7 @@ L0:
                 lo_newMail.HTMLBody = "<br><br>" + GetSignature(signpath) + "<br>" + lo_newMail.HTMLBody
             End If
         Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("lf_CreateNewMail", New AOOutlookErrArgs(ex.ToString()))
         End Try
 
         Return lo_newMail
@@ -471,6 +472,7 @@ L0:
                 clsArchiOfficeHelper.gf_CreateNewDocument(previousID, ltachment.Parent.CreationTime, ltachment.Parent.LastModificationTime, ltachment.Parent.CreationTime, ltachment.FileName, ltachment.FileName, GlobalOlClientID, GlobalUserID, projectNmber, projectNameFull, projectName, AOfolderPath, clc_Project_folder, 1, Guid.Empty, projectid, ltachment.FileName, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", filetype)
                 clsArchiOfficeHelper.gf_CreateEmailAttachment(Guid.NewGuid(), CurrentMailID, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", DateTime.Now, GlobalUserID, GlobalUserID, DateTime.Now, GlobalOlClientID, previousID, ltachment.FileName, "F9K-A050203-0-" + attachmentCount.ToString() + "." + filetype, ltachment.FileName)
                 ltachment.SaveAsFile(attachmentFile)
+                attachmentCount += 1
 
             Next
         Catch ex As Exception
@@ -487,7 +489,7 @@ L0:
             Dim namelist As String = String.Join(",", AOattachment.Cast(Of Object).[Select](Function(atch) "'" & atch.FileName.Replace("'", "''") & "'").ToArray())
 
             Dim contactdtls As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" + namelist + ") and email_id='" + li_currentemilid.ToString + "'", "")
-            If contactdtls IsNot Nothing Then
+            If contactdtls IsNot Nothing AndAlso contactdtls.Rows.Count > 0 Then
                 namelist = String.Join(",", (From t In contactdtls.AsEnumerable Select t.Field(Of String)("ID")).ToArray())
 
                 namelist = namelist.Replace("|.", "'")
@@ -525,7 +527,7 @@ L0:
                 Dim StorageStructureString As String
                 Dim lo_datatable As DataTable
                 Dim projecnamefull As String
-                Dim dtEmailSyncMessages As DataTable
+                Dim dtEmailSyncMessages As DataTable = Nothing
                 Dim EmailContactID As New List(Of String)
                 EmailContactID.Add(loginusercontactid.ToString())
 
@@ -626,6 +628,8 @@ L0:
                             End If
 
                         Catch ex As Exception
+                            OnAOOutlookErrorEvnt.Invoke("gf_SyncMail", New AOOutlookErrArgs("BaseFolder:" + folder.BaseFolder + ": EmailParentFolder:" + folder.EmailParentFolder + ex.ToString))
+                            isSyncSuccessful = False
                         End Try
                     Next
 
@@ -642,15 +646,16 @@ L0:
         If isSyncSuccessful Then
             gf_SetLastSyncDate(Outlook.OlItemType.olMailItem, DateTime.Now.AddMinutes(-5))
         End If
+        Return isSyncSuccessful
     End Function
     Public Shared Sub lf_AddNewEmailsToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String, ByVal projectFolder As String, ByRef listOfeamil As List(Of Object), EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
         Dim doc_id As Guid
         Dim folderpath As String
         Dim emailOuter As Integer = 0
-        Dim processedEmailCount As Byte = 1
+        Dim processedEmailCount As Int64 = 1
         For Each email In listOfeamil
             Try
-                AOOutlookSyncInPrograss.Invoke("syncing emails from " + parentfolder, listOfeamil.Count, processedEmailCount)
+                AOOutlookSyncInPrograss.Invoke("syncing emails from " + parentfolder, listOfeamil.Count, CInt(processedEmailCount))
                 processedEmailCount += 1
                 Dim omail As Outlook.MailItem
                 Try
@@ -786,7 +791,7 @@ L0:
 
                         ls_email_values += Recip.Address + ", "
                     Else
-                        ls_email_values += "'" + Recip.Address + "' ,"
+                        ls_email_values += "'" + Recip.Address.Replace("'", "''") + "' ,"
                     End If
                 Else
                     s_emailAddress = GetSMTPAddress(Recip, PR_SMTP_ADDRESS)
@@ -794,7 +799,7 @@ L0:
                         If "'" + s_emailAddress + "'" = s_emailAddress Then
                             ls_email_values += s_emailAddress + ", "
                         Else
-                            ls_email_values += "'" + s_emailAddress + "' ,"
+                            ls_email_values += "'" + s_emailAddress.Replace("'", "''") + "' ,"
 
                         End If
                     End If

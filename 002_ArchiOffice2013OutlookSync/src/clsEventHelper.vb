@@ -559,13 +559,14 @@ Public Class clsEventHelper
                             If tbl.Rows(0)("DayOfMonth") <= 31 AndAlso tbl.Rows(0)("DayOfMonth") >= 1 Then
                                 Short.TryParse(tbl.Rows(0)("DayOfMonth"), recPatter.DayOfMonth)
                             End If
-                            If tbl.Rows(0)("MonthOfYear") <= 12 AndAlso tbl.Rows(0)("MonthOfYear") >= 1 Then
+                            ' The month is stored from 0 (January) to 11, as the write-back stores it.
+                            If tbl.Rows(0)("MonthOfYear") <= 11 AndAlso tbl.Rows(0)("MonthOfYear") >= 0 Then
                                 Short.TryParse(tbl.Rows(0)("MonthOfYear"), recPatter.MonthOfYear)
+                                recPatter.MonthOfYear = recPatter.MonthOfYear + 1
                             End If
-                            recPatter.MonthOfYear = recPatter.MonthOfYear + 1
                         Else
                             recPatter.RecurrenceType = OlRecurrenceType.olRecursYearNth
-                            If tbl.Rows(0)("MonthOfYear") <= 12 AndAlso tbl.Rows(0)("MonthOfYear") >= 1 Then
+                            If tbl.Rows(0)("MonthOfYear") <= 11 AndAlso tbl.Rows(0)("MonthOfYear") >= 0 Then
                                 Short.TryParse(tbl.Rows(0)("MonthOfYear"), recPatter.MonthOfYear)
                                 recPatter.MonthOfYear = recPatter.MonthOfYear + 1
                             End If
@@ -637,6 +638,7 @@ Public Class clsEventHelper
                 Return Nothing
             End If
         Catch ex As System.Exception
+            OnAOOutlookErrorEvnt("CreateRecurringAppointment", New AOOutlookErrArgs(ex.ToString()))
         End Try
 
 
@@ -918,11 +920,9 @@ Public Class clsEventHelper
         End Select
     End Sub
     ''' <summary>
-    ''' On Error Resume Next means any failing step is skipped and the remaining database writes and
-    ''' the Save still run.
+    ''' A failing step stops the save; the caller reports the error, and the item stays unsynced.
     ''' </summary>
     Private Shared Sub lf_SaveAppointment(ByRef _app As Outlook.AppointmentItem, ByVal defaultreceipt As String, ByRef loginuserid As Guid, ByVal recid As Guid, Optional ByVal isReccuring As Boolean = False, Optional ByRef outlookidls As String = "")
-        On Error Resume Next
 
         Dim recpcount = (From r As Recipient In _app.Recipients
                          Select r.Address).Distinct.ToList
@@ -938,14 +938,15 @@ Public Class clsEventHelper
         Next
 
 
-        Dim dt As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " & String.Join(",", usersids.ToArray) & " )", "")
+        Dim dt As DataTable = If(usersids.Count = 0, New DataTable, clsArchiOfficeHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " & String.Join(",", usersids.ToArray) & " )", ""))
 
         Dim i As Short = 0
         Dim ls_asubject As String = _app.Subject
 
         ' Splits a subject in the "[number][name]:title" layout. Example: "[P-12][Main
-        ' St]:Kickoff" gives cprname "P-12", projname "Main St" and subject "Kickoff".
-        If ls_asubject.Contains(":") AndAlso ls_asubject.Length > 0 Then
+        ' St]:Kickoff" gives cprname "P-12", projname "Main St" and subject "Kickoff"; any other
+        ' subject is kept whole.
+        If ls_asubject Like "[[]*][[]*]:*" Then
             cprname = ls_asubject.Substring(1, ls_asubject.IndexOf("]", 1) - 1)
             projname = ls_asubject.Substring(ls_asubject.IndexOf("]") + 2)
             If projname.Length > 0 Then
@@ -961,7 +962,7 @@ Public Class clsEventHelper
             i = i + 1
 
             Guid.TryParse(dtr("contact_id").ToString, conid)
-            toname = dtr(1)
+            toname = dtr(1).ToString()
             clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, eventid, GlobalUserID.ToString, conid.ToString, toname, False)
 
         Next
