@@ -50,9 +50,13 @@ Public Class ContactTests
         Dim item As ContactItem = ContactsFolder().Items.Add(OlItemType.olContactItem)
         item.FirstName = "Bob"
         item.LastName = "Roe"
+        item.BusinessAddressStreet = "1 Oak St" & vbCrLf & "Suite 2"
         item.BusinessAddressCity = "Ogdenville"
         item.HomeAddressCity = "North Haverbrook"
-        item.Email1Address = "bob@roe.org"
+        item.Email1Address = "bob.fox@roe.org"
+        item.CompanyMainTelephoneNumber = "555-0101"
+        item.CallbackTelephoneNumber = "555-0102"
+        item.OtherTelephoneNumber = "555-0103"
         item.Save()
 
         clsContactHelper.gf_SyncContacts(True)
@@ -60,9 +64,20 @@ Public Class ContactTests
         Dim bobID As String = Sqlite(db, "select contact_id from contact where first_name='Bob';")
         Assert.Equal(bobID, item.UserProperties("ArchiID").Value)
         Assert.Equal("Business|Ogdenville|1" & vbLf & "Home|North Haverbrook|0" & vbLf & "Other||0", Sqlite(db, "select tab_name||'|'||ifnull(city,'')||'|'||sync_flag from address where contact_id='" & bobID & "' order by tab_number;"))
-        Assert.Equal("bob@roe.org", Sqlite(db, "select description from communications where contact_id='" & bobID & "' and system_type_id=4;"))
+        Assert.Equal("bob.fox@roe.org", Sqlite(db, "select description from communications where contact_id='" & bobID & "' and system_type_id=4;"))
         Assert.Equal(item.UserProperties("OUTLOOKID").Value, Sqlite(db, "select sync_id_outlook from user_sync_contact where contact_id='" & bobID & "';"))
         Assert.Equal(2, ContactsFolder().Items.Count)
+
+        ' Merged back from the newer database, the two street lines and the three main numbers keep
+        ' their places on both sides.
+        Sqlite(db, "update contact set modify_date='" & Date.Now.AddMinutes(1).ToString("yyyy-MM-dd HH:mm:ss") & "' where contact_id='" & bobID & "';")
+        clsContactHelper.gf_SyncContacts(True)
+        clsContactHelper.gf_SyncContacts(True)
+        item = ContactsFolder().Items.Cast(Of ContactItem)().Single(Function(c) c.LastName = "Roe")
+        Assert.Equal({"1 Oak St" & vbCrLf & "Suite 2", "555-0101", "555-0102", "555-0103"}, {item.BusinessAddressStreet, item.CompanyMainTelephoneNumber, item.CallbackTelephoneNumber, item.OtherTelephoneNumber})
+        Assert.Equal("1 Oak St|Suite 2", Sqlite(db, "select address1||'|'||address2 from address where contact_id='" & bobID & "' and tab_number=1;"))
+        Assert.Equal("555-0101|555-0102|555-0103", Sqlite(db, "select group_concat(description, '|') from (select description from communications where address_id=(select address_id from address where contact_id='" & bobID & "' and tab_number=1) and system_type_id=8 order by sort_order);"))
+        Assert.Empty(Errors)
     End Sub
 
     <Fact>

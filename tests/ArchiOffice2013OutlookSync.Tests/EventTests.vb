@@ -35,7 +35,7 @@ Public Class EventTests
         Assert.Equal(kickoff.UserProperties("OUTLOOKID").Value, Sqlite(db, "select sync_id_outlook from user_sync_event where event_id=1;"))
 
         ' Outlook is the newer side now: its changes go to the database, a known contact among the
-        ' recipients becomes an attendee.
+        ' recipients becomes an attendee; a decimal comma in the culture does not reach the SQL.
         Threading.Thread.Sleep(1100)
         kickoff.Body = "new agenda"
         kickoff.Recipients.Add("jane@acme.org")
@@ -43,8 +43,15 @@ Public Class EventTests
         task.Complete = True
         task.Recipients.Add("jane@acme.org")
         task.Save()
-        clsEventHelper.gf_SyncEvents(False)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            clsEventHelper.gf_SyncEvents(False)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Empty(Errors)
+        Assert.Equal("1.5", Sqlite(db, "select duration from event where event_id=1;"))
         Assert.Equal("new agenda", Sqlite(db, "select description from event where event_id=1;"))
         Assert.Equal("Done|1", Sqlite(db, "select clc_eventstatus||'|'||flag_progress_done from event where event_id=2;"))
         Assert.Equal("1|2", Sqlite(db, "select group_concat(event_id, '|') from event_attendee where contact_id='" & ContactTests.Jane & "';"))
@@ -75,6 +82,10 @@ Public Class EventTests
             .Occurrences = 10
         End With
         standup.Save()
+        Dim reply As AppointmentItem = calendarFolder.Items.Add(OlItemType.olAppointmentItem)
+        reply.Subject = "Re: budget"
+        reply.Start = #12/4/2026 8:00:00 AM#
+        reply.Save()
         Dim call1 As TaskItem = clsAOGeneral.gf_GetArchiFolder(OlItemType.olTaskItem).Items.Add(OlItemType.olTaskItem)
         call1.Subject = "Call client"
         call1.Save()
@@ -82,16 +93,18 @@ Public Class EventTests
         clsEventHelper.gf_SyncEvents(True)
 
         Assert.Empty(Errors)
-        Assert.Equal("Lunch|P-12|eeeeeeee-0000-0000-0000-000000000001|00000003-0000-0000-0000-000000000000|0",
-                     Sqlite(db, "select name||'|'||clc_project_number||'|'||project_id||'|'||event_type_id||'|'||ifnull(flag_repeating_event,0) from event where name='Lunch';"))
+        Assert.Equal("Lunch|P-12|eeeeeeee-0000-0000-0000-000000000001|00000003-0000-0000-0000-000000000000|0|0|1",
+                     Sqlite(db, "select name||'|'||clc_project_number||'|'||project_id||'|'||event_type_id||'|'||ifnull(flag_repeating_event,0)||'|'||flag_all_day_event||'|'||clc_flag_outlook from event where name='Lunch';"))
+        Assert.Equal("1|0|1", Sqlite(db, "select flag_repeating_event||'|'||flag_all_day_event||'|'||clc_flag_outlook from event where name='Standup';"))
+        Assert.Equal("|", Sqlite(db, "select ifnull(clc_project_number,'')||'|'||ifnull(project_id,'') from event where name='Re: budget';"))
         Assert.Equal("Daily|10|2", Sqlite(db, "select r.pattern||'|'||r.number_of_occurrences||'|'||r.range_type from event e join event_recurrence r on r.event_recurrence_id=e.event_recurrence_id where e.name='Standup';"))
         Assert.Equal("00000002-0000-0000-0000-000000000000", Sqlite(db, "select event_type_id from event where name='Call client';"))
-        Assert.Equal("6", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
+        Assert.Equal("7", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
         Assert.Equal("aaaaaaaa-0000-0000-0000-000000000009", Sqlite(db, "select distinct contact_id from event_attendee;"))
 
         ' A second sync files none of them again.
         clsEventHelper.gf_SyncEvents(True)
-        Assert.Equal("6", Sqlite(db, "select count(*) from event;"))
+        Assert.Equal("7", Sqlite(db, "select count(*) from event;"))
     End Sub
 
     <Fact>
