@@ -608,7 +608,7 @@ L0:
                                 Dim lo_toDoid_tbl As DataTable = clsArchiOfficeHelper.gf_GetCompanyEmailInfo(folder.EmailParentFolder.ToUpper(), ls_OutlookID)
                                 If lo_toDoid_tbl IsNot Nothing AndAlso lo_toDoid_tbl.Rows.Count > 0 Then
                                     Dim lo_taskid As Guid
-                                    Guid.TryParse(lo_toDoid_tbl.Rows(0)("document_id"), lo_taskid)
+                                    Guid.TryParse(lo_toDoid_tbl.Rows(0)("document_id").ToString(), lo_taskid)
                                     For Each contctid In EmailContactID
                                         If contctid = loginusercontactid.ToString Then
                                             Dim email_id As Int64 = clsArchiOfficeHelper.gf_IsEmailExists(loginusercontactid, ls_OutlookID)

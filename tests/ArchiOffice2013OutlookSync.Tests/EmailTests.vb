@@ -101,4 +101,17 @@ Public Class EmailTests
         Assert.Equal("255", Sqlite(db, "select count(*) from email where email_subject<>'Plans';"))
         Assert.Empty(Errors)
     End Sub
+
+    <Fact>
+    Public Sub ACompanyMailIsLinkedToContactsThatJoinTheCompanyAfterItWasFiled()
+        Dim db As String = NewDatabase(Rows & "UPDATE contact SET company_name='Acme' WHERE last_name='Doe';")
+        NewMail(clsAOGeneral.gf_GetArchiFolder(OlItemType.olMailItem).Folders.Add("Company eMails").Folders.Add("Acme"), "Company news")
+        clsEmail.gf_SyncEmail()
+        Sqlite(db, "UPDATE contact SET company_name='Acme' WHERE last_name='Roe';")
+
+        clsEmail.gf_SyncEmail()
+
+        Assert.Empty(Errors)
+        Assert.Equal("aaaaaaaa-0000-0000-0000-000000000001,aaaaaaaa-0000-0000-0000-000000000002", Sqlite(db, "select group_concat(contact_id) from (select dc.contact_id from document_contact dc join email e on e.document_id=dc.document_id where e.email_subject='Company news' order by dc.contact_id);"))
+    End Sub
 End Class
