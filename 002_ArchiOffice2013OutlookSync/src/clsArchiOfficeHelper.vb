@@ -2233,9 +2233,9 @@ Public Class clsArchiOfficeHelper
         Return String.Join(",", placeholders.ToArray())
     End Function
 
-    Private Shared Function lf_GetFieldValue(ByVal ls_fieldval As String, Optional ByVal NoofChar As Short = 0) As String
+    Private Shared Function lf_GetFieldValue(ByVal ls_fieldval As String, Optional ByVal NoofChar As Short = 0) As Object
         If String.IsNullOrEmpty(ls_fieldval) Then
-            Return DBNull.Value.ToString
+            Return DBNull.Value
         Else
             If NoofChar > 0 Then
                 If ls_fieldval.Length >= NoofChar Then
