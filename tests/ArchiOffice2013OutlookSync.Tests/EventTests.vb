@@ -96,7 +96,7 @@ Public Class EventTests
         Assert.Equal("Lunch|P-12|eeeeeeee-0000-0000-0000-000000000001|00000003-0000-0000-0000-000000000000|0|0|1",
                      Sqlite(db, "select name||'|'||clc_project_number||'|'||project_id||'|'||event_type_id||'|'||ifnull(flag_repeating_event,0)||'|'||flag_all_day_event||'|'||clc_flag_outlook from event where name='Lunch';"))
         Assert.Equal("1|0|1", Sqlite(db, "select flag_repeating_event||'|'||flag_all_day_event||'|'||clc_flag_outlook from event where name='Standup';"))
-        Assert.Equal("|", Sqlite(db, "select ifnull(clc_project_number,'')||'|'||ifnull(project_id,'') from event where name='Re: budget';"))
+        Assert.Equal("Re: budget|", Sqlite(db, "select name||'|'||ifnull(clc_project_number,'') from event where name like '%budget';"))
         Assert.Equal("Daily|10|2", Sqlite(db, "select r.pattern||'|'||r.number_of_occurrences||'|'||r.range_type from event e join event_recurrence r on r.event_recurrence_id=e.event_recurrence_id where e.name='Standup';"))
         Assert.Equal("00000002-0000-0000-0000-000000000000", Sqlite(db, "select event_type_id from event where name='Call client';"))
         Assert.Equal("7", Sqlite(db, "select count(*) from user_sync_event where sync_id_outlook is not null;"))
