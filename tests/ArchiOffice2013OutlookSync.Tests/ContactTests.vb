@@ -72,7 +72,6 @@ Public Class ContactTests
         ' their places on both sides.
         Sqlite(db, "update contact set modify_date='" & Date.Now.AddMinutes(1).ToString("yyyy-MM-dd HH:mm:ss") & "' where contact_id='" & bobID & "';")
         clsContactHelper.gf_SyncContacts(True)
-        clsContactHelper.gf_SyncContacts(True)
         item = ContactsFolder().Items.Cast(Of ContactItem)().Single(Function(c) c.LastName = "Roe")
         Assert.Equal({"1 Oak St" & vbCrLf & "Suite 2", "555-0101", "555-0102", "555-0103"}, {item.BusinessAddressStreet, item.CompanyMainTelephoneNumber, item.CallbackTelephoneNumber, item.OtherTelephoneNumber})
         Assert.Equal("1 Oak St|Suite 2", Sqlite(db, "select address1||'|'||address2 from address where contact_id='" & bobID & "' and tab_number=1;"))
