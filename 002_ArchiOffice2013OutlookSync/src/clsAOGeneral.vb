@@ -68,6 +68,8 @@ Public Class clsAOGeneral
     Protected Shared go_Appointment As AppointmentItem = Nothing
     Protected Shared go_Task As TaskItem = Nothing
     Protected Shared gb_syncprocess As Boolean = False
+    ''' <summary>An event subject that names its project: "[number][name]:title".</summary>
+    Protected Const gs_ProjectSubjectLayout As String = "[[]*][[]*]:*"
     ''' <summary>
     ''' Chosen once per process. The first 13 characters of a Guid are 8 hex digits, a hyphen and 4
     ''' hex digits.
@@ -629,7 +631,7 @@ Public Class clsAOGeneral
                         ls_subject = go_Appointment.Subject
                         ' Expects a bracketed project name, a second bracketed part, then a colon
                         ' before the subject; any other subject is kept whole.
-                        If ls_subject Like "[[]*][[]*]:*" Then
+                        If ls_subject Like gs_ProjectSubjectLayout Then
                             ls_Prjna = ls_subject.Substring(1, ls_subject.IndexOf("]", 1) - 1)
 
                             ls_multipleadd = ls_subject.Substring(ls_subject.IndexOf("]") + 2)
@@ -701,7 +703,7 @@ Public Class clsAOGeneral
 
                     Try
                         ls_subject = go_Task.Subject
-                        If ls_subject Like "[[]*][[]*]:*" Then
+                        If ls_subject Like gs_ProjectSubjectLayout Then
                             ls_projectName = ls_subject.Substring(1, ls_subject.IndexOf("]", 1) - 1)
 
                             ls_projectAddon = ls_subject.Substring(ls_subject.IndexOf("]") + 2)

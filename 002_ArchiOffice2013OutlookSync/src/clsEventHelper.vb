@@ -946,7 +946,7 @@ Public Class clsEventHelper
         ' Splits a subject in the "[number][name]:title" layout. Example: "[P-12][Main
         ' St]:Kickoff" gives cprname "P-12", projname "Main St" and subject "Kickoff"; any other
         ' subject is kept whole.
-        If ls_asubject Like "[[]*][[]*]:*" Then
+        If ls_asubject Like gs_ProjectSubjectLayout Then
             cprname = ls_asubject.Substring(1, ls_asubject.IndexOf("]", 1) - 1)
             projname = ls_asubject.Substring(ls_asubject.IndexOf("]") + 2)
             If projname.Length > 0 Then
