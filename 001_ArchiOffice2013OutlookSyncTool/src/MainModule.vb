@@ -318,7 +318,6 @@ Module MainModule
         Dim array() As String, ls_UpdateMessage As String, CurrentVMajor As String, CurrentVMinor As String, CurrentVBuild As String
         Dim ls_File As String = ""
         Dim gb_UseCommonFolder As Boolean = False
-        Dim ErrorMessage As String = String.Empty
 
         'Check whether update is downloaded and the user wants to install it
         If gf_GetRegSetting(REGFOLDER, "GENERAL", "RunUpdate", "0") = "1" Then
@@ -381,7 +380,7 @@ StartNoReturn:
 
         If New Version(CInt(CheckVMajor), CInt(CheckVMinor), CInt(CheckVBuild)) > New Version(CInt(CurrentVMajor), CInt(CurrentVMinor), CInt(CurrentVBuild)) Then
             If CheckBMajor = "1" Then
-                GoTo 4
+                GoTo Finish
             End If
 
             ls_File = ""
@@ -442,7 +441,7 @@ StartNoReturn:
         If Not MessageOnly Then  'we know there is no updates, this is a click for an update 
             gp_ShowMessage("You are using the latest version of " & gs_AppName & " Outlooks Sync Tool")
         End If
-4:
+Finish:
     End Sub
     Public Function CheckConnection() As Boolean
         Try

@@ -347,7 +347,7 @@ Public Class clsAOGeneral
         Catch ex As System.Exception
             OnAOOutlookErrorEvnt.Invoke("gf_OpenArchiOfficeConnection", New AOOutlookErrArgs("ConnectinString:" & gsArchiOfficeConnectionString & Environment.NewLine & ex.ToString()))
             MessageBox.Show("Sync tool is unable to connect with " & gs_AppName & " database. Please make sure it is running.", CStr(gs_MessageBoxTitle), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
-            Environment.[Exit](0)
+            Environment.Exit(0)
             Return False
         End Try
     End Function
@@ -363,7 +363,7 @@ Public Class clsAOGeneral
             Return True
         Catch ex As System.Exception
             OnAOOutlookErrorEvnt.Invoke("gf_OpenArchiOfficeConnection", New AOOutlookErrArgs(ex.ToString()))
-            Environment.[Exit](0)
+            Environment.Exit(0)
             Return False
         End Try
     End Function
@@ -401,7 +401,7 @@ Public Class clsAOGeneral
         Catch ex As System.Exception
             OnAOOutlookErrorEvnt.Invoke("gf_OutLookApplication", New AOOutlookErrArgs(ex.ToString))
             MessageBox.Show("Sync tool was unable to connect with  outlook on this system. Please make sure it is running.", CStr(gs_MessageBoxTitle), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
-            Environment.[Exit](0)
+            Environment.Exit(0)
 
         End Try
     End Function
@@ -421,7 +421,7 @@ Public Class clsAOGeneral
             If lo_namespacefolder.Name = gs_OutlookBaseFolderName Then
                 ' DefaultIfEmpty().First() gives Nothing when no subfolder has that name, which
                 ' triggers the Add below.
-                lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().[First]()
+                lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
                 If lo_ArchioFoler Is Nothing Then
                     lo_ArchioFoler = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                 End If
@@ -439,7 +439,7 @@ Public Class clsAOGeneral
                     ' Overwrites the configured base name, so later calls find this store in the
                     ' first loop.
                     gs_OutlookBaseFolderName = "Outlook Data File"
-                    lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().[First]()
+                    lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
                     If lo_ArchioFoler Is Nothing Then
                         lo_ArchioFoler = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                     End If
@@ -957,7 +957,7 @@ Public Class clsAOGeneral
             Dim lo_outltitm As Object = Nothing
             Dim lo_folder As MAPIFolder = CType(ls_itemId, MAPIFolder)
 
-            lo_outltitm = (From otitm In lo_folder.Items Where otitm.UserProperties("OUTLOOKID") IsNot Nothing AndAlso otitm.UserProperties("OUTLOOKID").Value.ToString() = ls_entryID).DefaultIfEmpty.[First]()
+            lo_outltitm = (From otitm In lo_folder.Items Where otitm.UserProperties("OUTLOOKID") IsNot Nothing AndAlso otitm.UserProperties("OUTLOOKID").Value.ToString() = ls_entryID).DefaultIfEmpty.First()
 
             Return lo_outltitm
         Else

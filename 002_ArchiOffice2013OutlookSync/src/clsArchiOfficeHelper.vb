@@ -35,7 +35,6 @@ Public Class clsArchiOfficeHelper
                                           Optional ByVal isincludelist As Boolean = False, Optional ByVal includebothlist As Boolean = False) As DataTable
         If Not lastmodifydate.HasValue Then lastmodifydate = Date.MinValue
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 If Not lastmodifydate.HasValue Then
@@ -96,7 +95,6 @@ Public Class clsArchiOfficeHelper
     Public Shared Function gf_GetContactsIDbyFirstnamelastName(ByVal firstName As String, ByVal lastname As String) As Guid
         If String.IsNullOrEmpty(firstName) OrElse String.IsNullOrEmpty(lastname) Then Return Guid.Empty
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText = "select contact_id from contact where rtrim(ltrim(first_name))=? and rtrim(ltrim(last_name))=?  "
@@ -131,7 +129,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetAddressByContact(ByVal _contactid As Integer) As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText = ls_contactAddressSQL
@@ -149,7 +146,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetContactPrefrenceValues(ByVal prefType As String) As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim prefvalueids As Short = 0
             Select Case prefType.ToUpper
                 Case "CUSTOMCHECKBOX"
@@ -171,7 +167,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetUser_EamilSyncOption(ByVal user_id As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText =
@@ -188,7 +183,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetDataTable(ByVal sSQL As String, Optional ByVal tablename As String = "") As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             _cmd = gf_GetCommand()
             _cmd.Parameters.Clear()
             With _cmd
@@ -206,7 +200,6 @@ Public Class clsArchiOfficeHelper
     Public Shared Function gf_ExecuteScalar(ByVal sSQL As String) As Object
         Try
             If gf_OpenArchiOfficeConnection() Then
-                Dim con As OleDbConnection = ArchiOfficeConnection
                 Dim cmd As OleDbCommand = gf_GetCommand()
                 With cmd
                     .CommandText = sSQL
@@ -222,7 +215,6 @@ Public Class clsArchiOfficeHelper
     Public Shared Function gf_ExecuteNonQuery(ByVal sSQL As String) As Integer
         Try
             If gf_OpenArchiOfficeConnection() Then
-                Dim con As OleDbConnection = ArchiOfficeConnection
                 Dim cmd As OleDbCommand = gf_GetCommand()
                 With cmd
                     .CommandText = sSQL
@@ -251,7 +243,6 @@ Public Class clsArchiOfficeHelper
             Dim param As New OleDbParameter
             param.Value = _contactid
             cmd.Parameters.Add(param)
-            Dim numOfParams As Integer = cmd.Parameters.Count
             Dim da As New OleDbDataAdapter(cmd)
             Dim dt As New DataTable("Archi_ContactAddress")
             da.Fill(dt)
@@ -261,7 +252,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetCompanyEmailInfo(ByVal companyName As String, ByVal outlookid As String) As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText =
@@ -296,7 +286,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetOutlookEntryID(ByVal _itemid As Object, ByVal tablename As String) As String
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText = "select sync_id_outlook from  " & tablename & " where " &
@@ -314,7 +303,6 @@ Public Class clsArchiOfficeHelper
     Public Shared Function gf_GetProjectIDPlusFolder(ByVal projectnumber As String) As String
         If String.IsNullOrEmpty(projectnumber) Then Return String.Empty
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText = "select convert(varchar,project_id)+':'+isnull(folder,'0')  from project where project_number=? "
@@ -331,7 +319,6 @@ Public Class clsArchiOfficeHelper
                                                                          ByVal _addresstype As String) _
                                                                          As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText = gs_contactbusinessAddressWithDetailSQL
@@ -352,7 +339,6 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Function gf_GetCommunicationDetailByAddress(ByVal _addressid As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText =
@@ -378,7 +364,6 @@ Public Class clsArchiOfficeHelper
             LastModificationDate = Date.Now.AddYears(-10)
         End If
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             If Not LastModificationDate.HasValue Then
                 LastModificationDate = Date.Now.AddYears(-10)
             End If
@@ -2059,7 +2044,6 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Parameters.Add(New OleDbParameter()).Value = li_emailid
             End With
-            Dim numOfParams As Integer = cmd.Parameters.Count
             Dim da As New OleDbDataAdapter(cmd)
             Dim dt As New DataTable("Archi_Email")
             da.Fill(dt)
@@ -2372,7 +2356,6 @@ Public Class clsArchiOfficeHelper
     Public Shared Sub gf_CreateProjectDocument(ByVal document_id As Guid, ByVal project_id As Guid,
                                                ByVal ol_client_id As Integer)
         If gf_OpenArchiOfficeConnection() Then
-            Dim con As OleDbConnection = ArchiOfficeConnection
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText =

@@ -406,7 +406,6 @@ Public Class clsContactHelper : Inherits clsAOGeneral
             ' callback and other numbers. Later entries are counted but never written to the
             ' contact.
             Dim emailcount As Byte = 1
-            Dim workphone As Int16 = 1
             Dim homephone As Integer = 1
             Dim mainphone As Integer = 1
 

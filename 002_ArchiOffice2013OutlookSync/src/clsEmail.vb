@@ -63,7 +63,7 @@ Public Class clsEmail
         End If
 
 
-        On Error GoTo L0
+        On Error GoTo NotFound
 
         If Left$(FolderPath, 2) = "\\" Then
             FolderPath = Right$(FolderPath, Len(FolderPath) - 2)
@@ -84,7 +84,7 @@ Public Class clsEmail
         End If
 
         Return objParent
-L0:
+NotFound:
         Return Nothing
     End Function
     Public Shared Sub gf_AddAttachment(ByVal emailid As Guid, ByRef _emal As Outlook.MailItem)
@@ -486,7 +486,7 @@ L0:
             If useragree.ToString.Trim = "0" Then Return False
             If AOattachment.Count = 0 Then Return False
 
-            Dim namelist As String = String.Join(",", AOattachment.Cast(Of Object).[Select](Function(atch) "'" & atch.FileName.Replace("'", "''") & "'").ToArray())
+            Dim namelist As String = String.Join(",", AOattachment.Cast(Of Object).Select(Function(atch) "'" & atch.FileName.Replace("'", "''") & "'").ToArray())
 
             Dim contactdtls As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" + namelist + ") and email_id='" + li_currentemilid.ToString + "'", "")
             If contactdtls IsNot Nothing AndAlso contactdtls.Rows.Count > 0 Then
@@ -504,7 +504,6 @@ L0:
         Dim lastsyncdate As DateTime = gf_GetLastSyncDate(Outlook.OlItemType.olMailItem)
         Dim listOfBaseFolder As List(Of clsEmailSyncHelper) = clsOutlookHelper.gf_GetEmailSyncHelperCollection(lastsyncdate)
         Dim contact_id As Guid = Guid.Empty
-        Dim ls_AoEmailIDs As New Dictionary(Of String, String)
         Dim processedFolderCount As Int64 = 1
         Dim isSyncSuccessful As Boolean = True
         Dim loginusercontactid As Guid = clsArchiOfficeHelper.gf_GetContactIDByUserID(GlobalUserID)
@@ -523,7 +522,6 @@ L0:
                 Dim projectname As String = String.Empty
                 Dim projectnumber As String = String.Empty
                 Dim listofemails As List(Of Object) = Nothing
-                Dim foldersee As String = folder.BaseFolder
                 Dim StorageStructureString As String
                 Dim lo_datatable As DataTable
                 Dim projecnamefull As String
@@ -722,7 +720,6 @@ L0:
         Dim doc_id As Guid = Guid.NewGuid()
         Dim estoreEmail_id As Guid = Guid.NewGuid()
         Dim emailOuter As Int64
-        Dim loginuserid As Guid = GlobalUserID
         clsArchiOfficeHelper.gf_CreateNewEmail(estoreEmail_id, lo_Email.CreationTime, doc_id, lo_Email.BCC, lo_Email.CC, lo_Email.CreationTime, lo_Email.HTMLBody, lo_Email.SentOn, "Sent", lo_Email.Subject, lo_Email.Body, lo_Email.To, lo_Email.SentOnBehalfOfName, lo_Email.ReceivedTime, GlobalOlClientID, lo_Email.LastModificationTime, isProjectMail, projectname, folderpath)
         clsArchiOfficeHelper.gf_CreateNewDocument(doc_id, lo_Email.CreationTime, lo_Email.LastModificationTime, lo_Email.CreationTime, lo_Email.Body, lo_Email.Subject, GlobalOlClientID, GlobalUserID, projectnumber, projectname, projecnamefull, filestroagestructrue, projectFolder, 0, parentid, projectid, "", "Emails/", "eml")
         If isProjectMail Then

@@ -689,7 +689,6 @@ Public Class clsEventHelper
         Else
             li_Apts = clsOutlookHelper.gf_GetIndvidaulRecurringAppointmentList(rec_id)
         End If
-        Dim appcount As Integer = li_Apts.Count
         For Each li_apt In li_Apts
             li_apt.Delete()
         Next
