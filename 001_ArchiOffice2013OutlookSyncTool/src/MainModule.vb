@@ -400,8 +400,8 @@ StartNoReturn:
                     ls_File = gf_GetWebDoc(LatestUpdateFileURL, ShowProgress:=True)
                 End If
             Else  'this is a coming from Form Load where application automatically checks for updates
-                Dim ls_verion As String = CheckVMajor & "." & CheckVMinor & "." & CheckVBuild
-                Dim ls_curverind As String = CurrentVMajor & "." & CurrentVMinor & "." & CurrentVBuild
+                Dim ls_version As String = CheckVMajor & "." & CheckVMinor & "." & CheckVBuild
+                Dim ls_curversion As String = CurrentVMajor & "." & CurrentVMinor & "." & CurrentVBuild
 
                 ls_UpdateMessage = ""
                 ls_UpdateMessage = "{\rtf1\ansi\ansicpg1252\deff0\deflang1033{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}{\f1\fnil Microsoft Sans Serif;}}"
@@ -410,8 +410,8 @@ StartNoReturn:
                 ls_UpdateMessage = ls_UpdateMessage & "based on the most requested features and known problems.\par"
                 ls_UpdateMessage = ls_UpdateMessage & "\par"
 
-                ls_UpdateMessage = ls_UpdateMessage & "Your Current Version is\b\fs24  \fs20 " & ls_curverind & "\par"
-                ls_UpdateMessage = ls_UpdateMessage & "\fs24 Upgrade Version available = " & ls_verion & "\b0\i\f1\par"
+                ls_UpdateMessage = ls_UpdateMessage & "Your Current Version is\b\fs24  \fs20 " & ls_curversion & "\par"
+                ls_UpdateMessage = ls_UpdateMessage & "\fs24 Upgrade Version available = " & ls_version & "\b0\i\f1\par"
                 ls_UpdateMessage = ls_UpdateMessage & "\b\i0\f0\par"
                 ls_UpdateMessage = ls_UpdateMessage & "\ul Whats New is this Version?\par"
                 ls_UpdateMessage = ls_UpdateMessage & "\ulnone\b0\fs20 " & ls_FirstNewFeature & "\par"

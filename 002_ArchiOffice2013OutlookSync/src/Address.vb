@@ -295,7 +295,7 @@ Public Class Address
         End If
         ' This stays Nothing while every entry saves. That way the error event below fires only
         ' when at least one entry failed.
-        Dim s_execption As String = Nothing
+        Dim s_exception As String = Nothing
         For Each single_com As Communication In Me.Communication
             Try
                 ' A failing entry does not stop the loop. Its exception text is appended and the
@@ -306,7 +306,7 @@ Public Class Address
             Catch ex As Exception
                 ' Each failure adds the contact's first name, the counter value and the full
                 ' exception text, so one message can cover several entries.
-                s_execption = s_execption & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
+                s_exception = s_exception & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
             AOOutlookSyncInPrograss(first_name & "AddressTab" & Me.tab_name & " Communication :", Me.Communication.Count, i_add_no - 1)
@@ -314,8 +314,8 @@ Public Class Address
 
         ' All entry failures are raised as one event after the loop, under the source name
         ' "Contact.Save".
-        If Not String.IsNullOrEmpty(s_execption) Then
-            OnAOOutlookErrorEvnt("Contact.Save", New AOOutlookErrArgs(s_execption))
+        If Not String.IsNullOrEmpty(s_exception) Then
+            OnAOOutlookErrorEvnt("Contact.Save", New AOOutlookErrArgs(s_exception))
         End If
         ' Always 1, even when entries failed. Failures are reported only through the error event.
         Return 1

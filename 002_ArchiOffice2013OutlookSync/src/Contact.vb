@@ -451,7 +451,7 @@ Public Class Contact
     ''' Shared by every Contact instance in the process and read without a lock. An empty value
     ''' means the format has not been loaded yet.
     ''' </summary>
-    Private Shared _contaactformat As String = String.Empty
+    Private Shared _contactformat As String = String.Empty
 
 
     ''' <summary>
@@ -461,23 +461,23 @@ Public Class Contact
     Public Shared ReadOnly Property contactformat() As String
         Get
             Try
-                If (String.IsNullOrEmpty(_contaactformat)) Then
+                If (String.IsNullOrEmpty(_contactformat)) Then
 
                     ' This joins preferences to preferences_locale to read the display format
                     ' setting.
                     Dim s_sql As String = "SELECT  contact_name_display_format " & vbTab & "FROM preferences,  preferences_locale " & vbTab & "where  preferences_locale.preferences_locale_id = preferences.preferences_locale_id "
 
-                    _contaactformat = clsArchiOfficeHelper.gf_ExecuteScalar(s_sql)
+                    _contactformat = clsArchiOfficeHelper.gf_ExecuteScalar(s_sql)
 
-                    If Not String.IsNullOrEmpty(_contaactformat) Then
+                    If Not String.IsNullOrEmpty(_contactformat) Then
                         ' The brackets are converted once, before caching, so every reader gets
                         ' the {tag} form.
-                        _contaactformat = _contaactformat.Replace("<", "{").Replace(">", "}")
+                        _contactformat = _contactformat.Replace("<", "{").Replace(">", "}")
                     End If
                 End If
                 ' If an exception occurs, it is reported and the property returns Nothing, which is the
                 ' default for a String property with no Return.
-                Return _contaactformat
+                Return _contactformat
 
             Catch ex As Exception
                 OnAOOutlookErrorEvnt("contactformat", New AOOutlookErrArgs(ex.ToString()))
@@ -505,14 +505,14 @@ Public Class Contact
         ' Progress is reported before the loop, so a contact with no addresses still appears in
         ' the progress output; the value is the number of addresses done.
         AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, 0)
-        Dim s_execption As String = Nothing
+        Dim s_exception As String = Nothing
         For Each single_add As Address In Me.Addresses
             Try
                 single_add.save()
             Catch ex As Exception
                 ' Each failure starts on a new line so several address errors stay readable in one
                 ' message.
-                s_execption = s_execption & Environment.NewLine.ToString() & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
+                s_exception = s_exception & Environment.NewLine.ToString() & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
             AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, i_add_no - 1)
@@ -520,8 +520,8 @@ Public Class Contact
 
         ' One error event covers all failed addresses. It is raised only after every address has
         ' been tried.
-        If Not String.IsNullOrEmpty(s_execption) Then
-            OnAOOutlookErrorEvnt("Contact.Save", New AOOutlookErrArgs(s_execption))
+        If Not String.IsNullOrEmpty(s_exception) Then
+            OnAOOutlookErrorEvnt("Contact.Save", New AOOutlookErrArgs(s_exception))
         End If
         ' Always 1, even when addresses failed. Failures are reported only through the error
         ' event.

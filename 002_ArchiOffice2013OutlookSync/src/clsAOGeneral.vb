@@ -44,8 +44,8 @@ Public Class clsAOGeneral
     Private Shared ls_KeepArachiContactInSeperateFolder As Boolean
 
     Public Shared ld_ServerClientTimeDifferenceInSeconds As Double
-    Private Shared lb_keepArchiAppointmentInSeperateFolere As Boolean
-    Private Shared lb_keepArchiTasksInSeperateFolere As Boolean
+    Private Shared lb_keepArchiAppointmentInSeperateFolder As Boolean
+    Private Shared lb_keepArchiTasksInSeperateFolder As Boolean
     Private Shared li_userID As Guid
     Private Shared gcontactID As Guid
     Protected Shared ls_OutlookID As String
@@ -123,7 +123,7 @@ Public Class clsAOGeneral
     ''' name of the email folder in outlook
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared ls_archiEamilFolderNameInOutlook As String = "ArchiOffice"
+    Private Shared ls_archiEmailFolderNameInOutlook As String = "ArchiOffice"
     Private Shared li_olclientID As Long = 1
 
 #End Region
@@ -148,10 +148,10 @@ Public Class clsAOGeneral
     End Property
     Public Shared Property KeepArchiAppointmentInSeperaterFolder() As Boolean
         Get
-            Return lb_keepArchiAppointmentInSeperateFolere
+            Return lb_keepArchiAppointmentInSeperateFolder
         End Get
         Set(value As Boolean)
-            lb_keepArchiAppointmentInSeperateFolere = value
+            lb_keepArchiAppointmentInSeperateFolder = value
         End Set
     End Property
 
@@ -173,10 +173,10 @@ Public Class clsAOGeneral
     End Property
     Public Shared Property KeepArchiTasksInSeperaterFolder() As Boolean
         Get
-            Return lb_keepArchiTasksInSeperateFolere
+            Return lb_keepArchiTasksInSeperateFolder
         End Get
         Set(value As Boolean)
-            lb_keepArchiTasksInSeperateFolere = value
+            lb_keepArchiTasksInSeperateFolder = value
         End Set
     End Property
     Public Shared Property ArchiTaskFolderNameInOutlook() As String
@@ -190,10 +190,10 @@ Public Class clsAOGeneral
 
     Public Shared Property ArchiEmailFolderNameInOutlook() As String
         Get
-            Return ls_archiEamilFolderNameInOutlook
+            Return ls_archiEmailFolderNameInOutlook
         End Get
         Set(value As String)
-            ls_archiEamilFolderNameInOutlook = value
+            ls_archiEmailFolderNameInOutlook = value
         End Set
     End Property
     Public Shared Property GlobalOlClientID() As Long
@@ -309,7 +309,7 @@ Public Class clsAOGeneral
             If Not String.IsNullOrEmpty(ls_versionNo) AndAlso ls_versionNo.Trim() = "1" Then
 
                 ApplicationFolderNameInOutlook = "EngineerOffice"
-                ls_archiEamilFolderNameInOutlook = "EngineerOffice"
+                ls_archiEmailFolderNameInOutlook = "EngineerOffice"
                 ls_archiTaskFolderNameInOutlook = "EngineerOffice Tasks"
                 ls_archiAppointmentFolderNameInOutlook = "EngineerOffice Calendar"
                 ls_archiContactFolderNameInOutlook = "EngineerOffice Contacts"
@@ -415,15 +415,15 @@ Public Class clsAOGeneral
         Dim lo_basefolder As MAPIFolder = Nothing
 
         Dim los_namespace As Folders = gf_OutLookApplication().GetNamespace("MAPI").Folders
-        Dim lo_ArchioFoler As MAPIFolder = Nothing
+        Dim lo_ArchiFolder As MAPIFolder = Nothing
 
         For Each lo_namespacefolder As MAPIFolder In los_namespace
             If lo_namespacefolder.Name = gs_OutlookBaseFolderName Then
                 ' DefaultIfEmpty().First() gives Nothing when no subfolder has that name, which
                 ' triggers the Add below.
-                lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
-                If lo_ArchioFoler Is Nothing Then
-                    lo_ArchioFoler = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
+                lo_ArchiFolder = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
+                If lo_ArchiFolder Is Nothing Then
+                    lo_ArchiFolder = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                 End If
                 Exit For
             End If
@@ -431,7 +431,7 @@ Public Class clsAOGeneral
 
         'if above scripts do not find the defined folder under outlook namespace then lets check for any 
         'outlook existing data file and try to find the folder 
-        If lo_ArchioFoler Is Nothing Then
+        If lo_ArchiFolder Is Nothing Then
 
 
             For Each lo_namespacefolder As MAPIFolder In los_namespace
@@ -439,16 +439,16 @@ Public Class clsAOGeneral
                     ' Overwrites the configured base name, so later calls find this store in the
                     ' first loop.
                     gs_OutlookBaseFolderName = "Outlook Data File"
-                    lo_ArchioFoler = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
-                    If lo_ArchioFoler Is Nothing Then
-                        lo_ArchioFoler = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
+                    lo_ArchiFolder = (From lofolder In lo_namespacefolder.Folders Where lofolder.name = ApplicationFolderName Select lofolder).DefaultIfEmpty().First()
+                    If lo_ArchiFolder Is Nothing Then
+                        lo_ArchiFolder = lo_namespacefolder.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                     End If
                     Exit For
                 End If
             Next
         End If
 
-        If lo_ArchioFoler Is Nothing Then
+        If lo_ArchiFolder Is Nothing Then
             MessageBox.Show("Sync tool cannot find the specified outlook folder. Please check the outlook folder name under prefrences/user/sync ", CStr(gs_MessageBoxTitle), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
             Environment.Exit(0)
         End If
@@ -458,42 +458,42 @@ Public Class clsAOGeneral
                 ' Each type gets its own subfolder only when its option is on; otherwise
                 ' lo_basefolder stays Nothing and Nothing is returned.
                 If (KeepArachiContactInSeperateFolder) Then
-                    For Each foldr As MAPIFolder In lo_ArchioFoler.Folders
+                    For Each foldr As MAPIFolder In lo_ArchiFolder.Folders
                         If foldr.Name = ArchiContactFolderNameInOutlook Then
                             Return foldr
                         End If
                     Next
-                    lo_basefolder = lo_ArchioFoler.Folders.Add(ArchiContactFolderNameInOutlook, OlDefaultFolders.olFolderContacts)
+                    lo_basefolder = lo_ArchiFolder.Folders.Add(ArchiContactFolderNameInOutlook, OlDefaultFolders.olFolderContacts)
                     ' Makes the contact folder usable as an address book in Outlook.
                     lo_basefolder.ShowAsOutlookAB = True
                 End If
 
             Case OlItemType.olAppointmentItem
                 If (KeepArchiAppointmentInSeperaterFolder) Then
-                    For Each foldr As MAPIFolder In lo_ArchioFoler.Folders
+                    For Each foldr As MAPIFolder In lo_ArchiFolder.Folders
                         If foldr.Name = ArchiAppointmentFolderNameInOutlook Then
                             Return foldr
                         End If
                     Next
-                    lo_basefolder = lo_ArchioFoler.Folders.Add(ArchiAppointmentFolderNameInOutlook, OlDefaultFolders.olFolderCalendar)
+                    lo_basefolder = lo_ArchiFolder.Folders.Add(ArchiAppointmentFolderNameInOutlook, OlDefaultFolders.olFolderCalendar)
                 End If
             Case OlItemType.olTaskItem
                 If (KeepArchiTasksInSeperaterFolder) Then
-                    For Each foldr As MAPIFolder In lo_ArchioFoler.Folders
+                    For Each foldr As MAPIFolder In lo_ArchiFolder.Folders
                         If foldr.Name = ArchiTaskFolderNameInOutlook Then
                             Return foldr
                         End If
                     Next
-                    lo_basefolder = lo_ArchioFoler.Folders.Add(ArchiTaskFolderNameInOutlook, OlDefaultFolders.olFolderTasks)
+                    lo_basefolder = lo_ArchiFolder.Folders.Add(ArchiTaskFolderNameInOutlook, OlDefaultFolders.olFolderTasks)
                 End If
             Case OlItemType.olMailItem
                 ' The e-mail folder and the application folder share a name by default, both
                 ' "ArchiOffice" or both "EngineerOffice", so mail goes in the application folder
                 ' itself.
-                If ArchiEmailFolderNameInOutlook = lo_ArchioFoler.Name Then
-                    Return lo_ArchioFoler
+                If ArchiEmailFolderNameInOutlook = lo_ArchiFolder.Name Then
+                    Return lo_ArchiFolder
                 Else
-                    For Each foldr As MAPIFolder In lo_ArchioFoler.Folders
+                    For Each foldr As MAPIFolder In lo_ArchiFolder.Folders
                         If foldr.Name = ArchiEmailFolderNameInOutlook Then
                             Return foldr
                         End If
@@ -1034,14 +1034,14 @@ Public Class clsAOGeneral
 
     End Sub
     ''' <summary>
-    ''' Longer text keeps truncteove - 3 characters plus " ...". Example: 15 characters with a limit
+    ''' Longer text keeps maxLength - 3 characters plus " ...". Example: 15 characters with a limit
     ''' of 10 give 7 + 4 = 11 characters. The limit must be at least 3 when the text is longer.
     ''' </summary>
-    Public Shared Function TruncateString(ByVal strText As String, ByVal truncteove As Integer) As String
+    Public Shared Function TruncateString(ByVal strText As String, ByVal maxLength As Integer) As String
         If String.IsNullOrEmpty(strText) Then
             Return strText
-        ElseIf strText.Length > truncteove Then
-            Return strText.Substring(0, truncteove - 3) + " ..."
+        ElseIf strText.Length > maxLength Then
+            Return strText.Substring(0, maxLength - 3) + " ..."
         Else
             Return strText
         End If
@@ -1049,8 +1049,8 @@ Public Class clsAOGeneral
     ''' <summary>
     ''' Any other event type reaches the end without a Return and yields Guid.Empty.
     ''' </summary>
-    Public Shared Function gf_GetEventTypeID(ByVal evnett As gEventType) As Guid
-        Select Case evnett
+    Public Shared Function gf_GetEventTypeID(ByVal eventType As gEventType) As Guid
+        Select Case eventType
             Case gEventType.Appointment
                 Return New Guid("00000003-0000-0000-0000-000000000000")
 

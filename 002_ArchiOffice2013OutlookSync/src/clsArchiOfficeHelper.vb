@@ -13,9 +13,9 @@ Public Class clsArchiOfficeHelper
     Public Shared ls_contactAddressSQL As String = "select * from [address] where contact_id=@id"
     Public Shared ls_alleventsSQL As String = "SELECT * FROM event e left outer join project p on e.project_id = p.project_id   left outer join user_sync_event use on e.event_id=use.event_id where e.clc_flag_outlook=1 and e.modify_date>= ? "
     Public Shared ls_allemailsSQL As String = "SELECT * FROM Email order by email_id"
-    Public Shared ls_alleventsbye_eventtypeSQL As String = "select * from event e where event_type_id=?"
-    Public Shared ls_neweventsbye_eventtypeSQL As String = "select * from [event] where ol_event_id is null and event_type_id=?"
-    Public Shared ls_outlookeventsbye_eventtypeSQL As String = "select * from [event] where ol_event_id is not null and event_type_id=?"
+    Public Shared ls_alleventsby_eventtypeSQL As String = "select * from event e where event_type_id=?"
+    Public Shared ls_neweventsby_eventtypeSQL As String = "select * from [event] where ol_event_id is null and event_type_id=?"
+    Public Shared ls_outlookeventsby_eventtypeSQL As String = "select * from [event] where ol_event_id is not null and event_type_id=?"
     Public Shared gs_contactbusinessaddressSQL As String = "SELECT * FROM [address] WHERE contact_id = ? AND tab_number = ?"
     Public Shared gs_contactSyncaddressSQL As String = "SELECT * FROM [address] WHERE contact_id = ? AND sync_flag = 1"
     Public Shared gs_contactbusinessAddressWithDetailSQL As String = "SELECT a.*,c.description as Communicationdesc,pc.description FROM ( address a INNER JOIN communications c ON a.address_id = c.address_id ) INNER JOIN pref_communication_types pc ON c.communication_type_id = pc.communication_type_id where contact_id = @id AND tab_name =@tab"
@@ -165,7 +165,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetUser_EamilSyncOption(ByVal user_id As Guid) As DataTable
+    Public Shared Function gf_GetUser_EmailSyncOption(ByVal user_id As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -385,7 +385,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetEventRrecurrence(ByVal Rec_id As Guid) As DataTable
+    Public Shared Function gf_GetEventRecurrence(ByVal Rec_id As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -399,7 +399,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetRrecurrencePatternLastModifyDate(ByVal Rec_id As Guid) As Date
+    Public Shared Function gf_GetRecurrencePatternLastModifyDate(ByVal Rec_id As Guid) As Date
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -648,7 +648,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetEamilSyncOutlookIDs(ByVal BaseFolder As String, ByVal id As String) As DataTable
+    Public Shared Function gf_GetEmailSyncOutlookIDs(ByVal BaseFolder As String, ByVal id As String) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
 
@@ -679,7 +679,7 @@ Public Class clsArchiOfficeHelper
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
-                .CommandText = ls_alleventsbye_eventtypeSQL
+                .CommandText = ls_alleventsby_eventtypeSQL
                 .CommandType = CommandType.Text
             End With
             Dim param As New OleDbParameter("@event_typeid", OleDbType.Integer)
@@ -696,7 +696,7 @@ Public Class clsArchiOfficeHelper
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
-                .CommandText = ls_neweventsbye_eventtypeSQL
+                .CommandText = ls_neweventsby_eventtypeSQL
                 .CommandType = CommandType.Text
             End With
             Dim param As New OleDbParameter("@event_typeid", OleDbType.Integer)
@@ -732,7 +732,7 @@ Public Class clsArchiOfficeHelper
                                         ByVal ls_salutation As String, ByVal ls_firstname As String,
                                         ByVal ls_middle_name As String,
                                         ByVal ls_last_name As String, ByVal ls_display As String,
-                                        ByVal ls_comapanyn_name As String,
+                                        ByVal ls_company_name As String,
                                         ByVal ls_job_title As String, ByVal ls_ol_contact_id As String,
                                         ByVal ls_comments As String,
                                         ByVal ls_clc_primary_communication As String, ByVal lo_createdate As Date,
@@ -755,7 +755,7 @@ Public Class clsArchiOfficeHelper
             cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_middle_name, 5)
             cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_last_name, 49)
             cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_display, 99)
-            cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_comapanyn_name, 49)
+            cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_company_name, 49)
             cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_job_title, 49)
 
             cmd.Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_comments, 2999)
@@ -886,8 +886,8 @@ Public Class clsArchiOfficeHelper
             cmd.Parameters.Add(New OleDbParameter()).Value = user_id
             cmd.Parameters.Add(New OleDbParameter()).Value = contact_id
             cmd.Parameters.Add(New OleDbParameter()).Value = GlobalOlClientID
-            Dim reponsevalue As Integer = cmd.ExecuteNonQuery()
-            Return reponsevalue
+            Dim responsevalue As Integer = cmd.ExecuteNonQuery()
+            Return responsevalue
         End If
     End Function
 
@@ -896,7 +896,7 @@ Public Class clsArchiOfficeHelper
                                            ByVal ls_firstname As String,
                                            ByVal ls_middle_name As String, ByVal ls_last_name As String,
                                            ByVal ls_display As String,
-                                           ByVal ls_comapanyn_name As String, ByVal ls_job_title As String,
+                                           ByVal ls_company_name As String, ByVal ls_job_title As String,
                                            ByVal ls_contact_id As String,
                                            ByVal ls_comments As String, ByVal ld_lastmodificationdate As Date, Optional ByVal ls_primarycom As String = "")
 
@@ -1193,7 +1193,7 @@ Public Class clsArchiOfficeHelper
 
     Public Shared Sub gf_CreateCommunication(ByVal li_communication_id As Guid, ByVal ls_description As String,
                                              ByVal li_contactid As Guid,
-                                             ByVal li_olclinet_id As Integer, ByVal imageid As Integer,
+                                             ByVal li_olclient_id As Integer, ByVal imageid As Integer,
                                              ByVal li_address_id As Guid,
                                              ByVal li_system_type_id As Short, ByVal li_sort_order As Integer)
         If String.IsNullOrEmpty(ls_description) Then Return
@@ -1239,7 +1239,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Sub
 
-    Public Shared Sub gf_CreateContactCheckBox(ByVal ls_contact_check_box_id As Guid, ByVal ls_contaci_id As Guid,
+    Public Shared Sub gf_CreateContactCheckBox(ByVal ls_contact_check_box_id As Guid, ByVal ls_contact_id As Guid,
                                                ByVal lb_is_visible As Integer, ByVal li_sort_order As Integer,
                                                ByVal li_olclient_id As Integer, ByVal ls_vl_values_id As Guid)
 
@@ -1251,7 +1251,7 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
                 .Parameters.Add(New OleDbParameter()).Value = ls_contact_check_box_id
-                .Parameters.Add(New OleDbParameter()).Value = ls_contaci_id
+                .Parameters.Add(New OleDbParameter()).Value = ls_contact_id
                 .Parameters.Add(New OleDbParameter()).Value = lb_is_visible
                 .Parameters.Add(New OleDbParameter()).Value = li_sort_order
                 .Parameters.Add(New OleDbParameter()).Value = GlobalOlClientID
@@ -1530,7 +1530,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Sub
 
-    Public Shared Sub gf_CreateReccurrenceEntry(ByVal modify_date As Date, ByVal event_recurrence_id As Guid, ByVal pattern As String, ByVal patrntype As Integer, ByVal frequency As Integer, ByVal days_of_week As String, ByVal start_datetime As Date, ByVal stop_datetime As Date, ByVal range_type As Integer, ByVal number_of_occurrences As Integer, ByVal occurrence_end_by As Date, ByVal qualifier As Integer, Optional ByVal daysofmonth As Integer = 32,
+    Public Shared Sub gf_CreateReccurrenceEntry(ByVal modify_date As Date, ByVal event_recurrence_id As Guid, ByVal pattern As String, ByVal patterntype As Integer, ByVal frequency As Integer, ByVal days_of_week As String, ByVal start_datetime As Date, ByVal stop_datetime As Date, ByVal range_type As Integer, ByVal number_of_occurrences As Integer, ByVal occurrence_end_by As Date, ByVal qualifier As Integer, Optional ByVal daysofmonth As Integer = 32,
                                                         Optional ByVal monthofyear As Integer = 13)
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
@@ -1541,7 +1541,7 @@ Public Class clsArchiOfficeHelper
 
                 .Parameters.Add(New OleDbParameter()).Value = event_recurrence_id
                 .Parameters.Add(New OleDbParameter()).Value = pattern
-                .Parameters.Add(New OleDbParameter()).Value = patrntype
+                .Parameters.Add(New OleDbParameter()).Value = patterntype
                 .Parameters.Add(New OleDbParameter()).Value = frequency
                 .Parameters.Add(New OleDbParameter()).Value = lf_ConvertToString(days_of_week)
                 .Parameters.Add(New OleDbParameter()).Value = start_datetime
@@ -1566,7 +1566,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Sub
 
-    Public Shared Function gf_UpdateReccruingMaster(ByVal modify_date As Date, ByVal event_recurrence_id As Guid, ByVal pattern As String, ByVal patrntype As Integer, ByVal frequency As Integer, ByVal days_of_week As String, ByVal start_datetime As Date, ByVal stop_datetime As Date, ByVal range_type As Integer, ByVal number_of_occurrences As Integer, ByVal occurrence_end_by As Date, ByVal qualifier As Integer, Optional ByVal daysofmonth As Integer = 32, Optional ByVal monthofyear As Integer = 13)
+    Public Shared Function gf_UpdateReccruingMaster(ByVal modify_date As Date, ByVal event_recurrence_id As Guid, ByVal pattern As String, ByVal patterntype As Integer, ByVal frequency As Integer, ByVal days_of_week As String, ByVal start_datetime As Date, ByVal stop_datetime As Date, ByVal range_type As Integer, ByVal number_of_occurrences As Integer, ByVal occurrence_end_by As Date, ByVal qualifier As Integer, Optional ByVal daysofmonth As Integer = 32, Optional ByVal monthofyear As Integer = 13)
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -1574,7 +1574,7 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
                 .Parameters.Add(New OleDbParameter()).Value = pattern
-                .Parameters.Add(New OleDbParameter()).Value = patrntype
+                .Parameters.Add(New OleDbParameter()).Value = patterntype
                 .Parameters.Add(New OleDbParameter()).Value = frequency
                 .Parameters.Add(New OleDbParameter()).Value = lf_ConvertToString(days_of_week)
                 .Parameters.Add(New OleDbParameter()).Value = start_datetime
@@ -1910,7 +1910,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetContactIDsByEamilid(ByVal emailid As Guid) As DataTable
+    Public Shared Function gf_GetContactIDsByEmailid(ByVal emailid As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -1926,7 +1926,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetProjectNumberByEamilid(ByVal emailid As Guid) As DataTable
+    Public Shared Function gf_GetProjectNumberByEmailid(ByVal emailid As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -2036,7 +2036,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetEmeilDetail(ByVal li_emailid As Guid) As DataTable
+    Public Shared Function gf_GetEmailDetail(ByVal li_emailid As Guid) As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
@@ -2051,7 +2051,7 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetContactsDeailByEmailid(ByVal li_mailID As Guid, Optional ByVal isdefaultcotact As Boolean = True) _
+    Public Shared Function gf_GetContactsDetailByEmailid(ByVal li_mailID As Guid, Optional ByVal isdefaultcotact As Boolean = True) _
         As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
@@ -2237,7 +2237,7 @@ Public Class clsArchiOfficeHelper
     Public Shared Sub gf_CreateNewDocument(ByVal document_id As Guid, ByVal create_date As Date,
                                            ByVal modify_date As Date, ByVal document_date As Date,
                                            ByVal description As String, ByVal title As String, ByVal ol_client_id As Integer,
-                                           ByVal li_createdby_id As Guid, ByVal projectnumber As String, ByVal projectName As String, ByVal projectNamufull As String,
+                                           ByVal li_createdby_id As Guid, ByVal projectnumber As String, ByVal projectName As String, ByVal projectNameFull As String,
                                            ByVal filestructure As String, ByVal projectfolder As String,
                                            ByVal isAttachment As Short, ByVal parentid As Guid, ByVal projectid As Guid,
                                            Optional ByVal filename As String = "", Optional ByVal docpath As String = "", Optional ByVal file_ext As String = "")
@@ -2304,7 +2304,7 @@ Public Class clsArchiOfficeHelper
                 .Parameters.Add(New OleDbParameter()).Value = li_createdby_id
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(projectnumber)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(projectName)
-                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(projectNamufull)
+                .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(projectNameFull)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(filestructure)
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(projectfolder)
                 .Parameters.Add(New OleDbParameter()).Value = isAttachment

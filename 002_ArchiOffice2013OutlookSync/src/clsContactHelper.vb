@@ -187,7 +187,7 @@ Public Class clsContactHelper : Inherits clsAOGeneral
                 End If
             Next
             If lo_Contact Is Nothing Then
-                lo_Contact = clsOutlookHelper.gf_GetOutlookItemByUserProperitID(Outlook.OlItemType.olContactItem, lsoid)
+                lo_Contact = clsOutlookHelper.gf_GetOutlookItemByUserPropertyID(Outlook.OlItemType.olContactItem, lsoid)
             End If
         End If
 

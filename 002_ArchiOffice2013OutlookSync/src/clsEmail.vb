@@ -12,7 +12,7 @@ Public Class clsEmail
     Protected Shared li_EmailDocID As Guid = Guid.Empty
     Private Shared go_newmail As Outlook.MailItem = Nothing
     Private Shared _contactFolder As Outlook.MAPIFolder = Nothing
-    Private Shared EmailFolderPaht As String = String.Empty
+    Private Shared EmailFolderPath As String = String.Empty
     Private Shared AttachmentCreated As Boolean = False
     Enum Enm_AOEmailFolder
         Contact_eMails
@@ -24,7 +24,7 @@ Public Class clsEmail
     Private Shared syncAttachments As Boolean = False
     Public Shared Sub gf_ViewEmailDetail(ByVal email_id As Guid)
         Try
-            Dim lo_AOcontactList As DataTable = clsArchiOfficeHelper.gf_GetEmeilDetail(email_id)
+            Dim lo_AOcontactList As DataTable = clsArchiOfficeHelper.gf_GetEmailDetail(email_id)
             Dim outlookID As String = clsArchiOfficeHelper.gf_GetOutlookEntryID(email_id, "user_sync_email")
 
             Dim lo_folder = Nothing
@@ -135,7 +135,7 @@ NotFound:
         Try
 
             If lo_MailDetail Is Nothing Then
-                Dim ao_Detail As DataTable = clsArchiOfficeHelper.gf_GetEmeilDetail(li_emailid)
+                Dim ao_Detail As DataTable = clsArchiOfficeHelper.gf_GetEmailDetail(li_emailid)
                 lo_MailDetail = If(ao_Detail.Rows.Count > 0, ao_Detail.Rows(0), Nothing)
 
             End If
@@ -219,17 +219,17 @@ NotFound:
     End Function
     Public Shared Function gf_GetMailFolder(ByVal li_emailid As Guid, ByRef ls_email_contacta As String, Optional ByRef isprojectemail As Boolean = False) As Outlook.MAPIFolder
         Dim lo_Contact_eEmailFolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olMailItem)
-        Dim EamilFolderPaht As Enm_AOEmailFolder = Enm_AOEmailFolder.General_eMails
+        Dim EmailFolderType As Enm_AOEmailFolder = Enm_AOEmailFolder.General_eMails
 
         Dim mailfolderString As String = String.Empty
         mailfolderString = clsArchiOfficeHelper.gf_GetProjectFullName(li_emailid)
 
-        Dim SubFolderNme As String
+        Dim SubFolderName As String
         If Not String.IsNullOrEmpty(mailfolderString) Then
             isprojectemail = True
-            EamilFolderPaht = Enm_AOEmailFolder.Project_eMails
+            EmailFolderType = Enm_AOEmailFolder.Project_eMails
         Else
-            Dim lo_AOcontactList As DataTable = clsArchiOfficeHelper.gf_GetContactsDeailByEmailid(li_emailid, True)
+            Dim lo_AOcontactList As DataTable = clsArchiOfficeHelper.gf_GetContactsDetailByEmailid(li_emailid, True)
             Dim lo_Contact As DataRow = Nothing
 
             If lo_AOcontactList IsNot Nothing AndAlso lo_AOcontactList.Rows.Count > 0 Then
@@ -237,7 +237,7 @@ NotFound:
                 lo_Contact = lo_AOcontactList.Rows(0)
 
             Else
-                lo_AOcontactList = clsArchiOfficeHelper.gf_GetContactsDeailByEmailid(li_emailid, False)
+                lo_AOcontactList = clsArchiOfficeHelper.gf_GetContactsDetailByEmailid(li_emailid, False)
                 If lo_AOcontactList IsNot Nothing AndAlso lo_AOcontactList.Rows.Count = 1 Then
                     lo_Contact = lo_AOcontactList.Rows(0)
 
@@ -254,14 +254,14 @@ NotFound:
 
             If lo_Contact IsNot Nothing Then
                 If Not String.IsNullOrEmpty(lo_Contact("Company_Name").ToString()) Then
-                    EamilFolderPaht = Enm_AOEmailFolder.Company_eMails
+                    EmailFolderType = Enm_AOEmailFolder.Company_eMails
                     mailfolderString = lo_Contact("Company_Name").ToString()
                 ElseIf Not String.IsNullOrEmpty(lo_Contact("first_name").ToString()) AndAlso Not String.IsNullOrEmpty(lo_Contact("last_name").ToString()) Then
                     mailfolderString = lo_Contact("last_name").ToString() + ", " + lo_Contact("first_name").ToString()
-                    EamilFolderPaht = Enm_AOEmailFolder.Contact_eMails
+                    EmailFolderType = Enm_AOEmailFolder.Contact_eMails
                 Else
                     mailfolderString = lo_Contact("contact_id").ToString()
-                    EamilFolderPaht = Enm_AOEmailFolder.Contact_eMails
+                    EmailFolderType = Enm_AOEmailFolder.Contact_eMails
                 End If
             End If
         End If
@@ -271,9 +271,9 @@ NotFound:
         Dim loEmailFolder As Outlook.MAPIFolder = Nothing
 
 
-        SubFolderNme = If(EamilFolderPaht = Enm_AOEmailFolder.Contact_eMails, "Contact eMails", If(EamilFolderPaht = Enm_AOEmailFolder.Company_eMails, "Company eMails", If(EamilFolderPaht = Enm_AOEmailFolder.Project_eMails, "Project eMails", "General eMails")))
+        SubFolderName = If(EmailFolderType = Enm_AOEmailFolder.Contact_eMails, "Contact eMails", If(EmailFolderType = Enm_AOEmailFolder.Company_eMails, "Company eMails", If(EmailFolderType = Enm_AOEmailFolder.Project_eMails, "Project eMails", "General eMails")))
         For Each lotodoitem As Outlook.MAPIFolder In lo_Contact_eEmailFolder.Folders
-            If lotodoitem.Name = SubFolderNme Then
+            If lotodoitem.Name = SubFolderName Then
                 loEmailFolder = lotodoitem
                 Exit For
             End If
@@ -281,27 +281,27 @@ NotFound:
 
 
         If loEmailFolder Is Nothing Then
-            loEmailFolder = lo_Contact_eEmailFolder.Folders.Add(SubFolderNme, Outlook.OlDefaultFolders.olFolderInbox)
+            loEmailFolder = lo_Contact_eEmailFolder.Folders.Add(SubFolderName, Outlook.OlDefaultFolders.olFolderInbox)
 
         End If
-        If String.IsNullOrEmpty(mailfolderString) Or EamilFolderPaht = Enm_AOEmailFolder.General_eMails Then mailfolderString = "eMails"
+        If String.IsNullOrEmpty(mailfolderString) Or EmailFolderType = Enm_AOEmailFolder.General_eMails Then mailfolderString = "eMails"
         Dim folderindex As Integer = 0
         For Each lotodoitem As Outlook.MAPIFolder In loEmailFolder.Folders
 
             If lotodoitem.Name = mailfolderString Then
                 _contactFolder = lotodoitem
                 Exit For
-            ElseIf lotodoitem.Name.Contains(mailfolderString) AndAlso EamilFolderPaht = Enm_AOEmailFolder.Contact_eMails AndAlso lotodoitem.Name = mailfolderString Then
+            ElseIf lotodoitem.Name.Contains(mailfolderString) AndAlso EmailFolderType = Enm_AOEmailFolder.Contact_eMails AndAlso lotodoitem.Name = mailfolderString Then
                 folderindex += 1
             End If
         Next
         If _contactFolder Is Nothing Then
-            If folderindex > 0 And EamilFolderPaht <> Enm_AOEmailFolder.Company_eMails Then
+            If folderindex > 0 And EmailFolderType <> Enm_AOEmailFolder.Company_eMails Then
                 mailfolderString += "[" + folderindex.ToString + "]"
             End If
             _contactFolder = loEmailFolder.Folders.Add(mailfolderString)
         End If
-        EmailFolderPaht = _contactFolder.FolderPath
+        EmailFolderPath = _contactFolder.FolderPath
         Return _contactFolder
     End Function
     Private Shared Sub lf_MailClose(ByRef lb_cancel As Boolean)
@@ -363,7 +363,7 @@ NotFound:
 
             If go_newmail.Saved = False Then
 
-                clsArchiOfficeHelper.gf_UpdateEmailByID(li_currentemilid, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName, go_newmail.Subject, go_newmail.Body, go_newmail.To, go_newmail.HTMLBody, "Sent", go_newmail.LastModificationTime, EmailFolderPaht)
+                clsArchiOfficeHelper.gf_UpdateEmailByID(li_currentemilid, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName, go_newmail.Subject, go_newmail.Body, go_newmail.To, go_newmail.HTMLBody, "Sent", go_newmail.LastModificationTime, EmailFolderPath)
 
                 If li_EmailDocID.ToString <> Guid.Empty.ToString Then
                     clsArchiOfficeHelper.gf_UpdateDocumentDescByID(li_EmailDocID, go_newmail.Subject, go_newmail.Body)
@@ -392,32 +392,32 @@ NotFound:
 
             Dim AOfolderPath As String
             Dim projectName As String
-            Dim projectNmber As String
+            Dim projectNumber As String
             Dim projectNameFull As String
             Dim clc_Project_folder As String
             Dim projectid As Guid
             Dim emailtype As Enm_AOEmailFolder = Enm_AOEmailFolder.Project_eMails
             If _contactFolder.Parent.Name.ToUpper.Contains("Project eMails".ToUpper) Then
                 emailtype = Enm_AOEmailFolder.Project_eMails
-                Dim dtdatasource As DataTable = clsArchiOfficeHelper.gf_GetProjectNumberByEamilid(CurrentMailID)
+                Dim dtdatasource As DataTable = clsArchiOfficeHelper.gf_GetProjectNumberByEmailid(CurrentMailID)
 
                 If dtdatasource IsNot Nothing AndAlso dtdatasource.Rows.Count > 0 Then
 
                     projectNameFull = dtdatasource.Rows(0)("project_name").ToString
-                    projectNmber = dtdatasource.Rows(0)("project_number").ToString()
+                    projectNumber = dtdatasource.Rows(0)("project_number").ToString()
                     projectName = dtdatasource.Rows(0)("clc_project_name_full").ToString()
                     clc_Project_folder = dtdatasource.Rows(0)("folder").ToString()
                     Guid.TryParse(dtdatasource.Rows(0)("project_id").ToString(), projectid)
                 End If
 
-                If Not String.IsNullOrEmpty(projectNmber) Then
+                If Not String.IsNullOrEmpty(projectNumber) Then
                     AOfolderPath = "Project Docs/" + clc_Project_folder + "/EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/"
 
                 End If
 
             Else
                 emailtype = Enm_AOEmailFolder.Contact_eMails
-                Dim dtdatasource As DataTable = clsArchiOfficeHelper.gf_GetContactIDsByEamilid(CurrentMailID)
+                Dim dtdatasource As DataTable = clsArchiOfficeHelper.gf_GetContactIDsByEmailid(CurrentMailID)
                 If dtdatasource Is Nothing OrElse dtdatasource.Rows.Count = 0 Then Return False
                 Dim lo_contact As DataRow
 
@@ -450,28 +450,28 @@ NotFound:
             If IO.Directory.Exists(filestoDownload) Then
                 listOfdownloadedFiles = IO.Directory.GetFiles(filestoDownload)
             End If
-            For Each ltachment As Outlook.Attachment In AOattachment
-                If listOfdownloadedFiles IsNot Nothing AndAlso listOfdownloadedFiles.Any(Function(downloadedFile) Path.GetFileName(downloadedFile) = ltachment.FileName) Then
+            For Each lo_attachment As Outlook.Attachment In AOattachment
+                If listOfdownloadedFiles IsNot Nothing AndAlso listOfdownloadedFiles.Any(Function(downloadedFile) Path.GetFileName(downloadedFile) = lo_attachment.FileName) Then
                     Continue For
                 End If
 
                 Dim filepath As Object =
-                    clsArchiOfficeHelper.gf_ExecuteScalar("select  filepath from email_attachment ea where filename_original='" + ltachment.FileName.Replace("'", "''") + "' and email_id='" + CurrentMailID.ToString() + "'")
+                    clsArchiOfficeHelper.gf_ExecuteScalar("select  filepath from email_attachment ea where filename_original='" + lo_attachment.FileName.Replace("'", "''") + "' and email_id='" + CurrentMailID.ToString() + "'")
                 Dim filepathString As String = String.Empty
                 If filepath IsNot Nothing Then filepathString = filepath.ToString()
                 If Not String.IsNullOrEmpty(filepathString) Then Continue For
 
-                Dim attachmentFile As String = Path.GetFullPath(Path.Combine(AttachmentFolder.FullName, Path.GetFileName(ltachment.FileName)))
+                Dim attachmentFile As String = Path.GetFullPath(Path.Combine(AttachmentFolder.FullName, Path.GetFileName(lo_attachment.FileName)))
                 If Not attachmentFile.StartsWith(AttachmentFolder.FullName.TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Continue For
 
                 Dim filetype As String = String.Empty
-                If ltachment.FileName.Contains(".") Then
-                    filetype = ltachment.FileName.Substring(ltachment.FileName.LastIndexOf(".") + 1)
+                If lo_attachment.FileName.Contains(".") Then
+                    filetype = lo_attachment.FileName.Substring(lo_attachment.FileName.LastIndexOf(".") + 1)
                 End If
                 Dim previousID As Guid = Guid.NewGuid()
-                clsArchiOfficeHelper.gf_CreateNewDocument(previousID, ltachment.Parent.CreationTime, ltachment.Parent.LastModificationTime, ltachment.Parent.CreationTime, ltachment.FileName, ltachment.FileName, GlobalOlClientID, GlobalUserID, projectNmber, projectNameFull, projectName, AOfolderPath, clc_Project_folder, 1, Guid.Empty, projectid, ltachment.FileName, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", filetype)
-                clsArchiOfficeHelper.gf_CreateEmailAttachment(Guid.NewGuid(), CurrentMailID, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", DateTime.Now, GlobalUserID, GlobalUserID, DateTime.Now, GlobalOlClientID, previousID, ltachment.FileName, "F9K-A050203-0-" + attachmentCount.ToString() + "." + filetype, ltachment.FileName)
-                ltachment.SaveAsFile(attachmentFile)
+                clsArchiOfficeHelper.gf_CreateNewDocument(previousID, lo_attachment.Parent.CreationTime, lo_attachment.Parent.LastModificationTime, lo_attachment.Parent.CreationTime, lo_attachment.FileName, lo_attachment.FileName, GlobalOlClientID, GlobalUserID, projectNumber, projectNameFull, projectName, AOfolderPath, clc_Project_folder, 1, Guid.Empty, projectid, lo_attachment.FileName, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", filetype)
+                clsArchiOfficeHelper.gf_CreateEmailAttachment(Guid.NewGuid(), CurrentMailID, "EmailAttachments/EmailID_" + CurrentMailID.ToString() + "/", DateTime.Now, GlobalUserID, GlobalUserID, DateTime.Now, GlobalOlClientID, previousID, lo_attachment.FileName, "F9K-A050203-0-" + attachmentCount.ToString() + "." + filetype, lo_attachment.FileName)
+                lo_attachment.SaveAsFile(attachmentFile)
                 attachmentCount += 1
 
             Next
@@ -511,7 +511,7 @@ NotFound:
         For Each folder As clsEmailSyncHelper In listOfBaseFolder
             Try
                 contact_id = Guid.Empty
-                AOOutlookSyncInPrograss.Invoke("Checking  " + folder.BaseFolder + " for new emails ", folder.EamilCollection.Count, CInt(processedFolderCount))
+                AOOutlookSyncInPrograss.Invoke("Checking  " + folder.BaseFolder + " for new emails ", folder.EmailCollection.Count, CInt(processedFolderCount))
                 processedFolderCount += 1
 
                 Dim folderContactid As Guid = Guid.Empty
@@ -545,7 +545,7 @@ NotFound:
                             Else
                                 Continue For
                             End If
-                            dtEmailSyncMessages = clsArchiOfficeHelper.gf_GetEamilSyncOutlookIDs(folder.BaseFolder.ToUpper(), projectid.ToString())
+                            dtEmailSyncMessages = clsArchiOfficeHelper.gf_GetEmailSyncOutlookIDs(folder.BaseFolder.ToUpper(), projectid.ToString())
                         End If
                     Case "Contact eMails".ToUpper
                         If IsNumeric(folder.EmailParentFolder) Then
@@ -557,7 +557,7 @@ NotFound:
                             If folderContactid = Guid.Empty Then Continue For
                         End If
                         If clsArchiOfficeHelper.gf_ExecuteScalar("select count(*) from contact where contact_id='" + folderContactid.ToString + "'").ToString <> "1" Then Continue For
-                        dtEmailSyncMessages = clsArchiOfficeHelper.gf_GetEamilSyncOutlookIDs(folder.BaseFolder.ToUpper(), folderContactid.ToString())
+                        dtEmailSyncMessages = clsArchiOfficeHelper.gf_GetEmailSyncOutlookIDs(folder.BaseFolder.ToUpper(), folderContactid.ToString())
                         contact_id = folderContactid
 
                     Case "Company eMails".ToUpper
@@ -580,16 +580,16 @@ NotFound:
                     If dtEmailSyncMessages IsNot Nothing AndAlso dtEmailSyncMessages.Rows.Count > 0 Then
 
                         syncOutlookIDs = (From es In dtEmailSyncMessages.AsEnumerable Where Not String.IsNullOrEmpty(es.Field(Of String)("sync_id_outlook")) Select es.Field(Of String)("sync_id_outlook")).ToList()
-                        listofemails = (From ml In CType(folder.EamilCollection, IEnumerable) Where (ml.UserProperties("OUTLOOKID") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ml.UserProperties("OUTLOOKID").Value.ToString()) AndAlso Not syncOutlookIDs.Contains(ml.UserProperties("OUTLOOKID").Value.ToString())) OrElse ml.UserProperties("OUTLOOKID") Is Nothing Select ml).ToList()
+                        listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Where (ml.UserProperties("OUTLOOKID") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ml.UserProperties("OUTLOOKID").Value.ToString()) AndAlso Not syncOutlookIDs.Contains(ml.UserProperties("OUTLOOKID").Value.ToString())) OrElse ml.UserProperties("OUTLOOKID") Is Nothing Select ml).ToList()
                     Else
-                        listofemails = (From ml In CType(folder.EamilCollection, IEnumerable) Select ml).ToList
+                        listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Select ml).ToList
                     End If
                     If listofemails IsNot Nothing Then
                         lf_AddNewEmailsToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projecnamefull, StorageStructureString, clc_project_folder, listofemails, EmailContactID, folder.EmailParentFolder, contact_id)
                     End If
                 Else
 
-                    listofemails = (From ml In CType(folder.EamilCollection, IEnumerable) Select ml).ToList
+                    listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Select ml).ToList
                     Dim processedEmailCount As Int64 = 1
                     For Each AOmail In listofemails
 
@@ -646,14 +646,14 @@ NotFound:
         End If
         Return isSyncSuccessful
     End Function
-    Public Shared Sub lf_AddNewEmailsToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String, ByVal projectFolder As String, ByRef listOfeamil As List(Of Object), EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
+    Public Shared Sub lf_AddNewEmailsToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String, ByVal projectFolder As String, ByRef listOfemail As List(Of Object), EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
         Dim doc_id As Guid
         Dim folderpath As String
         Dim emailOuter As Integer = 0
         Dim processedEmailCount As Int64 = 1
-        For Each email In listOfeamil
+        For Each email In listOfemail
             Try
-                AOOutlookSyncInPrograss.Invoke("syncing emails from " + parentfolder, listOfeamil.Count, CInt(processedEmailCount))
+                AOOutlookSyncInPrograss.Invoke("syncing emails from " + parentfolder, listOfemail.Count, CInt(processedEmailCount))
                 processedEmailCount += 1
                 Dim omail As Outlook.MailItem
                 Try

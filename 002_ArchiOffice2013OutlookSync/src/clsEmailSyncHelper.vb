@@ -4,6 +4,6 @@ Public Class clsEmailSyncHelper
     ''' <summary>
     ''' Outlook items to sync; stays Nothing until assigned, unlike the empty-string folders.
     ''' </summary>
-    Public EamilCollection As Microsoft.Office.Interop.Outlook.Items
+    Public EmailCollection As Microsoft.Office.Interop.Outlook.Items
 
 End Class

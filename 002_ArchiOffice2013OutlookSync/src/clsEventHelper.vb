@@ -148,7 +148,7 @@ Public Class clsEventHelper
         Dim ln_type As gEventType = lf_GetEventType(ldr_event("event_type_id").ToString())
         Dim le_itemtype As OlItemType = If(ln_type = gEventType.Todo, OlItemType.olTaskItem, OlItemType.olAppointmentItem)
         Dim ls_oid As String = clsArchiOfficeHelper.gf_GetOutlookEntryID(ldr_event("event_id"), "user_sync_event")
-        Dim lo_item As Object = If(String.IsNullOrEmpty(ls_oid), Nothing, clsOutlookHelper.gf_GetOutlookItemByUserProperitID(le_itemtype, ls_oid))
+        Dim lo_item As Object = If(String.IsNullOrEmpty(ls_oid), Nothing, clsOutlookHelper.gf_GetOutlookItemByUserPropertyID(le_itemtype, ls_oid))
         If lo_item Is Nothing Then
             lo_item = gf_GetArchiFolder(le_itemtype).Items.Add(le_itemtype)
             go_RecordPr = Enm_RecordPeriority.ArchiOffice
@@ -186,12 +186,12 @@ Public Class clsEventHelper
     ''' </summary>
     Private Shared Function lf_SaveRecurringEventItem(ByVal ldr_event As DataRow) As Object
         Dim ls_recid As String = ldr_event("event_recurrence_id").ToString()
-        Dim ll_series As List(Of Outlook.AppointmentItem) = clsOutlookHelper.gf_GetRecLastAptlistByMAsreID("MASTEROUTLOOKID", ls_recid)
+        Dim ll_series As List(Of Outlook.AppointmentItem) = clsOutlookHelper.gf_GetAptListByMasterID("MASTEROUTLOOKID", ls_recid)
         If ll_series.Count > 0 Then
             Dim lo_master As Outlook.AppointmentItem = ll_series(0)
             Dim lo_aoApt As Outlook.AppointmentItem = CreateRecurringAppointment(ldr_event, False)
             If lo_aoApt Is Nothing OrElse lf_CompareReccuringPattern(lo_aoApt.GetRecurrencePattern(), lo_master.GetRecurrencePattern()) Then Return lo_master
-            Select Case lf_GetApplicationRecordPriority(clsArchiOfficeHelper.gf_GetRrecurrencePatternLastModifyDate(New Guid(ls_recid)), lo_master.LastModificationTime)
+            Select Case lf_GetApplicationRecordPriority(clsArchiOfficeHelper.gf_GetRecurrencePatternLastModifyDate(New Guid(ls_recid)), lo_master.LastModificationTime)
                 Case Enm_RecordPeriority.ArchiOffice
                     lf_DeleteReccruingApt(ls_recid, True)
                 Case Enm_RecordPeriority.Outlook
@@ -265,7 +265,7 @@ Public Class clsEventHelper
                                      ByVal ls_subject As String,
                                      ByVal ls_description As String,
                                      ByVal ld_startdatetime As Date,
-                                     ByVal lb_statuscomleted As Boolean,
+                                     ByVal lb_statuscompleted As Boolean,
                                      ByVal ld_enddatetime As DateTime?,
                                      ByVal ls_owner As String,
                                      ByVal ls_attendee() As String,
@@ -288,7 +288,7 @@ Public Class clsEventHelper
                 End If
 
                 .StartDate = ld_startdatetime
-                If lb_statuscomleted Then
+                If lb_statuscompleted Then
                     .Status = OlTaskStatus.olTaskComplete
                 Else
                     .Status = OlTaskStatus.olTaskInProgress
@@ -375,13 +375,13 @@ Public Class clsEventHelper
     ''' recurrence row. Returns Nothing when there is no recurrence row or when any step throws.
     ''' </summary>
     Public Shared Function CreateRecurringAppointment(ByVal AoRecord As DataRow,
-                                                     Optional ByVal saveNewOjbect As Boolean = True,
+                                                     Optional ByVal saveNewObject As Boolean = True,
                                                      Optional ByRef outRecPatter As Outlook.RecurrencePattern = Nothing) As Outlook.AppointmentItem
 
         Try
 
 
-            Dim tbl As DataTable = clsArchiOfficeHelper.gf_GetEventRrecurrence(AoRecord.Item("event_Recurrence_id"))
+            Dim tbl As DataTable = clsArchiOfficeHelper.gf_GetEventRecurrence(AoRecord.Item("event_Recurrence_id"))
             Dim fldr As Outlook.MAPIFolder = clsAOGeneral.gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
             Dim Apt As Outlook.AppointmentItem = fldr.Items.Add(Outlook.OlItemType.olAppointmentItem)
 
@@ -593,7 +593,7 @@ Public Class clsEventHelper
                 ' count equal to the stored occurrences (at least 1). A pattern built only for
                 ' comparison keeps no end date.
                 If tbl.Rows(0)("range_type") = 1 Then  'aoRange type = 1
-                    If saveNewOjbect Then
+                    If saveNewObject Then
                         Dim MaxCount As Integer = clsArchiOfficeHelper.gf_GetReccuringCount(AoRecord.Item("event_Recurrence_id").ToString)
                         If MaxCount < 1 Then
                             MaxCount = 1
@@ -619,8 +619,8 @@ Public Class clsEventHelper
 
                 End If
 
-                ' With saveNewOjbect False, the item is returned unsaved and without attendees.
-                If saveNewOjbect Then
+                ' With saveNewObject False, the item is returned unsaved and without attendees.
+                If saveNewObject Then
                     Dim OutlookAttendeelist As String
                     Dim attndeetbl = clsArchiOfficeHelper.gf_GetEventAttendees(AoRecord.Item("event_id"))
                     Dim emailarry = From use In attndeetbl.AsEnumerable()
@@ -680,14 +680,14 @@ Public Class clsEventHelper
 
     End Function
 
-    Private Shared Function lf_DeleteReccruingApt(ByVal rec_id As String, Optional ByVal isMasteList As Boolean = False)
+    Private Shared Function lf_DeleteReccruingApt(ByVal rec_id As String, Optional ByVal isMasterList As Boolean = False)
         If String.IsNullOrEmpty(rec_id) Then : Return False : End If
 
         Dim li_Apts As New List(Of Outlook.AppointmentItem)
-        If isMasteList Then
-            li_Apts = clsOutlookHelper.gf_GetRecLastAptlistByMAsreID("MASTEROUTLOOKID", rec_id)
+        If isMasterList Then
+            li_Apts = clsOutlookHelper.gf_GetAptListByMasterID("MASTEROUTLOOKID", rec_id)
         Else
-            li_Apts = clsOutlookHelper.gf_GetIndvidaulRecurringAppointmentList(rec_id)
+            li_Apts = clsOutlookHelper.gf_GetIndividualRecurringAppointmentList(rec_id)
         End If
         For Each li_apt In li_Apts
             li_apt.Delete()
@@ -738,18 +738,18 @@ Public Class clsEventHelper
     ''' </summary>
     Private Shared Function gf_GetFilterReccuringAppointments(ByVal lo_masterTask As Outlook.AppointmentItem, ByVal ListOfApp As List(Of Outlook.AppointmentItem)) As List(Of Outlook.AppointmentItem)
         If lo_masterTask.IsRecurring Then
-            Dim masterTaskPtt As Outlook.RecurrencePattern = lo_masterTask.GetRecurrencePattern
-            Dim startdateFilter As Date = masterTaskPtt.PatternStartDate
+            Dim masterTaskPattern As Outlook.RecurrencePattern = lo_masterTask.GetRecurrencePattern
+            Dim startdateFilter As Date = masterTaskPattern.PatternStartDate
 
             Dim enddateFilter As Date = Date.Now.AddMonths(1)
-            If Not masterTaskPtt.NoEndDate Then
-                enddateFilter = masterTaskPtt.PatternEndDate
+            If Not masterTaskPattern.NoEndDate Then
+                enddateFilter = masterTaskPattern.PatternEndDate
             End If
-            Dim filterList As List(Of Outlook.AppointmentItem) = ListOfApp.Where(Function(lst) lst.IsRecurring AndAlso lst.GetRecurrencePattern.Interval = masterTaskPtt.Interval AndAlso lst.GetRecurrencePattern.Occurrences = masterTaskPtt.Occurrences _
+            Dim filterList As List(Of Outlook.AppointmentItem) = ListOfApp.Where(Function(lst) lst.IsRecurring AndAlso lst.GetRecurrencePattern.Interval = masterTaskPattern.Interval AndAlso lst.GetRecurrencePattern.Occurrences = masterTaskPattern.Occurrences _
                                                                                            AndAlso lst.Start >= startdateFilter _
-                                                                                           AndAlso lst.GetRecurrencePattern.PatternEndDate = masterTaskPtt.PatternEndDate _
-                                                                                           AndAlso lst.GetRecurrencePattern.StartTime = masterTaskPtt.StartTime _
-                                                                                           AndAlso lst.GetRecurrencePattern.EndTime = masterTaskPtt.EndTime).Select(Function(lst) lst).ToList
+                                                                                           AndAlso lst.GetRecurrencePattern.PatternEndDate = masterTaskPattern.PatternEndDate _
+                                                                                           AndAlso lst.GetRecurrencePattern.StartTime = masterTaskPattern.StartTime _
+                                                                                           AndAlso lst.GetRecurrencePattern.EndTime = masterTaskPattern.EndTime).Select(Function(lst) lst).ToList
             Return filterList
 
 
@@ -923,14 +923,14 @@ Public Class clsEventHelper
     ''' </summary>
     Private Shared Sub lf_SaveAppointment(ByRef _app As Outlook.AppointmentItem, ByVal defaultreceipt As String, ByRef loginuserid As Guid, ByVal recid As Guid, Optional ByVal isReccuring As Boolean = False, Optional ByRef outlookidls As String = "")
 
-        Dim recpcount = (From r As Recipient In _app.Recipients
+        Dim ll_addresses = (From r As Recipient In _app.Recipients
                          Select r.Address).Distinct.ToList
         Dim usersids As New List(Of String)
         Dim toname As String
-        Dim projname, cprname As String
+        Dim projname, projnumber As String
         Dim conid As Guid
         Dim eventid As Long
-        For Each r In recpcount
+        For Each r In ll_addresses
             ' Doubles single quotes so each address can sit inside a SQL string literal. Distinct
             ' above keeps repeated addresses from being listed twice.
             usersids.Add("'" & If(r, "").Replace("'", "''") & "'")
@@ -943,10 +943,10 @@ Public Class clsEventHelper
         Dim ls_asubject As String = _app.Subject
 
         ' Splits a subject in the "[number][name]:title" layout. Example: "[P-12][Main
-        ' St]:Kickoff" gives cprname "P-12", projname "Main St" and subject "Kickoff"; any other
+        ' St]:Kickoff" gives projnumber "P-12", projname "Main St" and subject "Kickoff"; any other
         ' subject is kept whole.
         If ls_asubject Like gs_ProjectSubjectLayout Then
-            cprname = ls_asubject.Substring(1, ls_asubject.IndexOf("]", 1) - 1)
+            projnumber = ls_asubject.Substring(1, ls_asubject.IndexOf("]", 1) - 1)
             projname = ls_asubject.Substring(ls_asubject.IndexOf("]") + 2)
             If projname.Length > 0 Then
                 projname = projname.Substring(0, projname.IndexOf("]"))
@@ -980,13 +980,13 @@ Public Class clsEventHelper
 
         End If
 
-        clsArchiOfficeHelper.gf_CreateNewEvent(cprname, projname, eventid, ls_asubject, _app.Body, gf_GetEventTypeID(gEventType.Appointment), _app.Start, _app.Start, _app.End, _app.Start, GlobalUserID, toname, False, _app.AllDayEvent, False, False, isReccuring, recid.ToString, _app.Duration)
+        clsArchiOfficeHelper.gf_CreateNewEvent(projnumber, projname, eventid, ls_asubject, _app.Body, gf_GetEventTypeID(gEventType.Appointment), _app.Start, _app.Start, _app.End, _app.Start, GlobalUserID, toname, False, _app.AllDayEvent, False, False, isReccuring, recid.ToString, _app.Duration)
         clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid,
                                            GlobalUserID, eventid, 1)
 
         ' Recurring items get an id from the global id and event id. They are also tagged with the
         ' recurrence id under MASTEROUTLOOKID, the property name lf_DeleteReccruingApt passes when
-        ' isMasteList is set.
+        ' isMasterList is set.
         If isReccuring Then
             ls_OutlookID = gs_GlobalID & "_" & eventid.ToString
             lf_SetObjectProperties(_app, "MASTEROUTLOOKID", recid.ToString)
