@@ -14,7 +14,6 @@ Public Class Contact
     Private _contact_id As System.Guid
     Private _category As String = String.Empty
     Private _user_id As System.Guid
-    Private _terms As Integer
     Private _account_number As String = String.Empty
     Private _job_title As String = String.Empty
     Private _clc_primarycommunication As String = String.Empty
@@ -30,8 +29,6 @@ Public Class Contact
     Private _clc_sync_method As String = String.Empty
     Private _misc_comments As String = String.Empty
     Private _misc_keywords As String = String.Empty
-    Private _misc_referred As String = String.Empty
-    Private _misc_assignedto As System.Nullable(Of Guid)
     Private _create_date As System.DateTime
     Private _modify_date As System.DateTime
     Private _created_by_id As System.Guid

@@ -40,8 +40,7 @@ Public Class clsAOGeneral
 
 #Region "Private Prperties"
     Public Shared gsArchiOfficeConnectionString As String
-    Private Shared li_currentemilid As Integer
-    Private Shared ls_KeepArachiContactInSeperateFolder As Boolean
+    Private Shared lb_keepArchiContactInSeperateFolder As Boolean
 
     Public Shared ld_ServerClientTimeDifferenceInSeconds As Double
     Private Shared lb_keepArchiAppointmentInSeperateFolder As Boolean
@@ -76,8 +75,6 @@ Public Class clsAOGeneral
     ''' </summary>
     Protected Shared gs_GlobalID As String = Guid.NewGuid().ToString().Substring(0, 13)
     Protected Shared ls_OutlookApp As Microsoft.Office.Interop.Outlook.Application = Nothing
-    Private Shared go_newmail As MailItem = Nothing
-    Private Shared _contactFolder As MAPIFolder = Nothing
     Private Shared gd_ServerTimeDiffinSecond As Decimal = 0
     Public Shared gs_ServerTimeZoneInfo As String = ""
 
@@ -131,10 +128,10 @@ Public Class clsAOGeneral
 #Region "Public Outlook Property"
     Public Shared Property KeepArachiContactInSeperateFolder() As Boolean
         Get
-            Return ls_KeepArachiContactInSeperateFolder
+            Return lb_keepArchiContactInSeperateFolder
         End Get
         Set(value As Boolean)
-            ls_KeepArachiContactInSeperateFolder = value
+            lb_keepArchiContactInSeperateFolder = value
         End Set
     End Property
 
@@ -844,17 +841,15 @@ Public Class clsAOGeneral
     End Function
 
     Public Shared Function gf_NumbertoGUID(ByVal lNumber As Integer) As Guid
-        Dim f_retguid As Guid
         Dim lc_cnst As String = "-0000-0000-0000-000000000000"
-        Dim gf_guid As New Guid
+        Dim lo_guid As New Guid
         Dim lc_hexanbr As String = lNumber.ToString("X")
         ' Left-pads the hex text to 8 digits. Example: 255 gives "FF", then "000000FF".
         lc_hexanbr = ("00000000").Remove(0, lc_hexanbr.Length) & lc_hexanbr
 
         ' Example: 255 gives 000000FF-0000-0000-0000-000000000000.
-        Guid.TryParse(lc_hexanbr & lc_cnst, gf_guid)
-        f_retguid = gf_guid
-        Return f_retguid
+        Guid.TryParse(lc_hexanbr & lc_cnst, lo_guid)
+        Return lo_guid
 
     End Function
     ''' <summary>
@@ -880,7 +875,7 @@ Public Class clsAOGeneral
     Protected Shared Function lf_GetOutlookItemID(ByVal item_id As Object, ByVal itemtype As OlItemType, Optional ByVal strongtype As Boolean = False, Optional ByVal itemOutlookID As String = "") As Object
         Dim ls_fieldname As String
 
-        Dim ls_itemId As Object = Nothing
+        Dim lo_itemfolder As MAPIFolder = Nothing
         Dim ls_entryID As String = String.Empty
         Dim ln_eventtype As gEventType
         Select Case itemtype
@@ -921,32 +916,32 @@ Public Class clsAOGeneral
                     ' An ID that is not found among appointments falls through to a search of
                     ' the task folder with the same ID.
                     If lo_appointment Is Nothing Then
-                        ls_itemId = gf_GetArchiFolder(OlItemType.olTaskItem)
+                        lo_itemfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
                         Exit Select
                     End If
                     Return lo_appointment
                 ElseIf ln_eventtype = gEventType.Todo Then
-                    ls_itemId = gf_GetArchiFolder(OlItemType.olTaskItem)
+                    lo_itemfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
                 End If
             Case OlItemType.olTaskItem
                 ls_fieldname = "user_sync_event"
-                ls_itemId = gf_GetArchiFolder(OlItemType.olTaskItem)
+                lo_itemfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
 
             Case OlItemType.olContactItem
                 ls_fieldname = "user_sync_contact"
 
-                ls_itemId = gf_GetArchiFolder(OlItemType.olContactItem)
+                lo_itemfolder = gf_GetArchiFolder(OlItemType.olContactItem)
 
             Case OlItemType.olMailItem
                 ls_fieldname = "user_sync_email"
 
-                ls_itemId = clsEmail.gf_GetMailFolder(item_id, Nothing, False)
+                lo_itemfolder = clsEmail.gf_GetMailFolder(item_id, Nothing, False)
 
         End Select
 
         ' Folder lookups return Nothing when the matching "separate folder" option is off, and
         ' then no item is searched.
-        If ls_itemId Is Nothing Then Return Nothing
+        If lo_itemfolder Is Nothing Then Return Nothing
         If Not String.IsNullOrEmpty(itemOutlookID) Then
             ls_entryID = itemOutlookID
         Else
@@ -955,9 +950,8 @@ Public Class clsAOGeneral
 
         If Not String.IsNullOrEmpty(ls_entryID.Trim) Then
             Dim lo_outltitm As Object = Nothing
-            Dim lo_folder As MAPIFolder = CType(ls_itemId, MAPIFolder)
 
-            lo_outltitm = (From otitm In lo_folder.Items Where otitm.UserProperties("OUTLOOKID") IsNot Nothing AndAlso otitm.UserProperties("OUTLOOKID").Value.ToString() = ls_entryID).DefaultIfEmpty.First()
+            lo_outltitm = (From otitm In lo_itemfolder.Items Where otitm.UserProperties("OUTLOOKID") IsNot Nothing AndAlso otitm.UserProperties("OUTLOOKID").Value.ToString() = ls_entryID).DefaultIfEmpty.First()
 
             Return lo_outltitm
         Else
@@ -1212,7 +1206,7 @@ Public Class clsAOGeneral
         ElseIf Date.Compare(Date.Parse(ld_outlookDate), Date.Parse("1/1/4501")) = 0 Then
             Return Enm_RecordPeriority.ArchiOffice
         Else
-            Return If(Date.Compare(CType(ld_AODate, Date), CType(ld_outlookDate, Date)) > 0, Enm_RecordPeriority.ArchiOffice, Enm_RecordPeriority.Outlook)
+            Return If(Date.Compare(ld_AODate, ld_outlookDate) > 0, Enm_RecordPeriority.ArchiOffice, Enm_RecordPeriority.Outlook)
         End If
     End Function
 

@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports Microsoft.Office.Interop
 Public Class clsContactHelper : Inherits clsAOGeneral
-    Private Shared CurrentContactID As Guid = Guid.Empty
 
 #Region "View contacts On listview "
     ''' <summary>

@@ -20,7 +20,6 @@ Public Class clsEmail
         Project_eMails
         General_eMails
     End Enum
-    Private Shared CurrentMailType As Enm_AOEmailFolder = Enm_AOEmailFolder.Contact_eMails
     Private Shared syncAttachments As Boolean = False
     Public Shared Sub gf_ViewEmailDetail(ByVal email_id As Guid)
         Try
@@ -272,9 +271,9 @@ NotFound:
 
 
         SubFolderName = If(EmailFolderType = Enm_AOEmailFolder.Contact_eMails, "Contact eMails", If(EmailFolderType = Enm_AOEmailFolder.Company_eMails, "Company eMails", If(EmailFolderType = Enm_AOEmailFolder.Project_eMails, "Project eMails", "General eMails")))
-        For Each lotodoitem As Outlook.MAPIFolder In lo_Contact_eEmailFolder.Folders
-            If lotodoitem.Name = SubFolderName Then
-                loEmailFolder = lotodoitem
+        For Each lo_subfolder As Outlook.MAPIFolder In lo_Contact_eEmailFolder.Folders
+            If lo_subfolder.Name = SubFolderName Then
+                loEmailFolder = lo_subfolder
                 Exit For
             End If
         Next
@@ -286,12 +285,12 @@ NotFound:
         End If
         If String.IsNullOrEmpty(mailfolderString) Or EmailFolderType = Enm_AOEmailFolder.General_eMails Then mailfolderString = "eMails"
         Dim folderindex As Integer = 0
-        For Each lotodoitem As Outlook.MAPIFolder In loEmailFolder.Folders
+        For Each lo_subfolder As Outlook.MAPIFolder In loEmailFolder.Folders
 
-            If lotodoitem.Name = mailfolderString Then
-                _contactFolder = lotodoitem
+            If lo_subfolder.Name = mailfolderString Then
+                _contactFolder = lo_subfolder
                 Exit For
-            ElseIf lotodoitem.Name.Contains(mailfolderString) AndAlso EmailFolderType = Enm_AOEmailFolder.Contact_eMails AndAlso lotodoitem.Name = mailfolderString Then
+            ElseIf lo_subfolder.Name.Contains(mailfolderString) AndAlso EmailFolderType = Enm_AOEmailFolder.Contact_eMails AndAlso lo_subfolder.Name = mailfolderString Then
                 folderindex += 1
             End If
         Next
@@ -488,9 +487,9 @@ NotFound:
 
             Dim namelist As String = String.Join(",", AOattachment.Cast(Of Object).Select(Function(atch) "'" & atch.FileName.Replace("'", "''") & "'").ToArray())
 
-            Dim contactdtls As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" + namelist + ") and email_id='" + li_currentemilid.ToString + "'", "")
-            If contactdtls IsNot Nothing AndAlso contactdtls.Rows.Count > 0 Then
-                namelist = String.Join(",", (From t In contactdtls.AsEnumerable Select t.Field(Of String)("ID")).ToArray())
+            Dim ldt_attachmentids As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" + namelist + ") and email_id='" + li_currentemilid.ToString + "'", "")
+            If ldt_attachmentids IsNot Nothing AndAlso ldt_attachmentids.Rows.Count > 0 Then
+                namelist = String.Join(",", (From t In ldt_attachmentids.AsEnumerable Select t.Field(Of String)("ID")).ToArray())
 
                 namelist = namelist.Replace("|.", "'")
                 clsArchiOfficeHelper.gf_ExecuteNonQuery("delete from email_attachment where email_attachment_id in(" + namelist + ")")
@@ -580,16 +579,16 @@ NotFound:
                     If dtEmailSyncMessages IsNot Nothing AndAlso dtEmailSyncMessages.Rows.Count > 0 Then
 
                         syncOutlookIDs = (From es In dtEmailSyncMessages.AsEnumerable Where Not String.IsNullOrEmpty(es.Field(Of String)("sync_id_outlook")) Select es.Field(Of String)("sync_id_outlook")).ToList()
-                        listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Where (ml.UserProperties("OUTLOOKID") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ml.UserProperties("OUTLOOKID").Value.ToString()) AndAlso Not syncOutlookIDs.Contains(ml.UserProperties("OUTLOOKID").Value.ToString())) OrElse ml.UserProperties("OUTLOOKID") Is Nothing Select ml).ToList()
+                        listofemails = (From ml In folder.EmailCollection Where (ml.UserProperties("OUTLOOKID") IsNot Nothing AndAlso Not String.IsNullOrEmpty(ml.UserProperties("OUTLOOKID").Value.ToString()) AndAlso Not syncOutlookIDs.Contains(ml.UserProperties("OUTLOOKID").Value.ToString())) OrElse ml.UserProperties("OUTLOOKID") Is Nothing Select ml).ToList()
                     Else
-                        listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Select ml).ToList
+                        listofemails = (From ml In folder.EmailCollection Select ml).ToList
                     End If
                     If listofemails IsNot Nothing Then
                         lf_AddNewEmailsToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projecnamefull, StorageStructureString, clc_project_folder, listofemails, EmailContactID, folder.EmailParentFolder, contact_id)
                     End If
                 Else
 
-                    listofemails = (From ml In CType(folder.EmailCollection, IEnumerable) Select ml).ToList
+                    listofemails = (From ml In folder.EmailCollection Select ml).ToList
                     Dim processedEmailCount As Int64 = 1
                     For Each AOmail In listofemails
 
@@ -603,10 +602,10 @@ NotFound:
                             End If
 
                             If Not String.IsNullOrEmpty(ls_OutlookID) Then
-                                Dim lo_toDoid_tbl As DataTable = clsArchiOfficeHelper.gf_GetCompanyEmailInfo(folder.EmailParentFolder.ToUpper(), ls_OutlookID)
-                                If lo_toDoid_tbl IsNot Nothing AndAlso lo_toDoid_tbl.Rows.Count > 0 Then
-                                    Dim lo_taskid As Guid
-                                    Guid.TryParse(lo_toDoid_tbl.Rows(0)("document_id").ToString(), lo_taskid)
+                                Dim lo_companyemail_tbl As DataTable = clsArchiOfficeHelper.gf_GetCompanyEmailInfo(folder.EmailParentFolder.ToUpper(), ls_OutlookID)
+                                If lo_companyemail_tbl IsNot Nothing AndAlso lo_companyemail_tbl.Rows.Count > 0 Then
+                                    Dim lo_documentid As Guid
+                                    Guid.TryParse(lo_companyemail_tbl.Rows(0)("document_id").ToString(), lo_documentid)
                                     For Each contctid In EmailContactID
                                         If contctid = loginusercontactid.ToString Then
                                             Dim email_id As Int64 = clsArchiOfficeHelper.gf_IsEmailExists(loginusercontactid, ls_OutlookID)
@@ -614,7 +613,7 @@ NotFound:
                                                 Continue For
                                             End If
                                         End If
-                                        clsArchiOfficeHelper.gf_CreateContactDocument(Guid.NewGuid(), lo_taskid, New Guid(contctid), GlobalOlClientID, 0)
+                                        clsArchiOfficeHelper.gf_CreateContactDocument(Guid.NewGuid(), lo_documentid, New Guid(contctid), GlobalOlClientID, 0)
                                     Next
 
                                 Else
