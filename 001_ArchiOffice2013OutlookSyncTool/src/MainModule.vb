@@ -14,7 +14,7 @@ Module MainModule
 
     Private WithEvents ErrorOccured As clsAOGeneral
 
-    Private WithEvents AOOUtlookSyncPrograss As clsAOGeneral
+    Private WithEvents AOOutlookSyncPrograss As clsAOGeneral
 
     Dim gs_AutoUpdateFolder As String
     Dim AppPath As String
@@ -40,7 +40,7 @@ Module MainModule
             gs_AutoUpdateFolder = Application.StartupPath
             AppPath = Application.StartupPath
 
-            KeepArachiContactInSeperateFolder = True
+            KeepArchiContactInSeperateFolder = True
             KeepArchiAppointmentInSeperaterFolder = True
             KeepArchiTasksInSeperaterFolder = True
 
@@ -218,7 +218,7 @@ Module MainModule
             ErrorLog("Run: ", New AOOutlookErrArgs(ex.ToString))
         End Try
     End Sub
-    Public Sub lf_AOOutlookSyncPrograssBar(ByVal message As String, ByVal totalRecordToSync As Integer, ByVal CurrentRecordNo As Integer) Handles AOOUtlookSyncPrograss.OnAOOutlookSyncPrograss
+    Public Sub lf_AOOutlookSyncPrograssBar(ByVal message As String, ByVal totalRecordToSync As Integer, ByVal CurrentRecordNo As Integer) Handles AOOutlookSyncPrograss.OnAOOutlookSyncPrograss
 
         On Error Resume Next
 

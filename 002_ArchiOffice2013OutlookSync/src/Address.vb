@@ -306,7 +306,7 @@ Public Class Address
             Catch ex As Exception
                 ' Each failure adds the contact's first name, the counter value and the full
                 ' exception text, so one message can cover several entries.
-                s_exception = s_exception & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
+                s_exception = s_exception & " Contact Name:" & first_name & Environment.NewLine & " Address No:" & i_add_no.ToString() & Environment.NewLine & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
             AOOutlookSyncInPrograss(first_name & "AddressTab" & Me.tab_name & " Communication :", Me.Communication.Count, i_add_no - 1)

@@ -509,7 +509,7 @@ Public Class Contact
             Catch ex As Exception
                 ' Each failure starts on a new line so several address errors stay readable in one
                 ' message.
-                s_exception = s_exception & Environment.NewLine.ToString() & " Contact Name:" & first_name & Environment.NewLine.ToString() & " Address No:" & i_add_no.ToString() & Environment.NewLine.ToString() & " Excption Dtl: " & ex.ToString()
+                s_exception = s_exception & Environment.NewLine & " Contact Name:" & first_name & Environment.NewLine & " Address No:" & i_add_no.ToString() & Environment.NewLine & " Excption Dtl: " & ex.ToString()
             End Try
             i_add_no = i_add_no + 1
             AOOutlookSyncInPrograss(Me.name_suffix & first_name & last_name & " Address :", Addresses.Count, i_add_no - 1)

@@ -126,7 +126,7 @@ Public Class clsAOGeneral
 #End Region
 
 #Region "Public Outlook Property"
-    Public Shared Property KeepArachiContactInSeperateFolder() As Boolean
+    Public Shared Property KeepArchiContactInSeperateFolder() As Boolean
         Get
             Return lb_keepArchiContactInSeperateFolder
         End Get
@@ -454,7 +454,7 @@ Public Class clsAOGeneral
             Case OlItemType.olContactItem
                 ' Each type gets its own subfolder only when its option is on; otherwise
                 ' lo_basefolder stays Nothing and Nothing is returned.
-                If (KeepArachiContactInSeperateFolder) Then
+                If (KeepArchiContactInSeperateFolder) Then
                     For Each foldr As MAPIFolder In lo_ArchiFolder.Folders
                         If foldr.Name = ArchiContactFolderNameInOutlook Then
                             Return foldr

@@ -1471,8 +1471,8 @@ Public Class clsArchiOfficeHelper
                 End If
 
                 .CommandType = CommandType.Text
-                .CommandText = " SET IDENTITY_INSERT event ON " & Environment.NewLine.ToString() & .CommandText & _
-                               Environment.NewLine.ToString() & " SET IDENTITY_INSERT event OFF "
+                .CommandText = " SET IDENTITY_INSERT event ON " & Environment.NewLine & .CommandText & _
+                               Environment.NewLine & " SET IDENTITY_INSERT event OFF "
                 .Transaction = Nothing
 
                 .Parameters.Add(New OleDbParameter()).Value = li_event_id

@@ -11,10 +11,10 @@ Public Class clsEventHelper
 
         Try
 
-            Dim itemid As Object = lf_GetOutlookItemID(event_id, Outlook.OlItemType.olAppointmentItem, False, "")
-            If Not itemid Is Nothing Then
+            Dim lo_item As Object = lf_GetOutlookItemID(event_id, Outlook.OlItemType.olAppointmentItem, False, "")
+            If Not lo_item Is Nothing Then
                 ' Late-bound call. True opens the item modally.
-                itemid.Display(True)
+                lo_item.Display(True)
             Else
                 MessageBox.Show("This event has not yet been added to outlook." & vbNewLine & " Please  make sure the event is added to outlook before attempting to view the event", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly, False)
             End If

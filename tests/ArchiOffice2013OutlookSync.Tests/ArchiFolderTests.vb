@@ -29,7 +29,7 @@ Public Class ArchiFolderTests
 
     <Fact>
     Public Sub ReturnsNothingForTypesWhoseSeparateFolderOptionIsOff()
-        clsAOGeneral.KeepArachiContactInSeperateFolder = False
+        clsAOGeneral.KeepArchiContactInSeperateFolder = False
         clsAOGeneral.KeepArchiAppointmentInSeperaterFolder = False
         clsAOGeneral.KeepArchiTasksInSeperaterFolder = False
 

@@ -27,7 +27,7 @@ Public MustInherit Class Fixture
         Directory.CreateDirectory(WorkFolder)
         Environment.SetEnvironmentVariable("OUTLOOK_STORE", Path.Combine(WorkFolder, "store.bin"))
         clsAOGeneral.gs_OutlookBaseFolderName = "Personal Folders"
-        clsAOGeneral.KeepArachiContactInSeperateFolder = True
+        clsAOGeneral.KeepArchiContactInSeperateFolder = True
         clsAOGeneral.KeepArchiAppointmentInSeperaterFolder = True
         clsAOGeneral.KeepArchiTasksInSeperaterFolder = True
     End Sub
