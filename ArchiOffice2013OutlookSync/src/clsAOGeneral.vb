@@ -74,7 +74,7 @@ Public Class clsAOGeneral
     ''' hex digits.
     ''' </summary>
     Protected Shared gs_GlobalID As String = Guid.NewGuid().ToString().Substring(0, 13)
-    Protected Shared ls_OutlookApp As Microsoft.Office.Interop.Outlook.Application = Nothing
+    Protected Shared lo_OutlookApp As Microsoft.Office.Interop.Outlook.Application = Nothing
     Private Shared gd_ServerTimeDiffinSecond As Decimal = 0
     Public Shared gs_ServerTimeZoneInfo As String = ""
 
@@ -389,12 +389,12 @@ Public Class clsAOGeneral
         Try
             ' The instance is created once and cached for the life of the process. Failure
             ' exits the process.
-            If ls_OutlookApp Is Nothing Then
-                ls_OutlookApp = CreateObject("Outlook.Application")
+            If lo_OutlookApp Is Nothing Then
+                lo_OutlookApp = CreateObject("Outlook.Application")
 
             End If
 
-            Return ls_OutlookApp
+            Return lo_OutlookApp
         Catch ex As System.Exception
             OnAOOutlookErrorEvnt.Invoke("gf_OutLookApplication", New AOOutlookErrArgs(ex.ToString))
             MessageBox.Show("Sync tool was unable to connect with  outlook on this system. Please make sure it is running.", CStr(gs_MessageBoxTitle), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)

@@ -26,7 +26,7 @@ Module MainModule
     Public Const SND_ASYNC As Short = 1
     Private ErrorEntries As Short = 0
     Private ErrorLogFileName As String = String.Empty
-    Public gf_SyncPrograssForm As New msgForm
+    Public go_SyncPrograssForm As New msgForm
     Public gb_FormIsInDialog As Boolean = False
     Public gs_AppName As String = "ArchiOffice"
 
@@ -224,27 +224,27 @@ Module MainModule
 
         If Not gb_FormIsInDialog Then
 
-            gf_SyncPrograssForm.Show()
-            gf_SyncPrograssForm.ControlBox = True
-            gf_SyncPrograssForm.MinimizeBox = True
-            gf_SyncPrograssForm.Icon = New System.Drawing.Icon("Synchronize-icon.ico")
-            gf_SyncPrograssForm.ShowIcon = True
+            go_SyncPrograssForm.Show()
+            go_SyncPrograssForm.ControlBox = True
+            go_SyncPrograssForm.MinimizeBox = True
+            go_SyncPrograssForm.Icon = New System.Drawing.Icon("Synchronize-icon.ico")
+            go_SyncPrograssForm.ShowIcon = True
 
         End If
 
-        gf_SyncPrograssForm.Text = gs_AppName & " Outlook Sync Tool Progress"
-        gf_SyncPrograssForm.Text2.Text = message
-        gf_SyncPrograssForm.Text2.Width = 300
-        gf_SyncPrograssForm.txtProg.Text = ""
-        gf_SyncPrograssForm.txtProg.Width = 1
-        gf_SyncPrograssForm.cmdCancel.Visible = True
-        gf_SyncPrograssForm.pbProg.Maximum = totalRecordToSync
+        go_SyncPrograssForm.Text = gs_AppName & " Outlook Sync Tool Progress"
+        go_SyncPrograssForm.Text2.Text = message
+        go_SyncPrograssForm.Text2.Width = 300
+        go_SyncPrograssForm.txtProg.Text = ""
+        go_SyncPrograssForm.txtProg.Width = 1
+        go_SyncPrograssForm.cmdCancel.Visible = True
+        go_SyncPrograssForm.pbProg.Maximum = totalRecordToSync
         If CurrentRecordNo > totalRecordToSync OrElse CurrentRecordNo < 0 Then
             CurrentRecordNo = totalRecordToSync
         End If
-        gf_SyncPrograssForm.cmdCancel.Visible = False
-        gf_SyncPrograssForm.MinimizeBox = True
-        gf_SyncPrograssForm.pbProg.Value = CurrentRecordNo
+        go_SyncPrograssForm.cmdCancel.Visible = False
+        go_SyncPrograssForm.MinimizeBox = True
+        go_SyncPrograssForm.pbProg.Value = CurrentRecordNo
         Application.DoEvents()
 
     End Sub
@@ -423,11 +423,11 @@ StartNoReturn:
                 ls_UpdateMessage = ls_UpdateMessage & "\b For detailed list of changes, click on the log file click below.\par"
                 ls_UpdateMessage = ls_UpdateMessage & "\par}"
 
-                Dim lf_update As New frmUpdate
-                lf_update.txtMessage.Rtf = ls_UpdateMessage
-                lf_update.lblLink.Tag = ls_URL
-                lf_update.ShowDialog()
-                lf_update.BringToFront()
+                Dim lo_update As New frmUpdate
+                lo_update.txtMessage.Rtf = ls_UpdateMessage
+                lo_update.lblLink.Tag = ls_URL
+                lo_update.ShowDialog()
+                lo_update.BringToFront()
                 Application.DoEvents()
             End If
             Exit Sub
