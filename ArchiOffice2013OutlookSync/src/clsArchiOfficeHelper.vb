@@ -71,19 +71,19 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetContacts(ByVal user_id As Guid, ByVal lastsyncdatea As Date, ByVal contactlist As String, ByVal outlookchangedrecodids As String) As DataTable
+    Public Shared Function gf_GetContacts(ByVal user_id As Guid, ByVal lastsyncdate As Date, ByVal contactlist As String, ByVal outlookchangedrecordids As String) As DataTable
 
         If String.IsNullOrEmpty(contactlist.Trim()) Then contactlist = "'" & Guid.Empty.ToString & "'"
-        If String.IsNullOrEmpty(outlookchangedrecodids.Trim()) Then outlookchangedrecodids = "'" & Guid.Empty.ToString & "'"
+        If String.IsNullOrEmpty(outlookchangedrecordids.Trim()) Then outlookchangedrecordids = "'" & Guid.Empty.ToString & "'"
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
                 .CommandText =
-                    "select distinct contact_name, c.ol_client_id, company_name, c.contact_id, category, c.user_id,  account_number, job_title, clc_primarycommunication, first_name,  last_name, salutation, name_suffix, middle_initial, clc_flag_active, clc_flag_sync, flag_lock, clc_contact_name_display, clc_sync_method,  misc_comments, misc_keywords, misc_referred,  create_date, modify_date, created_by_id, modified_by_id,  contact_type,   clc_primary_communication ,flag_for_search from contact c  inner join user_sync_contact usc on usc.contact_id=c.contact_id where usc.user_id='" & user_id.ToString() & "' and  (c.contact_id   in (" & outlookchangedrecodids & ") or (modify_date>=? or c.contact_id  not in (" & contactlist & ")))  order by c.contact_id "
+                    "select distinct contact_name, c.ol_client_id, company_name, c.contact_id, category, c.user_id,  account_number, job_title, clc_primarycommunication, first_name,  last_name, salutation, name_suffix, middle_initial, clc_flag_active, clc_flag_sync, flag_lock, clc_contact_name_display, clc_sync_method,  misc_comments, misc_keywords, misc_referred,  create_date, modify_date, created_by_id, modified_by_id,  contact_type,   clc_primary_communication ,flag_for_search from contact c  inner join user_sync_contact usc on usc.contact_id=c.contact_id where usc.user_id='" & user_id.ToString() & "' and  (c.contact_id   in (" & outlookchangedrecordids & ") or (modify_date>=? or c.contact_id  not in (" & contactlist & ")))  order by c.contact_id "
 
                 .CommandType = CommandType.Text
 
-                .Parameters.Add(New OleDbParameter()).Value = lastsyncdatea.Date
+                .Parameters.Add(New OleDbParameter()).Value = lastsyncdate.Date
             End With
             Dim da As New OleDbDataAdapter(cmd)
             Dim dt As New DataTable("Archi_Contact")
@@ -427,12 +427,12 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetAllEmails(ByVal lastsyncdate As Date, ByVal emailislist As String) As DataTable
-        If String.IsNullOrEmpty(emailislist.Trim()) Then emailislist = "0"
+    Public Shared Function gf_GetAllEmails(ByVal lastsyncdate As Date, ByVal emailidslist As String) As DataTable
+        If String.IsNullOrEmpty(emailidslist.Trim()) Then emailidslist = "0"
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
-                .CommandText = "SELECT * FROM Email where modify_date>=? or email_id not in ( " & emailislist & " ) order by email_id"
+                .CommandText = "SELECT * FROM Email where modify_date>=? or email_id not in ( " & emailidslist & " ) order by email_id"
                 .CommandType = CommandType.Text
                 .Parameters.Add(New OleDbParameter()).Value = lastsyncdate
             End With
@@ -1277,7 +1277,7 @@ Public Class clsArchiOfficeHelper
     End Sub
 
     Public Shared Function gf_UpdateCommunication(ByVal ls_description As String,
-                                                  ByVal li_communicatin_type_id As Integer,
+                                                  ByVal li_communication_type_id As Integer,
                                                   ByVal li_address_id As Integer) As Integer
         If String.IsNullOrEmpty(ls_description) Then Return 0
         If gf_OpenArchiOfficeConnection() Then
@@ -1287,7 +1287,7 @@ Public Class clsArchiOfficeHelper
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
                 .Parameters.Add(New OleDbParameter()).Value = lf_GetFieldValue(ls_description)
-                .Parameters.Add(New OleDbParameter()).Value = li_communicatin_type_id
+                .Parameters.Add(New OleDbParameter()).Value = li_communication_type_id
                 .Parameters.Add(New OleDbParameter()).Value = li_address_id
             End With
             Return cmd.ExecuteNonQuery()
@@ -1792,9 +1792,9 @@ Public Class clsArchiOfficeHelper
                 Dim contactName As String
                 With cmd
                     .CommandText = "select top(1)clc_contact_name_display from contact  where contact_id=?"
-                    Dim contactNAmeObject As Object = cmd.ExecuteScalar
-                    If contactNAmeObject IsNot Nothing Then
-                        contactName = contactNAmeObject.ToString()
+                    Dim contactNameObject As Object = cmd.ExecuteScalar
+                    If contactNameObject IsNot Nothing Then
+                        contactName = contactNameObject.ToString()
                     End If
                 End With
                 With cmd
@@ -2051,12 +2051,12 @@ Public Class clsArchiOfficeHelper
         End If
     End Function
 
-    Public Shared Function gf_GetContactsDetailByEmailid(ByVal li_mailID As Guid, Optional ByVal isdefaultcotact As Boolean = True) _
+    Public Shared Function gf_GetContactsDetailByEmailid(ByVal li_mailID As Guid, Optional ByVal isdefaultcontact As Boolean = True) _
         As DataTable
         If gf_OpenArchiOfficeConnection() Then
             Dim cmd As OleDbCommand = gf_GetCommand()
             With cmd
-                If isdefaultcotact Then
+                If isdefaultcontact Then
                     .CommandText =
                         "select c.* from contact c inner join document_contact dc on c.contact_id=dc.contact_id  inner join email e on e.document_id=dc.document_id where dc.is_default_contact=1 and e.email_id=?"
                 Else

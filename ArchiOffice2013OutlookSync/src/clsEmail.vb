@@ -138,9 +138,9 @@ NotFound:
                 lo_MailDetail = If(ao_Detail.Rows.Count > 0, ao_Detail.Rows(0), Nothing)
 
             End If
-            Dim ls_email_contacta As String = String.Empty
+            Dim ls_email_contacts As String = String.Empty
             Dim li_IsProjectEmail As Boolean = False
-            _contactFolder = gf_GetMailFolder(li_emailid, ls_email_contacta, li_IsProjectEmail)
+            _contactFolder = gf_GetMailFolder(li_emailid, ls_email_contacts, li_IsProjectEmail)
 
             lo_newMail = _contactFolder.Items.Add(Outlook.OlItemType.olMailItem)
 
@@ -189,7 +189,7 @@ NotFound:
             If li_IsProjectEmail Then
                 lf_SetObjectProperties(lo_newMail, "PROJECTNAME", lo_MailDetail("clc_project_name").ToString())
             End If
-            lf_SetObjectProperties(lo_newMail, "EmailContacts", ls_email_contacta)
+            lf_SetObjectProperties(lo_newMail, "EmailContacts", ls_email_contacts)
 
             If Not String.IsNullOrEmpty(lo_MailDetail("document_id").ToString()) Then
                 Guid.TryParse(lo_MailDetail("document_id").ToString(), li_EmailDocID)
@@ -216,7 +216,7 @@ NotFound:
             Return String.Empty
         End Try
     End Function
-    Public Shared Function gf_GetMailFolder(ByVal li_emailid As Guid, ByRef ls_email_contacta As String, Optional ByRef isprojectemail As Boolean = False) As Outlook.MAPIFolder
+    Public Shared Function gf_GetMailFolder(ByVal li_emailid As Guid, ByRef ls_email_contacts As String, Optional ByRef isprojectemail As Boolean = False) As Outlook.MAPIFolder
         Dim lo_Contact_eEmailFolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olMailItem)
         Dim EmailFolderType As Enm_AOEmailFolder = Enm_AOEmailFolder.General_eMails
 
@@ -523,7 +523,7 @@ NotFound:
                 Dim listofemails As List(Of Object) = Nothing
                 Dim StorageStructureString As String
                 Dim lo_datatable As DataTable
-                Dim projecnamefull As String
+                Dim projectnamefull As String
                 Dim dtEmailSyncMessages As DataTable = Nothing
                 Dim EmailContactID As New List(Of String)
                 EmailContactID.Add(loginusercontactid.ToString())
@@ -534,7 +534,7 @@ NotFound:
                             projectname = folder.EmailParentFolder.Substring(folder.EmailParentFolder.LastIndexOf(":") + 1)
                             projectnumber = folder.EmailParentFolder.Substring(0, folder.EmailParentFolder.LastIndexOf(":"))
                             isProjectFolder = True
-                            projecnamefull = projectnumber.Trim + ": " + projectname.Trim
+                            projectnamefull = projectnumber.Trim + ": " + projectname.Trim
                             lo_datatable = clsArchiOfficeHelper.gf_GetDataTable("select *  from project where upper(project_number)='" + projectnumber.ToUpper().Replace("'", "''") + "'", "")
                             If lo_datatable IsNot Nothing AndAlso lo_datatable.Rows.Count > 0 Then
                                 Guid.TryParse(lo_datatable.Rows(0)("project_id").ToString(), projectid)
@@ -584,7 +584,7 @@ NotFound:
                         listofemails = (From ml In folder.EmailCollection Select ml).ToList
                     End If
                     If listofemails IsNot Nothing Then
-                        lf_AddNewEmailsToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projecnamefull, StorageStructureString, clc_project_folder, listofemails, EmailContactID, folder.EmailParentFolder, contact_id)
+                        lf_AddNewEmailsToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projectnamefull, StorageStructureString, clc_project_folder, listofemails, EmailContactID, folder.EmailParentFolder, contact_id)
                     End If
                 Else
 
@@ -617,11 +617,11 @@ NotFound:
                                     Next
 
                                 Else
-                                    lf_AddNewEmailToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projecnamefull, StorageStructureString, clc_project_folder, lo_Email, EmailContactID, folder.EmailParentFolder, contact_id)
+                                    lf_AddNewEmailToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projectnamefull, StorageStructureString, clc_project_folder, lo_Email, EmailContactID, folder.EmailParentFolder, contact_id)
                                 End If
                             Else
 
-                                lf_AddNewEmailToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projecnamefull, StorageStructureString, clc_project_folder, lo_Email, EmailContactID, folder.EmailParentFolder, contact_id)
+                                lf_AddNewEmailToAO(loginusercontactid, folderContactid, isProjectFolder, parent_folder, projectid, projectname, projectnumber, projectnamefull, StorageStructureString, clc_project_folder, lo_Email, EmailContactID, folder.EmailParentFolder, contact_id)
                             End If
 
                         Catch ex As Exception
@@ -645,7 +645,7 @@ NotFound:
         End If
         Return isSyncSuccessful
     End Function
-    Public Shared Sub lf_AddNewEmailsToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String, ByVal projectFolder As String, ByRef listOfemail As List(Of Object), EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
+    Public Shared Sub lf_AddNewEmailsToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projectnamefull As String, ByVal filestoragestructure As String, ByVal projectFolder As String, ByRef listOfemail As List(Of Object), EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
         Dim doc_id As Guid
         Dim folderpath As String
         Dim emailOuter As Integer = 0
@@ -667,7 +667,7 @@ NotFound:
                 Dim newemailid As Guid = Guid.NewGuid()
 
                 clsArchiOfficeHelper.gf_CreateNewEmail(newemailid, email.CreationTime, doc_id, email.BCC, email.CC, email.CreationTime, email.HTMLBody, email.SentOn, "Sent", email.Subject, email.Body, email.To, email.SentOnBehalfOfName, email.ReceivedTime, GlobalOlClientID, email.LastModificationTime, isProjectMail, projectname, folderpath)
-                clsArchiOfficeHelper.gf_CreateNewDocument(doc_id, email.CreationTime, email.LastModificationTime, email.CreationTime, email.Body, email.Subject, GlobalOlClientID, GlobalUserID, projectnumber, projectname, projecnamefull, filestroagestructrue, projectFolder, 0, parentid, projectid, "", "Emails/", "eml")
+                clsArchiOfficeHelper.gf_CreateNewDocument(doc_id, email.CreationTime, email.LastModificationTime, email.CreationTime, email.Body, email.Subject, GlobalOlClientID, GlobalUserID, projectnumber, projectname, projectnamefull, filestoragestructure, projectFolder, 0, parentid, projectid, "", "Emails/", "eml")
                 If isProjectMail Then
                     clsArchiOfficeHelper.gf_CreateProjectDocument(doc_id, projectid, GlobalOlClientID)
                 End If
@@ -714,13 +714,13 @@ NotFound:
 
 
     End Sub
-    Public Shared Sub lf_AddNewEmailToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String, ByVal projectFolder As String, ByVal lo_Email As Outlook.MailItem, EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultuser_id As Guid)
+    Public Shared Sub lf_AddNewEmailToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid, ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String, ByVal projectnumber As String, ByVal projectnamefull As String, ByVal filestoragestructure As String, ByVal projectFolder As String, ByVal lo_Email As Outlook.MailItem, EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultuser_id As Guid)
         Dim folderpath As String = lo_Email.Parent.FolderPath
         Dim doc_id As Guid = Guid.NewGuid()
         Dim estoreEmail_id As Guid = Guid.NewGuid()
         Dim emailOuter As Int64
         clsArchiOfficeHelper.gf_CreateNewEmail(estoreEmail_id, lo_Email.CreationTime, doc_id, lo_Email.BCC, lo_Email.CC, lo_Email.CreationTime, lo_Email.HTMLBody, lo_Email.SentOn, "Sent", lo_Email.Subject, lo_Email.Body, lo_Email.To, lo_Email.SentOnBehalfOfName, lo_Email.ReceivedTime, GlobalOlClientID, lo_Email.LastModificationTime, isProjectMail, projectname, folderpath)
-        clsArchiOfficeHelper.gf_CreateNewDocument(doc_id, lo_Email.CreationTime, lo_Email.LastModificationTime, lo_Email.CreationTime, lo_Email.Body, lo_Email.Subject, GlobalOlClientID, GlobalUserID, projectnumber, projectname, projecnamefull, filestroagestructrue, projectFolder, 0, parentid, projectid, "", "Emails/", "eml")
+        clsArchiOfficeHelper.gf_CreateNewDocument(doc_id, lo_Email.CreationTime, lo_Email.LastModificationTime, lo_Email.CreationTime, lo_Email.Body, lo_Email.Subject, GlobalOlClientID, GlobalUserID, projectnumber, projectname, projectnamefull, filestoragestructure, projectFolder, 0, parentid, projectid, "", "Emails/", "eml")
         If isProjectMail Then
             clsArchiOfficeHelper.gf_CreateProjectDocument(doc_id, projectid, GlobalOlClientID)
         End If
